@@ -1279,10 +1279,10 @@ Partial Public Class frmVisualizer
         If [Enum].IsDefined(GetType(JobType), stored) Then
             jt = CType(stored, JobType)
         Else
-            jt = JobType.Auto
+            jt = JobType.Unknown
         End If
 
-        mnuJobTypeAuto.Checked = (jt = JobType.Auto)
+        mnuJobTypeAuto.Checked = (jt = JobType.Unknown)
         mnuJobTypeRouter.Checked = (jt = JobType.Router)
         mnuJobTypeLaser.Checked = (jt = JobType.Laser)
         mnuJobTypePlasma.Checked = (jt = JobType.Plasma)

@@ -23,4 +23,7 @@ Public Enum JobType
     Laser
     Plasma
     PenKnife
+    SurfaceMarkingSeamed
+    SurfaceMarkingNoSeam
+    SurfaceMarkingStencil
 End Enum

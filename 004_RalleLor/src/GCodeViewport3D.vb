@@ -266,6 +266,7 @@ Public Class GCodeViewport3D
             .Color = Color.FromArgb(255, 255, 255, 255),
             .Thickness = 5
         }
+        _viewport.Children.Add(_gridLines)
         _viewport.Children.Add(_machineBedOutline)
 
         ' Create coordinate axis indicators.
@@ -704,7 +705,7 @@ Public Class GCodeViewport3D
             If multiTool Then
                 ' Uses the same palette index as SegmentColor's per-tool mode, so the layer
                 ' buttons match the lines in multi-tool jobs.
-                Dim tIdx As Integer = builder.ToolNumbers.IndexOf(toolNum) Mod ToolPalette.Length
+                Dim tIdx As Integer = Math.Max(0, builder.ToolNumbers.IndexOf(toolNum)) Mod ToolPalette.Length
                 repColor = ToolPalette(tIdx)
             Else
                 If _isLaserMode Then
