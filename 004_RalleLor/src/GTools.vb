@@ -26,8 +26,8 @@ Public Class GTools
 
     ''' <summary>
     ''' Splits one line into words, each a letter followed by everything up to the next letter.
-    ''' Example: "G1X10Y-5" gives {"G1","X10","Y-5"}, and "G1 X10" gives {"G1 ","X10"}. A word keeps
-    ''' any spaces that follow it, so whole-word comparisons need Trim. Text before the first letter
+    ''' Example: "G1X10Y-5" gives {"G1","X10","Y-5"}, and "G1 X10" gives {"G1","X10"}. Each word is
+    ''' trimmed of the spaces that follow it. Text before the first letter
     ''' is dropped, and an N word comes out as a component of its own.
     ''' </summary>
     Public Function SplitString(input As String) As String()
@@ -60,7 +60,7 @@ Public Class GTools
         ' Find the components using the regular expression
         components = Regex.Matches(input, pattern). _
         Cast(Of Match)(). _
-        Select(Function(m) m.Value). _
+        Select(Function(m) m.Value.Trim()). _
         ToArray()
 
         Return components
@@ -84,8 +84,7 @@ Public Class GTools
             Dim absoluteMode As Boolean = True ' Default to absolute mode
 
 
-            ' Splits on LF only. The CR of a CRLF line stays at the end of the last word, and
-            ' Single.Parse accepts it as trailing white space.
+            ' Splits on LF only. The CR of a CRLF line is trimmed off with the last word.
             Dim lines() As String = gcode.Split(New Char() {Chr(10)})
             Dim components As String()
             For Each gl As String In lines
@@ -525,8 +524,6 @@ Public Class GTools
                 Continue For
             End If
 
-            ' Dispatch is on the first word exactly as SplitString returns it, trailing spaces
-            ' included.
             Select Case components(0)
                 Case "G90"
                     absoluteMode = True
@@ -728,8 +725,6 @@ Public Class GTools
             ' 2) Gather coordinate words X/Y/Z, arc parameters I/J/R
             '----------------------------------------------------------
             For Each comp As String In components
-                ' Trim removes the spaces SplitString leaves after each word, so "G2 " matches
-                ' "G2" below.
                 Dim token As String = comp.Trim()
 
                 ' Mode-setting commands
