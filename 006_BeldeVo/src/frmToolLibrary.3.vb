@@ -55,19 +55,19 @@ Partial Public Class frmToolLibrary
                                                                                          ToolTypePanel5.Click, _
                                                                                          ToolTypePanel6.Click, _
                                                                                          ToolTypePanel7.Click, _
-                                                                                         E1.Click, _
-                                                                                         E2.Click, _
-                                                                                         E3.Click, _
-                                                                                         E4.Click, _
-                                                                                         E5.Click, _
-                                                                                         E6.Click, _
-                                                                                         E7.Click
+                                                                                         ToolTypeIcon1.Click, _
+                                                                                         ToolTypeIcon2.Click, _
+                                                                                         ToolTypeIcon3.Click, _
+                                                                                         ToolTypeIcon4.Click, _
+                                                                                         ToolTypeIcon5.Click, _
+                                                                                         ToolTypeIcon6.Click, _
+                                                                                         ToolTypeIcon7.Click
 
         ' Clear every highlight first so only the clicked type stays marked.
         ResetToolSelection()
 
         Dim ctl As Control = DirectCast(sender, Control)
-        ' Labels, panels and E1 to E7 all route here, so each must carry one of the Tags F, B, BO,
+        ' Labels, panels and icons all route here, so each must carry one of the Tags F, B, BO,
         ' VC, TBN, VE or CO. Any other Tag leaves nothing highlighted.
         Select Case ctl.Tag
             Case "F"

@@ -253,7 +253,7 @@ Partial Public Class frmToolLibrary
             s = MyReader.ReadToEnd
             MyReader.Close()
             ' An empty or missing original file returns False without reading the import file. A
-            ' missing import file throws on open and also returns False.
+            ' missing import file also returns False.
             If s = "" Then Return False
             Dim StrArr() As String = Split(s, Chr(26))
             Dim NewTreeNode As New TreeNode
@@ -280,7 +280,7 @@ Partial Public Class frmToolLibrary
                 Next
                 NewTreeNode.Nodes.Add(n2)
             Next
-            If IO.File.Exists(OriginalFilePath) = False Then
+            If IO.File.Exists(NewFilePath) = False Then
                 Return False
             End If
             MyReader = My.Computer.FileSystem.OpenTextFileReader(NewFilePath)

@@ -195,6 +195,7 @@ Partial Public Class frmToolLibrary
                 CurrentToolSet = CNote(2)
                 CurrentTool = CNote(4)
                 ToolType = CNote(3)
+                NewEndmillType = ToolType
 
                 'this populates the data to show customers what their tool details are.
                 'now to update the right pane to show the different values.
@@ -541,7 +542,7 @@ Partial Public Class frmToolLibrary
 
         ' The toolset tag is built before branching, but only the Update path uses it. Create
         ' passes the raw list to AddNewToolSet.
-        Dim ToolData As String = FormatListToString(myData, STRINGTYPE.Toolset, CurrentToolsetToolbox, "")
+        Dim ToolData As String = FormatListToString(myData, STRINGTYPE.Toolset, CurrentToolsetToolbox, txtToolSetName.Text)
 
         If (cmdToolSet.Text = "Create Toolset") Then
 

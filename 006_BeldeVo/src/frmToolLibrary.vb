@@ -19,6 +19,10 @@ Partial Public Class frmToolLibrary
     ''' Starts True, so the form reports a cancel unless something clears it before it closes.
     ''' </summary>
     Public IsCancel As Boolean = True
+    ''' <summary>
+    ''' The chosen tool's row (CreateToolData), filled when a tool is selected for the caller.
+    ''' </summary>
+    Public ToolData As System.Data.DataTable
 
     Public Sub New()
         InitializeComponent()
