@@ -256,12 +256,9 @@ Public Class GTools
                         isAbsolute = True
                     ElseIf token = "G91" Then
                         isAbsolute = False
-                    ElseIf token.StartsWith("G0") OrElse
-                           token.StartsWith("G1") OrElse
-                           token.StartsWith("G2") OrElse
-                           token.StartsWith("G3") Then
+                    ElseIf token Like "G[0-3]" OrElse token Like "G0[0-3]" Then
                         ' Capture motion mode for this line
-                        currentMotionMode = token.Substring(0, 2)
+                        currentMotionMode = "G" & token.Substring(token.Length - 1)
                     ElseIf token.StartsWith("X") Then
                         Dim xVal As Double = Double.Parse(token.Substring(1))
                         If isAbsolute Then
@@ -1467,9 +1464,8 @@ Public Class GTools
                     absoluteMode = True
                 ElseIf component = "G91" Then
                     absoluteMode = False
-                ElseIf component.StartsWith("G0") OrElse component.StartsWith("G1") OrElse
-                        component.StartsWith("G2") OrElse component.StartsWith("G3") Then
-                    currentMode = component.Substring(0, 2) ' Set current mode
+                ElseIf component Like "G[0-3]" OrElse component Like "G0[0-3]" Then
+                    currentMode = "G" & component.Substring(component.Length - 1) ' Set current mode
                 ElseIf component.StartsWith("F") Then
                     Dim feedRate As Double
                     If Double.TryParse(component.Substring(1), feedRate) Then
