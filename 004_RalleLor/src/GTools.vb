@@ -1170,11 +1170,11 @@ Public Class GTools
                         currentMotionMode = 2
                     ElseIf token = "G3" OrElse token = "G03" Then
                         currentMotionMode = 3
-                    ElseIf token.Replace("0", "") = "M4" Then
+                    ElseIf token = "M4" OrElse token = "M04" Then
                         spindleOnCode = "M4"
-                    ElseIf token.Replace("0", "") = "M3" Then
+                    ElseIf token = "M3" OrElse token = "M03" Then
                         spindleOnCode = "M3"
-                    ElseIf token.Replace("0", "") = "M5" Then
+                    ElseIf token = "M5" OrElse token = "M05" Then
                         spindleOffCode = "M5"
                     ElseIf token.StartsWith("T") Then
                         Dim toolNumber As Integer
