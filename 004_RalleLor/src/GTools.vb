@@ -1330,8 +1330,8 @@ Public Class GTools
                 ZOffset,
                 ZDepth,
                 CurrentLineNumber,
-                currentPositionMode,
                 currentUnitMode,
+                currentPositionMode,
                 spindleOnCode,
                 spindleOffCode,
                 TLlist) With {
@@ -1816,7 +1816,7 @@ Public Class GTools
         Public JobCutDepth As Single
         Public NumberOfLines As Integer
         ''' <summary>
-        ''' GetMaxSizeBounds passes its G90/G91 position mode into this field and the G20/G21 unit
+        ''' GetMaxSizeBounds passes its G20/G21 unit into this field and the G90/G91 position mode
         ''' into JobUnit. Both hold the last value seen, or "" if none.
         ''' </summary>
         Public UnitMode As String
