@@ -126,55 +126,12 @@ Public Class GTools
                         End If
                         maxY = Math.Max(maxY, currentY)
                         minY = Math.Min(minY, currentY)
-                    ElseIf components(0) = "G0" OrElse components(0) = "G1" Then
-                        ' Rapid or linear move, check X and Y for max sizes
+                    ElseIf components(0) Like "G[0-3]" Then
+                        ' Any move, arcs too: the start point counts; an arc's bulge does not
                         maxX = Math.Max(maxX, currentX)
                         maxY = Math.Max(maxY, currentY)
                         minX = Math.Min(minX, currentX)
                         minY = Math.Min(minY, currentY)
-                    ElseIf components(0) = "G2" OrElse components(0) = "G3" Then
-                        ' Arc move, calculate new end point for X and Y
-                        Dim i2 As Single = 0.0F
-                        Dim j2 As Single = 0.0F
-
-                        For j As Integer = 1 To components.Length - 1
-                            If components(j).StartsWith("X") Then
-                                Dim xValue As Single = Single.Parse(components(j).Substring(1))
-                                If absoluteMode Then
-                                    currentX = xValue
-                                Else
-                                    currentX += xValue
-                                End If
-                            ElseIf components(j).StartsWith("Y") Then
-                                Dim yValue As Single = Single.Parse(components(j).Substring(1))
-                                If absoluteMode Then
-                                    currentY = yValue
-                                Else
-                                    currentY += yValue
-                                End If
-                            ElseIf components(j).StartsWith("I") Then
-                                i2 = Single.Parse(components(j).Substring(1))
-                            ElseIf components(j).StartsWith("J") Then
-                                j2 = Single.Parse(components(j).Substring(1))
-                            End If
-                        Next j
-
-                        ' Adjust for direction of arc
-                        If components(0) = "G2" Then
-                            currentX += i2
-                        ElseIf components(0) = "G3" Then
-                            currentX -= i2
-                        End If
-
-                        maxX = Math.Max(maxX, currentX)
-
-                        If components(0) = "G2" Then
-                            currentY += j2
-                        ElseIf components(0) = "G3" Then
-                            currentY -= j2
-                        End If
-
-                        maxY = Math.Max(maxY, currentY)
                     End If
                 Next i
             Next gl
