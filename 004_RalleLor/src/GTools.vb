@@ -2650,21 +2650,20 @@ Public Class GTools
     Public Function ProcessG68GCode(gcodeLines As List(Of String), Optional ForceG68 As Boolean = False,
     Optional RotatePointX As Double = 0.0, Optional RotatePointY As Double = 0.0, Optional RotateAngle As Double = 0.0) As List(Of String)
         ' Every token that is not a mode word becomes its own output line; "G1 X10 Y5" yields
-        ' "G1", "X10" and "Y5".
+        ' "G1", "X10" and "Y5". A rotated move comes out as one line with its command, X and Y.
         Dim processedLines As New List(Of String)
         Dim absoluteMode As Boolean = True ' Track G90/G91
 
         ' Rotation state variables
         Dim currentPlane As String = "G17" ' Default rotation plane
-        Dim g68RotationPoint As PointF
-        Dim g68RotationAngle As Single
 
-        ' Transformation active flag
-        Dim transformationActive As Boolean = ForceG68
+        ' Transformation active flag, read with the rotation fields by ProcessMovementWithRotation
+        rotationActive = ForceG68
 
         ' If ForceG68 is enabled, override ExtractRotationPoint/Angle with user-provided params
         If ForceG68 Then
-            g68RotationPoint = New PointF(RotatePointX, RotatePointY)
+            rotationPoint = New PointF(RotatePointX, RotatePointY)
+            rotationAngle = RotateAngle
         End If
         ' Iterate through each line in the G-code file
         For i As Integer = 0 To gcodeLines.Count - 1
@@ -2692,12 +2691,13 @@ Public Class GTools
             If currentToken.Length > 0 Then tokens.Add(currentToken.Trim())
 
             ' Process each token in the line
+            Dim rotatedMove As Boolean = False ' its X and Y words are written with the move
             For Each Token In tokens
                 ' Ensure Token does not have unintended leading zeros
                 For Each letter As Char In {"M"c, "P"c, "G"c}
                     If Token.StartsWith(letter, StringComparison.OrdinalIgnoreCase) AndAlso
                        Not Token.TrimStart("0"c).Equals(letter.ToString(), StringComparison.OrdinalIgnoreCase) Then
-                        Token = $"{letter}{Token.Substring(1).TrimStart("0"c)}"
+                        Token = $"{letter}{Token.Substring(1).TrimStart("0"c).PadLeft(1, "0"c)}"
                         Exit For
                     End If
                 Next
@@ -2714,22 +2714,24 @@ Public Class GTools
                         currentPlane = Token
                     Case "G68"
                         ' Skip the extract rotation, legacy code replaced by user entry
-                        If ForceG68 Then Continue For ' ignore G68/69 inside the parsed file
+                        If ForceG68 Then Exit For ' ignore G68/69 inside the parsed file
 
-                        transformationActive = True
-                        ' Extract rotation point and angle from line G68 X Y R
-                        g68RotationPoint = ExtractRotationPoint(Token)
-                        g68RotationAngle = ExtractRotationAngle(Token)
+                        rotationActive = True
+                        ' Extract rotation point and angle from line G68 X Y R; its words are used up
+                        rotationPoint = ExtractRotationPoint(line)
+                        rotationAngle = ExtractRotationAngle(line)
+                        Exit For
 
                     Case "G69"
                         If ForceG68 Then Continue For ' ignore G68/69 inside the parsed file
-                        transformationActive = False
+                        rotationActive = False
 
                     Case Else
                         ' If transformation is active, process movements and arcs
-                        If transformationActive AndAlso currentPlane = "G17" AndAlso IsMovementCommand(Token) Then
-                            processedLines.Add(ProcessMovementWithRotation(Token, absoluteMode))
-                        Else
+                        If rotationActive AndAlso currentPlane = "G17" AndAlso IsMovementCommand(Token) Then
+                            processedLines.Add(ProcessMovementWithRotation(line, absoluteMode))
+                            rotatedMove = True
+                        ElseIf Not (rotatedMove AndAlso (Token.StartsWith("X") OrElse Token.StartsWith("Y"))) Then
                             processedLines.Add(Token)
                         End If
                 End Select
@@ -2740,12 +2742,10 @@ Public Class GTools
     End Function
 
     Private Function IsMovementCommand(token As String) As Boolean
-        ' This is a prefix test, so words from G10 to G39 (G17, G21, G28 and so on) also count as
-        ' movement.
-        Return token.StartsWith("G0") OrElse
-               token.StartsWith("G1") OrElse
-               token.StartsWith("G2") OrElse
-               token.StartsWith("G3")
+        Return token = "G0" OrElse
+               token = "G1" OrElse
+               token = "G2" OrElse
+               token = "G3"
     End Function
 
     ''' <summary>
