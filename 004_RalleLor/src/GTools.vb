@@ -2506,13 +2506,13 @@ Public Class GTools
         If state.ZUsed Then
             ' Order matters: lift to safe Z before any XY move, position in XY, start the spindle,
             ' then go down to the saved Z. This keeps the tool from travelling at cutting depth.
-            startupGCode &= "G0 Z" & safeZHeight.ToString & vbCrLf
+            startupGCode &= "G0 Z" & safeZHeight.ToString("0.####", CultureInfo.InvariantCulture) & vbCrLf
         End If
 
         If state.XUsed Or state.YUsed Then
             startupGCode &= "G0"
-            If state.XUsed Then startupGCode &= " X" & state.X.ToString
-            If state.YUsed Then startupGCode &= " Y" & state.Y.ToString
+            If state.XUsed Then startupGCode &= " X" & state.X.ToString("0.####", CultureInfo.InvariantCulture)
+            If state.YUsed Then startupGCode &= " Y" & state.Y.ToString("0.####", CultureInfo.InvariantCulture)
             startupGCode &= vbCrLf
         End If
 
@@ -2529,12 +2529,12 @@ Public Class GTools
         End If
 
         If state.ZUsed Then
-            startupGCode &= "G0 Z" & state.Z.ToString & vbCrLf
+            startupGCode &= "G0 Z" & state.Z.ToString("0.####", CultureInfo.InvariantCulture) & vbCrLf
         End If
 
         ' Handle G0 for additional B or C
-        If state.BUsed Then startupGCode &= "G0 B" & state.B.ToString & vbCrLf
-        If state.CUsed Then startupGCode &= "G0 C" & state.C.ToString & vbCrLf
+        If state.BUsed Then startupGCode &= "G0 B" & state.B.ToString("0.####", CultureInfo.InvariantCulture) & vbCrLf
+        If state.CUsed Then startupGCode &= "G0 C" & state.C.ToString("0.####", CultureInfo.InvariantCulture) & vbCrLf
 
         ' Handle Spindle State if IN laser mode
         If laserMode And (state.SpindleState = "M3" Or state.SpindleState = "M4") Then
@@ -2584,8 +2584,7 @@ Public Class GTools
         Dim StartupGcode As String = GetStartupGCode(ThisGCodeState, maxSafeZHeight, LaserMode)
 
         Dim startupGcodeList As New List(Of String)
-        ' On Windows Environment.NewLine is CR LF, matching the vbCrLf used to build the text.
-        startupGcodeList.AddRange(StartupGcode.Split(New String() {System.Environment.NewLine}, StringSplitOptions.None))
+        startupGcodeList.AddRange(StartupGcode.Split(New String() {vbCrLf}, StringSplitOptions.None))
 
         ' Remove the last empty line if it exists (as the split adds an empty string at the end)
         If startupGcodeList(startupGcodeList.Count - 1) = "" Then
