@@ -1,0 +1,29 @@
+(Sample job: a 40 x 25 outline with rounded corners, then a chamfer pass)
+(STOCKSIZE: X50 Y35 Z10)
+(T1 3mm Flat)
+(T2 6mm Custom U06BHQWZZZZZZM12 - Chamfer)
+G21
+G90
+T1 M6
+M3 S18000
+G0 Z5
+G0 X5 Y0
+G1 Z-2 F300
+G1 X35 Y0 F800
+G3 X40 Y5 I0 J5
+G1 X40 Y20
+G3 X35 Y25 I-5 J0
+G1 X5 Y25
+G3 X0 Y20 I0 J-5
+G1 X0 Y5
+G3 X5 Y0 I5 J0
+G0 Z5
+T2 M6
+M3 S16000
+G0 X5 Y0
+G1 Z-1 F200
+G1 X35 Y0 F600
+G0 Z5
+M5
+G0 X0 Y0
+M30
