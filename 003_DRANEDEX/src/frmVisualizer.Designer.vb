@@ -196,7 +196,7 @@ Partial Class frmVisualizer
         'tsbOptions
         '
         Me.tsbOptions.Alignment = System.Windows.Forms.ToolStripItemAlignment.Right
-        Me.tsbOptions.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuShowToolModel, Me.mnuMachineView, Me.mnuHomingCorner, Me.mnuMeshColorMode, Me.mnuShowCutView1, Me.mnuJobType, Me.mnuDisplayUnits})
+        Me.tsbOptions.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuShowToolModel, Me.mnuMachineView, Me.mnuHomingCorner, Me.mnuMeshColorMode, Me.mnuShowCutView1, Me.mnuJobType, Me.mnuDisplayUnits, Me.mnuShowGrid, Me.mnuLiveFollowJob})
         Me.tsbOptions.ImageTransparentColor = System.Drawing.Color.Transparent
         Me.tsbOptions.Name = "tsbOptions"
         Me.tsbOptions.Size = New System.Drawing.Size(64, 28)

@@ -304,6 +304,7 @@ Partial Public Class frmVisualizer
         If fileName Is Nothing OrElse Not File.Exists(fileName) Then
 
             Me.lblStatus.Text = "File does not exist!"
+            Me.lblStatus.Visible = True
             Return
 
         End If
@@ -982,10 +983,10 @@ Partial Public Class frmVisualizer
         If String.IsNullOrWhiteSpace(description) Then Return 90.0
         Dim d = description.ToUpperInvariant()
 
-        ' Only whole degrees are read, so in 22.5° the match is 5. Values outside 0 to 180,
+        ' Decimal angles are read whole, so 22.5° gives 22.5. Values outside 0 to 180,
         ' exclusive, fall back to 90.
-        Dim m = Regex.Match(d, "(\d+)\s*°")
-        If Not m.Success Then m = Regex.Match(d, "(\d+)\s*DEG")
+        Dim m = Regex.Match(d, "(\d+\.?\d*)\s*°")
+        If Not m.Success Then m = Regex.Match(d, "(\d+\.?\d*)\s*DEG")
         If m.Success Then
             Dim val As Double = 0
             If Double.TryParse(m.Groups(1).Value, System.Globalization.NumberStyles.Any,
@@ -1814,8 +1815,8 @@ Partial Public Class frmVisualizer
                Regex.IsMatch(desc, "\b\d+\s*DEG") Then
             SetToolProfile(CutToolType.VBit)
             ' Take the angle from the description when it names one, e.g. "60°" or "60 DEG".
-            Dim m = Regex.Match(desc, "(\d+)\s*°")
-            If Not m.Success Then m = Regex.Match(desc, "(\d+)\s*DEG")
+            Dim m = Regex.Match(desc, "(\d+\.?\d*)\s*°")
+            If Not m.Success Then m = Regex.Match(desc, "(\d+\.?\d*)\s*DEG")
             If m.Success Then
                 Dim angle As Double = 0
                 If Double.TryParse(m.Groups(1).Value, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, angle) Then
