@@ -1,0 +1,4 @@
+' The SVG document that elements belong to.
+Public Class SvgDoc
+
+End Class
