@@ -1,5 +1,3 @@
-Imports System.Drawing.Drawing2D
-
 Public Class GToolsTests
 
     Private ReadOnly _tools As New GTools()

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports Xunit
-Imports BeldeVo
-
 ' The dialog keeps its library beside its own assembly, so the tests share those files and run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
