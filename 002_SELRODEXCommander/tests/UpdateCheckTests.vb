@@ -15,7 +15,8 @@ Public Class UpdateCheckTests
                                  ctx.Response.Close()
                              End Sub)
         ' frmMain reads ServiceConfig.txt beside the running executable.
-        IO.File.WriteAllText(IO.Path.Combine(IO.Path.GetDirectoryName(Application.ExecutablePath), "ServiceConfig.txt"), url & vbCrLf & "1.0")
+        Dim config As String = IO.Path.Combine(IO.Path.GetDirectoryName(Application.ExecutablePath), "ServiceConfig.txt")
+        IO.File.WriteAllText(config, url & vbCrLf & "1.0")
         Try
             Using frm As New frmMain()
                 frm.Show()
@@ -25,6 +26,7 @@ Public Class UpdateCheckTests
             End Using
         Finally
             listener.Stop()
+            IO.File.Delete(config)
         End Try
     End Sub
 

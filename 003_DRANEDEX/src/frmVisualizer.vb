@@ -1200,6 +1200,8 @@ Partial Public Class frmVisualizer
 
     Private Sub mnuShowGrid_CheckedChanged(sender As Object, e As EventArgs) Handles mnuShowGrid.CheckedChanged
 
+        ' The designer checks the item before Initialize has read the saved choice.
+        If Not _initialized Then Return
         My.Settings.CutViewShowGrid = mnuShowGrid.Checked
         My.Settings.Save()
         If Viewer IsNot Nothing Then Viewer.ShowGrid = mnuShowGrid.Checked
@@ -1224,6 +1226,8 @@ Partial Public Class frmVisualizer
 
     Private Sub mnuLiveFollowJob_CheckedChanged(sender As Object, e As EventArgs) Handles mnuLiveFollowJob.CheckedChanged
 
+        ' The designer checks the item before Initialize has read the saved choice.
+        If Not _initialized Then Return
         My.Settings.LiveFollowJob = mnuLiveFollowJob.Checked
         My.Settings.Save()
         If Viewer IsNot Nothing Then Viewer.LiveFollowEnabled = mnuLiveFollowJob.Checked

@@ -12,15 +12,11 @@ Public Class gTrackBar
 
     Public Enum eValueBox
         None = 0
-        Left = 1
         Right = 2
     End Enum
 
     Public Enum eValueDivisor
         e1 = 1
-        e10 = 10
-        e100 = 100
-        e1000 = 1000
     End Enum
 
     Public Enum eHitPart
@@ -111,10 +107,7 @@ Public Class gTrackBar
         Dim left As Integer = 2
         Dim right As Integer = Width - 2
         _boxRect = Rectangle.Empty
-        If ValueBox = eValueBox.Left Then
-            _boxRect = New Rectangle(left, (Height - ValueBoxSize.Height) \ 2, ValueBoxSize.Width, ValueBoxSize.Height)
-            left = _boxRect.Right + 4
-        ElseIf ValueBox = eValueBox.Right Then
+        If ValueBox = eValueBox.Right Then
             _boxRect = New Rectangle(right - ValueBoxSize.Width, (Height - ValueBoxSize.Height) \ 2, ValueBoxSize.Width, ValueBoxSize.Height)
             right = _boxRect.Left - 4
         End If
