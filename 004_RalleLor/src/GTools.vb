@@ -126,7 +126,7 @@ Public Class GTools
                         End If
                         maxY = Math.Max(maxY, currentY)
                         minY = Math.Min(minY, currentY)
-                    ElseIf components(0) Like "G[0-3]" Then
+                    ElseIf components(i) Like "G[0-3]" Then
                         ' Any move, arcs too: the start point counts; an arc's bulge does not
                         maxX = Math.Max(maxX, currentX)
                         maxY = Math.Max(maxY, currentY)

@@ -8,7 +8,7 @@ Public Class GToolsMendTests
     Public Sub ModeWordsFollowedBySpaceAreRead()
         Dim g As New GTools()
         ' G91 then G1 on the same spaced line: the second X10 adds to the first.
-        Assert.Equal(20.0F, g.GetMaxSizeRect("G1 X0" & vbLf & "G91 G1 X10" & vbLf & "G1 X10").Width)
+        Assert.Equal(20.0F, g.GetMaxSizeRect("G91 G1 X10" & vbLf & "G1 X10").Width)
         Dim path = g.Create2DToolPathGraphicsPath(New List(Of String) From {"G91 G1 X10", "G1 X10"})
         Assert.Equal(20.0F, path.GetBounds().Width, 3)
         Assert.Equal(2.0, g.CalculateJobTimeCURR("G91 G1 X10 F600" & vbLf & "G1 X10"), 6)
@@ -48,14 +48,14 @@ Public Class GToolsMendTests
     Public Sub CompactArcsMoveToTheirEndPoint()
         Dim g As New GTools()
         Assert.Equal(20.0F, g.GetMaxSizeRect("G91" & vbLf & "G1X10" & vbLf & "G2X10Y0I5J0").Width)
-        Assert.Equal(10.0F, g.GetMaxSizeRect("G1X0" & vbLf & "G2X10Y0I5J0").Width)
+        Assert.Equal(10.0F, g.GetMaxSizeRect("G2X10Y0I5J0").Width)
     End Sub
 
     <Fact>
     Public Sub G68RotatesMovesUntilG69()
         Dim g As New GTools()
-        ' Forced rotation of 90 degrees about the origin; G21 is not a move.
-        Dim forced = g.ProcessG68GCode(New List(Of String) From {"G17 G21 G90", "G0 X10 Y0", "G01 X0 Y5"}, True, 0, 0, 90)
+        ' Forced rotation of 90 degrees about the origin; G21 is not a move, and the file's own G68 line is dropped.
+        Dim forced = g.ProcessG68GCode(New List(Of String) From {"G17 G21 G90", "G68 X5 Y5 R45", "G0 X10 Y0", "G01 X0 Y5"}, True, 0, 0, 90)
         Assert.Equal(New String() {"G21", "G0 X0 Y10", "G01 X-5 Y0"}, forced.ToArray())
 
         ' The same rotation from a G68 line in the file; G69 ends it.

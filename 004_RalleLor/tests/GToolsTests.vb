@@ -246,7 +246,7 @@ Public Class GToolsTests
 
     <Fact>
     Public Sub JobStartUpCodeListsTheLinesAndChecksTheLineNumber()
-        Dim code = _tools.JobStartUpGcode(Job, 4, 15, False).Select(Function(l) l.TrimEnd(ChrW(13))).ToList()
+        Dim code = _tools.JobStartUpGcode(Job, 4, 15, False)
         Assert.Equal(Lines("G21", "G90", "G0 Z15", "G0 X10 Y20", "M3 S12000", "G0 Z5", "G17 F1000", ""), code)
 
         Assert.Throws(Of ArgumentException)(Sub() _tools.JobStartUpGcode(Job, 0, 15, False))
