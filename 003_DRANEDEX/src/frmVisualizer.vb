@@ -130,6 +130,8 @@ Partial Public Class frmVisualizer
         ' does nothing.
         txtEndmillDiam.TextBox.Tag = txtEndmillDiam
         txtStockWallMargin.TextBox.Tag = txtStockWallMargin
+        txtCustomCellSize.TextBox.Tag = txtCustomCellSize
+        txtStockThickness.TextBox.Tag = txtStockThickness
 
         AddHandler txtEndmillDiam.TextBox.GotFocus, AddressOf ToolStripInput_GotFocus
         AddHandler txtEndmillDiam.TextBox.LostFocus, AddressOf ToolStripInput_LostFocus

@@ -329,7 +329,7 @@ Public Class CutViewHeightmap
         Dim currentR As Double = r
         Dim currentR2 As Double = r2
         Dim currentToolType As CutToolType = toolType
-        Dim currentTipFlat As Double = 1.0
+        Dim currentTipFlat As Double = Math.Tan(vBitHalfAngleRad)
         Dim currentTaperR As Double = 0.0
         Dim currentTaperRv As Double = 0.0
         Dim currentTaperZo As Double = 0.0

@@ -567,6 +567,9 @@ Public Class GCodeViewport3D
                 ' that call so the queued zoom consumes it and the camera does not move.
                 _suppressZoomOnce = True
                 LoadGeometry(_builder)
+                ' ShowUpToLine returns early while still scrubbing at the same index, so the
+                ' flag is cleared first.
+                _scrubMode = False
                 If wasScrubbing Then ShowUpToLine(prevIdx)
             End If
         End Set
