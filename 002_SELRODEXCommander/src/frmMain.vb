@@ -20,10 +20,10 @@ Public Class frmMain
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.None
         Me.Show()
 
-        If CheckForProcess("SELRODEXCommander.exe") Then
+        If CheckForProcess("SELRODEXCommander") Then
             If MsgBox("Program already running, do you wish to close the running instance and start another?", MsgBoxStyle.YesNo Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, "Already Running") = MsgBoxResult.Yes Then
-                For Each p As Process In Process.GetProcessesByName("SELRODEXCommander.exe")
-                    p.Kill()
+                For Each p As Process In Process.GetProcessesByName("SELRODEXCommander")
+                    If p.Id <> Process.GetCurrentProcess.Id Then p.Kill()
                 Next
             Else
                 Application.Exit()
@@ -38,7 +38,8 @@ Public Class frmMain
 
     Private Function CheckForProcess(e As Object) As Boolean
 
-        If Process.GetProcessesByName(e).Count > 0 Then
+        ' The lookup also finds this process, so another copy makes two.
+        If Process.GetProcessesByName(e).Count > 1 Then
             Return True
         Else
             Return False
@@ -76,6 +77,8 @@ Public Class frmMain
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            tmrSplash.Enabled = True
+            Exit Sub
         End Try
 
         HTTP.DownloadURLitems.Clear()
@@ -120,7 +123,8 @@ Public Class frmMain
         HTTP.ProgressBar = Me.DownloadProgress
 
         For index As Integer = 0 To FilesToDown.Count - 1
-            HTTP.DownloadURLitems.Add(URL & FilesToDown(index))
+            ' Only plain file names, so that each download stays in the program's folder.
+            If FilesToDown(index).IndexOfAny({"\"c, "/"c}) < 0 Then HTTP.DownloadURLitems.Add(URL & FilesToDown(index))
         Next
 
         If HTTP.Download = True Then

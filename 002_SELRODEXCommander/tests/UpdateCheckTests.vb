@@ -30,4 +30,30 @@ Public Class UpdateCheckTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub FailedUpdateCheckStartsTheCommanderWithoutReadingTheVersionFile()
+        Dim config As String = IO.Path.Combine(IO.Path.GetDirectoryName(Application.ExecutablePath), "ServiceConfig.txt")
+        IO.File.WriteAllText(config, "http://127.0.0.1:8767/" & vbCrLf & "1.0")
+        ' Closes the message box that shows the downloader's error.
+        Dim closer As New Timer With {.Interval = 200}
+        AddHandler closer.Tick, Sub()
+                                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                        If TypeOf f IsNot frmMain Then f.Close()
+                                    Next
+                                End Sub
+        closer.Start()
+        Try
+            Using frm As New frmMain()
+                ' A cancelled download throws.
+                frm.HTTP.Cancel()
+                frm.Show()
+                Dim splash = CType(frm.GetType().GetField("_tmrSplash", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm), Timer)
+                Assert.True(splash.Enabled)
+            End Using
+        Finally
+            closer.Dispose()
+            IO.File.Delete(config)
+        End Try
+    End Sub
+
 End Class
