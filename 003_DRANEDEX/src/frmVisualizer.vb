@@ -59,13 +59,14 @@ Partial Public Class frmVisualizer
     End Function
 
     ''' <summary>
-    ''' Hide instead of close when user clicks X, saving the cut-view inputs.
+    ''' Hide instead of close when user clicks X, saving the cut-view inputs. Application exit,
+    ''' shutdown or the owner closing close it.
     ''' </summary>
     Private Sub frmVisualizer_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
 
-        ' The form is only hidden, so this instance and its viewer survive and are reused by the
-        ' next Show.
-        e.Cancel = True
+        ' A user's close only hides the form, so this instance and its viewer survive and are
+        ' reused by the next Show.
+        e.Cancel = (e.CloseReason = CloseReason.UserClosing)
 
         If Viewer IsNot Nothing Then
 
