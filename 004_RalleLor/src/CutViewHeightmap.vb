@@ -317,7 +317,8 @@ Public Class CutViewHeightmap
     Private Sub StampSegments(segments As List(Of GCodeGeometryBuilder.LineSegment3D), lineMap As List(Of Integer), upToLineIndex As Integer, startIdx As Integer)
         Dim r As Double = _endmillRadius
         Dim r2 As Double = r * r
-        Dim toolType As CutToolType = _toolType
+        ' The constructor gives no custom profile table, so its Custom type is cut as Flat.
+        Dim toolType As CutToolType = If(_toolType = CutToolType.Custom, CutToolType.Flat, _toolType)
         Dim vBitHalfAngleRad As Double = _vBitAngle / 2.0 * Math.PI / 180.0
         ' Sampling every 0.4 cell keeps successive tool centres less than half a cell apart, so a
         ' sweep leaves no gaps between stamps.

@@ -271,7 +271,7 @@ Public Class GCodeGeometryBuilder
 			Dim t = line.Trim()
 			If t.StartsWith("(") OrElse t.StartsWith(";") OrElse t.StartsWith("%") Then
 				Dim up = t.ToUpperInvariant()
-				If up.Contains("PEN") OrElse up.Contains("KNIFE") OrElse up.Contains("DRAG KNIFE") Then _HeaderJobType = JobType.PenKnife : Exit For
+				If System.Text.RegularExpressions.Regex.IsMatch(up, "\bPEN\b") OrElse up.Contains("KNIFE") OrElse up.Contains("DRAG KNIFE") Then _HeaderJobType = JobType.PenKnife : Exit For
 				If up.Contains("PLASMA") OrElse up.Contains("THC") Then _HeaderJobType = JobType.Plasma : Exit For
 				If up.Contains("LASER") OrElse up.Contains("LIGHTBURN") OrElse up.Contains("GRBLLASER") Then _HeaderJobType = JobType.Laser : Exit For
 				If up.Contains("ROUTER") OrElse up.Contains("SPINDLE") OrElse up.Contains("ENDMILL") OrElse up.Contains("END MILL") Then _HeaderJobType = JobType.Router : Exit For
@@ -701,8 +701,8 @@ Public Class GCodeGeometryBuilder
 				' The perpendicular direction: rotate chord direction by 90 CCW
 				Dim perpX = -chordY / chordLen
 				Dim perpY = chordX / chordLen
-				' Flip for CW
-				Dim sign = If(isCW, -1.0, +1.0)
+				' Flip for CW; a negative R takes the arc over 180 degrees (other side)
+				Dim sign = If(isCW Xor rVal < 0, -1.0, +1.0)
 
 				centerX = midX + perpX * (sign * h)
 				centerY = midY + perpY * (sign * h)

@@ -366,6 +366,8 @@ Public Class GCodeViewport3D
         _machineSizeY = sizeY
         _homingInvertX = homingInvertX
         _homingInvertY = homingInvertY
+        ' With machine view off the bed is only stored, and drawn when the view is turned back on.
+        If Not _machineViewEnabled Then Return
 
         Dim minX As Double, maxX As Double, minY As Double, maxY As Double
         GetBedExtents(minX, maxX, minY, maxY)
@@ -622,6 +624,9 @@ Public Class GCodeViewport3D
     ''' color baked in immediately.
     ''' </summary>
     Public Sub LoadGeometry(builder As GCodeGeometryBuilder)
+        ' Outside Cut View scrub mode draws its own lines, so a load leaves it first and no scrub
+        ' or ghost lines stay over the full-program lines added below.
+        If Not _cutViewEnabled Then ShowAll()
         _builder = builder  ' Cache for scrubbing
         _trailLineIndex = -1
         UpdateJobTimeReadout(-1)  ' job total, before scrub begins
@@ -787,8 +792,9 @@ Public Class GCodeViewport3D
 
         ' Reset the completed trail
         ClearTracking()
-        ' Clear stale click info from any previous load.
+        ' Clear stale click info and hover from any previous load.
         ClearSelectedSegmentInfo()
+        ClearHighlight()
 
         ' If cut view is enabled, create a new heightmap and hide the lines.
         If _cutViewEnabled Then
@@ -802,7 +808,13 @@ Public Class GCodeViewport3D
                 _cutViewStockThickness)
             _cutViewHeightmap.PreCarvedRegions = _preCarvedRegions
             RebuildCutViewMesh()
-            HideAllLineVisuals()
+            ' As in SetCutView, surface marking keeps the cut lines in engrave colors.
+            If IsSurfaceMarkingJobType() Then
+                HideRapidsOnly()
+                ApplyEngravePaletteToCutLines()
+            Else
+                HideAllLineVisuals()
+            End If
         End If
 
         ' Defer ZoomExtents until layout has happened.
@@ -1167,6 +1179,8 @@ Public Class GCodeViewport3D
                     _toolpathGroup.Children.Remove(_cutViewModel)
                 End If
                 _cutViewModel = New ModelVisual3D() With {.Content = mg}
+                ' Surface marking: drop the stock as in RebuildCutViewMesh so the engrave lines show.
+                If IsSurfaceMarkingJobType() Then _cutViewModel.Transform = New TranslateTransform3D(0, 0, -SURFACE_MARK_STOCK_DROP)
                 _toolpathGroup.Children.Add(_cutViewModel)
             End If
             ' Update intra-line glide anchor (no green trail in cut view).
@@ -1805,7 +1819,14 @@ Public Class GCodeViewport3D
         End Get
         Set(value As Boolean)
             _showRapids = value
-            If _rapidLines IsNot Nothing Then
+            ' Cut View keeps every rapid hidden, and scrub mode redraws its own rapids.
+            If _cutViewEnabled Then Return
+            If _scrubMode Then
+                Dim li = _scrubLineIndex
+                ' ShowUpToLine returns early while scrubbing at the same index.
+                _scrubMode = False
+                ShowUpToLine(li)
+            ElseIf _rapidLines IsNot Nothing Then
                 SetChildVisible(_rapidLines, _toolpathGroup, value)
             End If
         End Set
@@ -1816,6 +1837,25 @@ Public Class GCodeViewport3D
         ' Unknown tool numbers are ignored, and no visibility entry is created for them.
         If _toolCutLines.ContainsKey(toolNumber) Then
             _toolVisibility(toolNumber) = visible
+            ' The engrave lines leave out hidden tools, so they are built again on next use.
+            If _engraveCutLines IsNot Nothing Then
+                For Each lv In _engraveCutLines
+                    If _toolpathGroup.Children.Contains(lv) Then _toolpathGroup.Children.Remove(lv)
+                Next
+                _engraveCutLines = Nothing
+            End If
+            ' Cut View shows no full-program lines (surface marking shows engrave lines), and
+            ' scrub mode redraws its own lines without hidden tools.
+            If _cutViewEnabled Then
+                If IsSurfaceMarkingJobType() Then ApplyEngravePaletteToCutLines()
+                Return
+            End If
+            If _scrubMode Then
+                Dim li = _scrubLineIndex
+                _scrubMode = False
+                ShowUpToLine(li)
+                Return
+            End If
             For Each lv In _toolCutLines(toolNumber)
                 If visible Then
                     If Not _toolpathGroup.Children.Contains(lv) Then _toolpathGroup.Children.Add(lv)
@@ -1917,8 +1957,16 @@ Public Class GCodeViewport3D
             ' Setting the same value skips the reload, and with it the reframing zoom.
             If _machineViewEnabled = value Then Exit Property
             _machineViewEnabled = value
-            ' Reload geometry so both bed outline and grid plane recalculate
-            If _builder IsNot Nothing Then LoadGeometry(_builder)
+            ' Reload geometry so both bed outline and grid plane recalculate, keeping the scrub
+            ' position. Without geometry, turning the view on draws the stored bed.
+            If _builder IsNot Nothing Then
+                Dim wasScrubbing = _scrubMode
+                Dim prevIdx = _scrubLineIndex
+                LoadGeometry(_builder)
+                If wasScrubbing Then ShowUpToLine(prevIdx)
+            ElseIf value Then
+                SetMachineBed(_machineSizeX, _machineSizeY, _homingInvertX, _homingInvertY)
+            End If
         End Set
     End Property
 
@@ -2033,6 +2081,8 @@ Public Class GCodeViewport3D
     End Sub
 
     Private Sub ClearHighlight()
+        ' The hovered segment goes with its highlight, so a later click cannot use a stale index.
+        _hoveredSegmentIndex = -1
         If _highlightLine IsNot Nothing AndAlso _toolpathGroup.Children.Contains(_highlightLine) Then
             _toolpathGroup.Children.Remove(_highlightLine)
         End If
@@ -2062,8 +2112,9 @@ Public Class GCodeViewport3D
         _cutViewCustomCellSize = customCellSize
         _cutViewZ0AtBed = z0AtBed
         _cutViewStockThickness = stockThickness
-        ' Clear click info before toggling modes.
+        ' Clear click and hover info before toggling modes.
         ClearSelectedSegmentInfo()
+        ClearHighlight()
 
         ' When Cut View is enabled before any geometry is loaded, only the settings are stored.
         ' The heightmap is then created in LoadGeometry.
@@ -2109,8 +2160,8 @@ Public Class GCodeViewport3D
                 _scrubMode = False
                 ShowUpToLine(li)
             Else
-                ' This branch only adds lines back. Hidden tools stay out because they were never
-                ' re-added.
+                ' This branch only adds lines back. Hidden tools stay out, as
+                ' RestoreMeshPaletteOnCutLines skips them too.
                 For Each kvp In _toolCutLines
                     Dim show = Not _toolVisibility.ContainsKey(kvp.Key) OrElse _toolVisibility(kvp.Key)
                     For Each lv In kvp.Value
@@ -2253,15 +2304,18 @@ Public Class GCodeViewport3D
     End Sub
 
     ' Remove the engrave-colored line visuals when leaving Cut View
-    ' and restore the normal cut lines.
+    ' and restore the normal cut lines of the visible tools.
     Private Sub RestoreMeshPaletteOnCutLines()
         If _engraveCutLines IsNot Nothing Then
             For Each lv In _engraveCutLines
                 If _toolpathGroup.Children.Contains(lv) Then _toolpathGroup.Children.Remove(lv)
             Next
         End If
-        For Each lv In _cutLines
-            If Not _toolpathGroup.Children.Contains(lv) Then _toolpathGroup.Children.Add(lv)
+        For Each kvp In _toolCutLines
+            If _toolVisibility.ContainsKey(kvp.Key) AndAlso Not _toolVisibility(kvp.Key) Then Continue For
+            For Each lv In kvp.Value
+                If Not _toolpathGroup.Children.Contains(lv) Then _toolpathGroup.Children.Add(lv)
+            Next
         Next
     End Sub
 

@@ -20,9 +20,13 @@ Partial Public Class ViewportHost
     ''' </summary>
     Private _viewport As GCodeViewport3D
     ''' <summary>
-    ''' Replaced by each LoadGCode call. All timing queries return 0 until the first load.
+    ''' Replaced when a LoadGCode build completes. All timing queries return 0 until the first load.
     ''' </summary>
     Private _builder As GCodeGeometryBuilder
+    ''' <summary>
+    ''' The builder of the newest LoadGCode call. An older build that finishes later is dropped.
+    ''' </summary>
+    Private _loadingBuilder As GCodeGeometryBuilder
 
     ' ── Live position tracking ─────────────────────────────────────────────────
     Private _positionTimer As System.Windows.Forms.Timer
@@ -325,7 +329,7 @@ Partial Public Class ViewportHost
 
     ''' <summary>Total estimated job time in seconds.</summary>
     Public Function GetTotalEstimatedSeconds() As Double
-        ' Returns 0 until LoadGCode has run at least once.
+        ' Returns 0 until a LoadGCode build has completed.
         Return If(_builder Is Nothing, 0.0, _builder.TotalEstimatedSeconds)
     End Function
 
@@ -473,10 +477,8 @@ Partial Public Class ViewportHost
         If _viewport Is Nothing Then Return
         RaiseEvent LoadingStarted()
         Dim builder = New GCodeGeometryBuilder()
-        ' The timing getters read this builder as soon as it is assigned, while Build is still
-        ' running on the worker thread, so they can see a partly built result until the await
-        ' below completes.
-        _builder = builder
+        ' The timing getters keep reading the previous builder until this one is fully built.
+        _loadingBuilder = builder
         ' Snapshot before crossing the thread boundary
         Dim linesSnapshot As List(Of String) = New List(Of String)(gcodeLines)
         Dim segLen As Double = arcSegmentLength
@@ -495,7 +497,16 @@ Partial Public Class ViewportHost
 
         ' When called on the UI thread, the code after this await resumes on the UI thread, so the
         ' events and StartTracking below run there.
-        Await Task.Run(Sub() builder.Build(linesSnapshot, segLen))
+        Try
+            Await Task.Run(Sub() builder.Build(linesSnapshot, segLen))
+        Catch
+            ' A file the builder cannot read keeps the previous view and reports no segments.
+            If builder Is _loadingBuilder Then RaiseEvent LoadingCompleted(0)
+            Return
+        End Try
+        ' A newer load started meanwhile, and its result is shown instead.
+        If builder IsNot _loadingBuilder Then Return
+        _builder = builder
 
         ' Hand completed object to the 3D view
         RunOnWpf(Sub() _viewport.LoadGeometry(builder))
