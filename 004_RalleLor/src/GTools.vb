@@ -105,9 +105,9 @@ Public Class GTools
                     End If
 
                     If components(i).StartsWith("X") Then
-                        ' Single.Parse uses the current culture and throws on a malformed number.
+                        ' Single.Parse reads a point as the decimal sign and throws on a malformed number.
                         ' That ends the whole scan through the Catch below.
-                        Dim xValue As Single = Single.Parse(components(i).Substring(1))
+                        Dim xValue As Single = Single.Parse(components(i).Substring(1), CultureInfo.InvariantCulture)
                         If absoluteMode Then
                             currentX = xValue
                         Else
@@ -118,7 +118,7 @@ Public Class GTools
                         maxX = Math.Max(maxX, currentX)
                         minX = Math.Min(minX, currentX)
                     ElseIf components(i).StartsWith("Y") Then
-                        Dim yValue As Single = Single.Parse(components(i).Substring(1))
+                        Dim yValue As Single = Single.Parse(components(i).Substring(1), CultureInfo.InvariantCulture)
                         If absoluteMode Then
                             currentY = yValue
                         Else
@@ -217,7 +217,7 @@ Public Class GTools
                         ' Capture motion mode for this line
                         currentMotionMode = "G" & token.Substring(token.Length - 1)
                     ElseIf token.StartsWith("X") Then
-                        Dim xVal As Double = Double.Parse(token.Substring(1))
+                        Dim xVal As Double = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
                         If isAbsolute Then
                             newX = xVal
                         Else
@@ -225,20 +225,20 @@ Public Class GTools
                             newX += xVal
                         End If
                     ElseIf token.StartsWith("Y") Then
-                        Dim yVal As Double = Double.Parse(token.Substring(1))
+                        Dim yVal As Double = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
                         If isAbsolute Then
                             newY = yVal
                         Else
                             newY += yVal
                         End If
                     ElseIf token.StartsWith("I") Then
-                        tempI = Double.Parse(token.Substring(1))
+                        tempI = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
                         hasI = True
                     ElseIf token.StartsWith("J") Then
-                        tempJ = Double.Parse(token.Substring(1))
+                        tempJ = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
                         hasJ = True
                     ElseIf token.StartsWith("R") Then
-                        tempR = Double.Parse(token.Substring(1))
+                        tempR = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
                         hasR = True
                     End If
                 Next
@@ -299,8 +299,8 @@ Public Class GTools
                                     success = False  ' start == end, can't do arc
                                 End If
 
-                                ' The sign of R is dropped here, so a negative R puts the center
-                                ' on the same side as a positive one.
+                                ' The sign of R is dropped here; a negative R, which asks for the
+                                ' arc over half a circle, flips the center's side below.
                                 Dim rawR As Double = Math.Abs(tempR)
                                 ' A radius smaller than half the chord can't form an arc
                                 If success AndAlso rawR < (chordLen / 2.0 - 0.000000001) Then
@@ -324,10 +324,11 @@ Public Class GTools
                                     Dim perpX As Double = -dy / chordLen
                                     Dim perpY As Double = dx / chordLen
 
-                                    ' Flip dist for the CW (G2) vs CCW (G3) sense
+                                    ' Flip dist for the CW (G2) vs CCW (G3) sense, and for a negative R
                                     If lastMotionMode = "G2" Then
                                         dist = -dist
                                     End If
+                                    If tempR < 0 Then dist = -dist
 
                                     centerX = midX + perpX * dist
                                     centerY = midY + perpY * dist
@@ -500,7 +501,7 @@ Public Class GTools
                     ' Parse X, Y, I, J parameters from the G-code line
                     For Each component In components
                         If component.StartsWith("X") Then
-                            Dim valX As Double = Double.Parse(component.Substring(1))
+                            Dim valX As Double = Double.Parse(component.Substring(1), CultureInfo.InvariantCulture)
                             If absoluteMode Then
                                 newX = valX
                             Else
@@ -508,7 +509,7 @@ Public Class GTools
                             End If
                             hasNewX = True
                         ElseIf component.StartsWith("Y") Then
-                            Dim valY As Double = Double.Parse(component.Substring(1))
+                            Dim valY As Double = Double.Parse(component.Substring(1), CultureInfo.InvariantCulture)
                             If absoluteMode Then
                                 newY = valY
                             Else
@@ -516,9 +517,9 @@ Public Class GTools
                             End If
                             hasNewY = True
                         ElseIf component.StartsWith("I") Then
-                            offsetI = Double.Parse(component.Substring(1))
+                            offsetI = Double.Parse(component.Substring(1), CultureInfo.InvariantCulture)
                         ElseIf component.StartsWith("J") Then
-                            offsetJ = Double.Parse(component.Substring(1))
+                            offsetJ = Double.Parse(component.Substring(1), CultureInfo.InvariantCulture)
                         End If
                     Next
 
@@ -559,9 +560,9 @@ Public Class GTools
                             Dim xPos As Double = centerX + (radius * Math.Cos(angle))
                             Dim yPos As Double = centerY + (radius * Math.Sin(angle))
                             ' Segments are written as G1 with absolute coordinates, at most three
-                            ' decimals, in the current culture's number format. F, Z and any other
+                            ' decimals, with a point for the decimal sign. F, Z and any other
                             ' words on the arc line are not carried over.
-                            outputLines.Add($"G1 X{xPos:0.###} Y{yPos:0.###}")
+                            outputLines.Add(FormattableString.Invariant($"G1 X{xPos:0.###} Y{yPos:0.###}"))
                         Next
 
                         ' Update current position to the arc's endpoint
@@ -1425,43 +1426,43 @@ Public Class GTools
                     currentMode = "G" & component.Substring(component.Length - 1) ' Set current mode
                 ElseIf component.StartsWith("F") Then
                     Dim feedRate As Double
-                    If Double.TryParse(component.Substring(1), feedRate) Then
+                    If Double.TryParse(component.Substring(1), NumberStyles.Float, CultureInfo.InvariantCulture, feedRate) Then
                         currentF = feedRate / 60.0 ' Convert to mm/sec for G1
                     End If
                 ElseIf component.StartsWith("X") Then
-                    ' Double.Parse uses the current culture and throws on a malformed word.
+                    ' Double.Parse reads a point as the decimal sign and throws on a malformed word.
                     ' Nothing in this method catches it.
-                    Dim xValue As Double = Double.Parse(component.Substring(1))
+                    Dim xValue As Double = Double.Parse(component.Substring(1), CultureInfo.InvariantCulture)
                     If absoluteMode Then
                         newX = xValue
                     Else
                         newX += xValue
                     End If
                 ElseIf component.StartsWith("Y") Then
-                    Dim yValue As Double = Double.Parse(component.Substring(1))
+                    Dim yValue As Double = Double.Parse(component.Substring(1), CultureInfo.InvariantCulture)
                     If absoluteMode Then
                         newY = yValue
                     Else
                         newY += yValue
                     End If
                 ElseIf component.StartsWith("Z") Then
-                    Dim zValue As Double = Double.Parse(component.Substring(1))
+                    Dim zValue As Double = Double.Parse(component.Substring(1), CultureInfo.InvariantCulture)
                     If absoluteMode Then
                         newZ = zValue
                     Else
                         newZ += zValue
                     End If
                 ElseIf component.StartsWith("I") Then
-                    I = Double.Parse(component.Substring(1))
+                    I = Double.Parse(component.Substring(1), CultureInfo.InvariantCulture)
                 ElseIf component.StartsWith("J") Then
-                    J = Double.Parse(component.Substring(1))
+                    J = Double.Parse(component.Substring(1), CultureInfo.InvariantCulture)
                 ElseIf component.StartsWith("G4") Then
                     ' Find the 'P' component for dwell time
                     Dim pComponent As String = components.FirstOrDefault(Function(t) t.StartsWith("P"))
                     ' The dwell is P taken as given and added straight to the total. A G4 without
                     ' P adds nothing.
                     Dim dwellTime As Double
-                    If pComponent IsNot Nothing AndAlso Double.TryParse(pComponent.Substring(1), dwellTime) Then
+                    If pComponent IsNot Nothing AndAlso Double.TryParse(pComponent.Substring(1), NumberStyles.Float, CultureInfo.InvariantCulture, dwellTime) Then
                         totalTime += dwellTime ' Add dwell time to total time
                     End If
                 End If
@@ -1671,10 +1672,12 @@ Public Class GTools
                                 End If
                                 ' Arc time uses the arc length but takes axis shares from the
                                 ' chord, with Z ignored. Example: a half circle of R10 is 31.4
-                                ' long while its chord is 20.
+                                ' long while its chord is 20. A full circle has no chord and takes
+                                ' them from its tangent at the start, (J, I).
                                 arcLength = Math.Abs(radius * deltaAngle)
+                                Dim fullCircle As Boolean = newX = currentX AndAlso newY = currentY
                                 If arcLength > 0 Then
-                                    totalTimeSec += CalculateMoveTimeWithAccel(arcLength, newX - currentX, newY - currentY, 0,
+                                    totalTimeSec += CalculateMoveTimeWithAccel(arcLength, If(fullCircle, J, newX - currentX), If(fullCircle, I, newY - currentY), 0,
                                                                             currentF, xMaxSpeed, yMaxSpeed, zMaxSpeed,
                                                                             xAccel, yAccel, zAccel)
                                 End If
@@ -2524,8 +2527,8 @@ Public Class GTools
         If Not laserMode And (state.SpindleState = "M3" Or state.SpindleState = "M4") Then
             ' Starts the spindle at the saved speed, then dwells as long as the longest G4 P seen
             ' before the restart point.
-            startupGCode &= spindleCommand & " S" & state.SpindleSpeed.ToString & vbCrLf
-            If state.MaxDwellDuration > 0 Then startupGCode &= "G4 P" & state.MaxDwellDuration.ToString & vbCrLf
+            startupGCode &= spindleCommand & " S" & state.SpindleSpeed.ToString(CultureInfo.InvariantCulture) & vbCrLf
+            If state.MaxDwellDuration > 0 Then startupGCode &= "G4 P" & state.MaxDwellDuration.ToString(CultureInfo.InvariantCulture) & vbCrLf
         End If
 
         If state.ZUsed Then
@@ -2539,8 +2542,8 @@ Public Class GTools
         ' Handle Spindle State if IN laser mode
         If laserMode And (state.SpindleState = "M3" Or state.SpindleState = "M4") Then
             ' In laser mode M3/M4 comes after every positioning move.
-            startupGCode &= state.SpindleState & " S" & state.SpindleSpeed.ToString & vbCrLf
-            If state.MaxDwellDuration > 0 Then startupGCode &= "G4 P" & state.MaxDwellDuration.ToString & vbCrLf
+            startupGCode &= state.SpindleState & " S" & state.SpindleSpeed.ToString(CultureInfo.InvariantCulture) & vbCrLf
+            If state.MaxDwellDuration > 0 Then startupGCode &= "G4 P" & state.MaxDwellDuration.ToString(CultureInfo.InvariantCulture) & vbCrLf
         End If
 
         ' Set the feed rate (F) and plane (G17, G18, G19)
@@ -2548,7 +2551,7 @@ Public Class GTools
         Dim currentplane As String = ""
 
         ' A feed of 0, meaning none was seen, falls back to 1000.
-        Dim currentfeedrate As String = If(state.FeedRate = 0, 1000, state.FeedRate.ToString)
+        Dim currentfeedrate As String = If(state.FeedRate = 0, 1000, state.FeedRate.ToString(CultureInfo.InvariantCulture))
         If Not state.LastMotionType.Contains("(Not found") Then
             motionMode = state.LastMotionType
         End If
@@ -2648,8 +2651,8 @@ Public Class GTools
     ''' <returns>A new list of G-code lines with G68 commands processed.</returns>
     Public Function ProcessG68GCode(gcodeLines As List(Of String), Optional ForceG68 As Boolean = False,
     Optional RotatePointX As Double = 0.0, Optional RotatePointY As Double = 0.0, Optional RotateAngle As Double = 0.0) As List(Of String)
-        ' Every token that is not a mode word becomes its own output line; "G1 X10 Y5" yields
-        ' "G1", "X10" and "Y5". A rotated move comes out as one line with its command, X and Y.
+        ' The words of each line that are not mode words are written as one output line; "G90 G1
+        ' X10 Y5" yields "G1 X10 Y5". A rotated move's command, X and Y take the place of its G word.
         Dim processedLines As New List(Of String)
         Dim absoluteMode As Boolean = True ' Track G90/G91
 
@@ -2691,6 +2694,7 @@ Public Class GTools
 
             ' Process each token in the line
             Dim rotatedMove As Boolean = False ' its X and Y words are written with the move
+            Dim outLine As String = ""
             For Each Token In tokens
                 ' Ensure Token does not have unintended leading zeros
                 For Each letter As Char In {"M"c, "P"c, "G"c}
@@ -2728,13 +2732,14 @@ Public Class GTools
                     Case Else
                         ' If transformation is active, process movements and arcs
                         If rotationActive AndAlso currentPlane = "G17" AndAlso IsMovementCommand(Token) Then
-                            processedLines.Add(ProcessMovementWithRotation(line, absoluteMode))
+                            outLine = (outLine & " " & ProcessMovementWithRotation(line, absoluteMode)).Trim()
                             rotatedMove = True
                         ElseIf Not (rotatedMove AndAlso (Token.StartsWith("X") OrElse Token.StartsWith("Y"))) Then
-                            processedLines.Add(Token)
+                            outLine = (outLine & " " & Token).Trim()
                         End If
                 End Select
             Next
+            If outLine <> "" Then processedLines.Add(outLine)
         Next
 
         Return processedLines
@@ -2758,7 +2763,7 @@ Public Class GTools
 
         If match.Success Then
             ' Parse the value as Single
-            Return Convert.ToSingle(match.Groups(1).Value)
+            Return Convert.ToSingle(match.Groups(1).Value, CultureInfo.InvariantCulture)
         Else
             ' Throw an exception if R value is not found
             Throw New InvalidOperationException("Rotation angle not found in G68 command line.")
@@ -2821,10 +2826,10 @@ Public Class GTools
             currentY = rotatedPoint.Y
 
             ' Add rotated coordinates to the line
-            If x.HasValue Then rotatedLine &= " X" & rotatedPoint.X.ToString("0.###")
+            If x.HasValue Then rotatedLine &= " X" & rotatedPoint.X.ToString("0.###", CultureInfo.InvariantCulture)
             ' The output keeps only the axes present on the input line, so a line with X alone
             ' writes no Y.
-            If y.HasValue Then rotatedLine &= " Y" & rotatedPoint.Y.ToString("0.###")
+            If y.HasValue Then rotatedLine &= " Y" & rotatedPoint.Y.ToString("0.###", CultureInfo.InvariantCulture)
         Else
             ' No rotation, handle relative/absolute positions as usual
 
@@ -2834,7 +2839,7 @@ Public Class GTools
                 Else
                     currentX += x.Value ' Relative mode
                 End If
-                rotatedLine &= " X" & currentX.ToString("0.###")
+                rotatedLine &= " X" & currentX.ToString("0.###", CultureInfo.InvariantCulture)
             End If
 
             If y.HasValue Then
@@ -2843,7 +2848,7 @@ Public Class GTools
                 Else
                     currentY += y.Value ' Relative mode
                 End If
-                rotatedLine &= " Y" & currentY.ToString("0.###")
+                rotatedLine &= " Y" & currentY.ToString("0.###", CultureInfo.InvariantCulture)
             End If
         End If
         Return rotatedLine
@@ -2874,7 +2879,7 @@ Public Class GTools
         Dim match As Match = Regex.Match(line, pattern)
 
         If match.Success Then
-            Return Convert.ToSingle(match.Groups(1).Value)
+            Return Convert.ToSingle(match.Groups(1).Value, CultureInfo.InvariantCulture)
         Else
             Return Nothing
         End If
@@ -2905,7 +2910,7 @@ Public Class GTools
         Dim match = Regex.Match(line, pattern)
 
         If match.Success Then
-            Return Convert.ToSingle(match.Groups(1).Value)
+            Return Convert.ToSingle(match.Groups(1).Value, CultureInfo.InvariantCulture)
         Else
             Return defaultValue
         End If
@@ -3025,8 +3030,8 @@ Public Class GTools
         ' Each output line carries its explanation as a ";" comment after the word.
         gcode += "G21 ; Set units to millimeters" & Environment.NewLine
         gcode += "G17 ; Select XY plane" & Environment.NewLine
-        gcode += $"F{feedRate} ; Set feed rate" & Environment.NewLine
-        gcode += $"S{RPM} ; Set spindle speed" & Environment.NewLine
+        gcode += FormattableString.Invariant($"F{feedRate} ; Set feed rate") & Environment.NewLine
+        gcode += FormattableString.Invariant($"S{RPM} ; Set spindle speed") & Environment.NewLine
         gcode += "G0 Z0 ; Move to safe height" & Environment.NewLine
 
         Dim toolRadius As Double = pitch / 2
@@ -3041,7 +3046,7 @@ Public Class GTools
             Dim passSteps As Double = depthPerPass / 360
 
             ' Position the tool to start helical path
-            gcode += $"G0 X{-toolRadius} Y0 ; Position to start of helix" & Environment.NewLine
+            gcode += FormattableString.Invariant($"G0 X{-toolRadius} Y0 ; Position to start of helix") & Environment.NewLine
 
             ' Generate helical interpolation moves
             For angle As Integer = 0 To 359 Step 5
@@ -3050,8 +3055,8 @@ Public Class GTools
                 ' pass depth. Example: a pass depth of -2 at 180 degrees gives Z -1.
                 Dim currentDepth As Double = depth * (angle / 360) ' Gradual descent
                 ' Add helical interpolation move
-                gcode += $"G1 Z{currentDepth} ; Move down" & Environment.NewLine
-                gcode += "G3 I" & toolRadius & " J0 ; Counterclockwise circle" & Environment.NewLine
+                gcode += FormattableString.Invariant($"G1 Z{currentDepth} ; Move down") & Environment.NewLine
+                gcode += "G3 I" & toolRadius.ToString(CultureInfo.InvariantCulture) & " J0 ; Counterclockwise circle" & Environment.NewLine
 
             Next
 
@@ -3109,33 +3114,31 @@ Public Class GTools
 
         ' Initialize G-code generation
         gcode.AppendLine("G99")
-        gcode.AppendLine($"G00 X{majorDiameter / 2} Y0 Z{zStart:F2}") ' Move to starting position for cutting
+        gcode.AppendLine(FormattableString.Invariant($"G00 X{majorDiameter / 2} Y0 Z{zStart:F2}")) ' Move to starting position for cutting
 
         ' First pass to full depth
-        gcode.AppendLine($"G01 F{plungeFeedRate} Z{stepDepth:F2}") ' Plunge
+        gcode.AppendLine(FormattableString.Invariant($"G01 F{plungeFeedRate} Z{stepDepth:F2}")) ' Plunge
 
-        ' Each block is written over several indented lines
-        Dim lineBreak As String = vbCrLf & vbTab & vbTab & vbTab & vbTab
-        ' Every word of a block is written on its own tab-indented line, and AppendLine adds one
-        ' more line break after each block.
-        Dim blockEnd As String = vbCrLf & vbTab & vbTab & vbTab
+        ' Each block is written on one line, its words separated by spaces
+        Dim lineBreak As String = " "
+        Dim blockEnd As String = ""
 
         ' Helical interpolation path
         For i As Integer = 0 To Math.Round(length / pitch)
-            ' The loop runs Math.Round(length / pitch) + 1 times, writing two arcs each time and
-            ' stepping Y by one pitch per arc. Example: length 10 and pitch 1.5 give 6.67, rounded
-            ' to 7, so 8 passes and 16 arcs ending at Y 12. Math.Round rounds halves to even, so
-            ' 2.5 gives 2.
-            gcode.AppendLine(lineBreak & $"G02 F{feedRate}" &
-                             lineBreak & $"X{majorDiameter / 2} Y{pitch * i}" &
-                             lineBreak & $"I{helicalRadius} J0" &
-                             lineBreak & $"Z{stepDepth:F2}" &
+            ' The loop runs Math.Round(length / pitch) + 1 times, writing two arcs each time, and
+            ' each G03 goes one pitch down in Z. Example: length 10 and pitch 1.5 give 6.67, rounded
+            ' to 7, so 8 passes and 16 arcs ending at Z stepDepth - 12. Math.Round rounds halves to
+            ' even, so 2.5 gives 2.
+            gcode.AppendLine(FormattableString.Invariant($"G02 F{feedRate}") &
+                             lineBreak & FormattableString.Invariant($"X{majorDiameter / 2} Y0") &
+                             lineBreak & FormattableString.Invariant($"I{helicalRadius} J0") &
+                             lineBreak & FormattableString.Invariant($"Z{stepDepth - pitch * i:F2}") &
                              blockEnd)
 
-            gcode.AppendLine(lineBreak & $"G03 F{feedRate}" &
-                             lineBreak & $"X{majorDiameter / 2} Y{pitch * (i + 1)}" &
-                             lineBreak & $"I{-helicalRadius} J0" &
-                             lineBreak & $"Z{stepDepth:F2}" &
+            gcode.AppendLine(FormattableString.Invariant($"G03 F{feedRate}") &
+                             lineBreak & FormattableString.Invariant($"X{majorDiameter / 2} Y0") &
+                             lineBreak & FormattableString.Invariant($"I{-helicalRadius} J0") &
+                             lineBreak & FormattableString.Invariant($"Z{stepDepth - pitch * (i + 1):F2}") &
                              blockEnd)
         Next
 

@@ -60,7 +60,7 @@ Public Class GToolsMendTests
 
         ' The same rotation from a G68 line in the file; G69 ends it.
         Dim inFile = g.ProcessG68GCode(New List(Of String) From {"G68 X0 Y0 R90", "G1 X10 Y0", "G69", "G1 X10 Y0"})
-        Assert.Equal(New String() {"G1 X0 Y10", "G1", "X10", "Y0"}, inFile.ToArray())
+        Assert.Equal(New String() {"G1 X0 Y10", "G1 X10 Y0"}, inFile.ToArray())
     End Sub
 
     <Fact>
@@ -70,6 +70,45 @@ Public Class GToolsMendTests
         Dim startup = g.JobStartUpGcode(lines, 5, 5.0F, False)
         Assert.Equal(New String() {"G21", "G90", "G0 Z5", "G0 X10 Y0", "M3 S1000", "G0 Z-1", "G17 F300", ""},
                      startup.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub FullCircleJobTimeIsTimed()
+        ' A circle of R5 given by I alone, at 10 mm/s.
+        Assert.Equal(Math.PI, New GTools().CalculateJobTime("G1 F600" & vbLf & "G2 I5 J0", 1000, 1000, 1000, 1.0E+9, 1.0E+9, 1.0E+9), 4)
+    End Sub
+
+    Private Shared Sub InDecimalCommaLocale(check As Action)
+        Dim thread = Threading.Thread.CurrentThread
+        Dim saved = thread.CurrentCulture
+        thread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            check()
+        Finally
+            thread.CurrentCulture = saved
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RestartCodeUsesDecimalPoints()
+        Dim lines As New List(Of String) From {"M3 S1000", "G4 P0.5", "G1 X1.5 F150.5"}
+        InDecimalCommaLocale(Sub() Assert.Equal(New String() {"G0 X1.5", "M3 S1000", "G4 P0.5", "G17 F150.5", ""},
+                                                New GTools().JobStartUpGcode(lines, 3, 5.0F, False).ToArray()))
+    End Sub
+
+    <Fact>
+    Public Sub DecimalCommaLocaleReadsAndWritesPoints()
+        InDecimalCommaLocale(
+            Sub()
+                Dim g As New GTools()
+                Assert.Equal(1.5F, g.GetMaxSizeRect("G1 X1.5").Width)
+                Assert.Equal(1.5F, g.Create2DToolPathGraphicsPath(New List(Of String) From {"G1 X1.5"}).GetBounds().Width, 3)
+                Assert.Equal(0.15, g.CalculateJobTimeCURR("G1 F600 X1.5"), 6)
+                Assert.Equal("G1 X1.5 Y0", g.ConvertArcsToLines(New List(Of String) From {"G2 X1.5 Y0 I0.75 J0"}, 1).Last())
+                Assert.Equal("G1 X1.5", g.ProcessG68GCode(New List(Of String) From {"G1 X1.5"}, True).Single())
+                Assert.Contains("G01 F100 Z3.00", g.GenerateThreadMillingGCode(4, 10, 8.5, 1.5, 10, 6, 500, 100))
+                Assert.Contains("G3 I0.25 J0", g.GenerateThreadMillGCode(GTools.ThreadType.M3, 2, 1, 10000, 300))
+            End Sub)
     End Sub
 
 End Class

@@ -274,7 +274,7 @@ Public Class GToolsTests
 
     <Fact>
     Public Sub G68PassThroughDropsCommentsToolsAndModeWords()
-        Assert.Equal(Lines("M3", "S1000", "G4", "P1.5"),
+        Assert.Equal(Lines("M3 S1000", "G4 P1.5"),
                      _tools.ProcessG68GCode(Lines("(setup)", "; note", "T1", "G90 G17", "M03 S1000", "G04 P01.5")))
     End Sub
 
@@ -304,15 +304,14 @@ Public Class GToolsTests
     <Fact>
     Public Sub ThreadMillingCodeStepsOnePitchPerArc()
         Dim words = _tools.GenerateThreadMillingGCode(4, 10, 8.5, 1.5, 10, 6, 500, 100).
-            Split({vbCr, vbLf, vbTab}, StringSplitOptions.RemoveEmptyEntries)
+            Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
 
-        Assert.Equal({"G99", "G00 X5 Y0 Z5.00", "G01 F100 Z3.00"}, words.Take(3))
-        ' 10 / 1.5 rounds to 7: eight G02/G03 pairs, climbing to Y12.
-        Assert.Equal(8, words.Count(Function(w) w = "G02 F500"))
-        Assert.Equal(8, words.Count(Function(w) w = "G03 F500"))
-        Assert.Equal(8, words.Count(Function(w) w = "I0.75 J0"))
-        Assert.Equal(8, words.Count(Function(w) w = "I-0.75 J0"))
-        Assert.Equal("X5 Y12", words(words.Length - 4))
+        Assert.Equal({"G99", "G00 X5 Y0 Z5.00", "G01 F100 Z3.00", "G02 F500 X5 Y0 I0.75 J0 Z3.00",
+                      "G03 F500 X5 Y0 I-0.75 J0 Z1.50"}, words.Take(5))
+        ' 10 / 1.5 rounds to 7: eight G02/G03 pairs, going down to Z-9.
+        Assert.Equal(8, words.Count(Function(w) w.StartsWith("G02 F500 X5 Y0 I0.75 J0 Z")))
+        Assert.Equal(8, words.Count(Function(w) w.StartsWith("G03 F500 X5 Y0 I-0.75 J0 Z")))
+        Assert.Equal("G03 F500 X5 Y0 I-0.75 J0 Z-9.00", words(words.Length - 2))
         Assert.Equal("G00 Z10", words.Last())
     End Sub
 
