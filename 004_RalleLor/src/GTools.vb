@@ -523,7 +523,7 @@ Public Class GTools
                         End If
                     Next
 
-                    If components(0) = "G2" OrElse components(0) = "G3" Then ' Arc commands
+                    If components(0) Like "G[23]" OrElse components(0) Like "G0[23]" Then ' Arc commands
                         ' Calculate center point for arc
                         Dim centerX As Double = currentX + offsetI
                         Dim centerY As Double = currentY + offsetJ
@@ -536,7 +536,7 @@ Public Class GTools
                         Dim sweepAngle As Double = endAngle - startAngle
 
                         ' Adjust sweep angle for clockwise or counterclockwise direction
-                        If components(0) = "G2" Then
+                        If components(0) = "G2" OrElse components(0) = "G02" Then
                             ' G2 sweeps are forced negative and G3 positive. Equal start and end
                             ' angles become a full turn of -2Pi or +2Pi.
                             If sweepAngle >= 0 Then sweepAngle -= 2 * Math.PI ' Clockwise adjustment

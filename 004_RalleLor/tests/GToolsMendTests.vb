@@ -26,6 +26,9 @@ Public Class GToolsMendTests
         ' G02 is an arc, not a G0 line: it bulges 5 above the chord.
         Dim path = g.Create2DToolPathGraphicsPath(New List(Of String) From {"G02 X10 Y0 I5 J0"})
         Assert.True(path.GetBounds().Height > 4.0F)
+        Dim arc = g.ConvertArcsToLines(New List(Of String) From {"G02 X10 Y0 I5 J0"}, 1)
+        Assert.Equal(16, arc.Count)
+        Assert.Equal("G1 X5 Y5", arc(7))
         ' Half circle of radius 5 at 10 mm/s.
         Assert.Equal(Math.PI * 5 / 10, g.CalculateJobTimeCURR("G1 F600" & vbLf & "G02 X10 Y0 I5 J0"), 6)
         ' G21 is not a G2: the modal G1 moves 50 mm at 10 mm/s.
