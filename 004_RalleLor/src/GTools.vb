@@ -2693,7 +2693,7 @@ Public Class GTools
             If currentToken.Length > 0 Then tokens.Add(currentToken.Trim())
 
             ' Process each token in the line
-            Dim rotatedMove As Boolean = False ' its X and Y words are written with the move
+            Dim rotatedMove As Boolean = False ' its X, Y, I and J words are written with the move
             Dim outLine As String = ""
             For Each Token In tokens
                 ' Ensure Token does not have unintended leading zeros
@@ -2734,7 +2734,7 @@ Public Class GTools
                         If rotationActive AndAlso currentPlane = "G17" AndAlso IsMovementCommand(Token) Then
                             outLine = (outLine & " " & ProcessMovementWithRotation(line, absoluteMode)).Trim()
                             rotatedMove = True
-                        ElseIf Not (rotatedMove AndAlso (Token.StartsWith("X") OrElse Token.StartsWith("Y"))) Then
+                        ElseIf Not (rotatedMove AndAlso "XYIJ".Contains(Token(0))) Then
                             outLine = (outLine & " " & Token).Trim()
                         End If
                 End Select
@@ -2793,9 +2793,9 @@ Public Class GTools
     End Function
 
     ''' <summary>
-    ''' Rewrites one movement line with only its command, X and Y; every other word is dropped. The
-    ''' position lives in the class fields currentX and currentY, so it carries over between calls
-    ''' on the same instance.
+    ''' Rewrites one movement line with only its command, X and Y, and an arc's I and J; every other
+    ''' word is dropped. The position lives in the class fields currentX and currentY, so it carries
+    ''' over between calls on the same instance.
     ''' </summary>
     Private Function ProcessMovementWithRotation(line As String, absMode As Boolean) As String
         ' Extract X and Y coordinates from the line, handling relative and absolute modes
@@ -2830,6 +2830,15 @@ Public Class GTools
             ' The output keeps only the axes present on the input line, so a line with X alone
             ' writes no Y.
             If y.HasValue Then rotatedLine &= " Y" & rotatedPoint.Y.ToString("0.###", CultureInfo.InvariantCulture)
+
+            ' An arc's center offset turns by the same angle, about its own start
+            Dim i As Single? = ExtractCoordinate(line, "I")
+            Dim j As Single? = ExtractCoordinate(line, "J")
+            If i.HasValue OrElse j.HasValue Then
+                Dim rotatedIJ As PointF = RotatePoint(New PointF(If(i, 0), If(j, 0)), PointF.Empty, rotationAngle)
+                rotatedLine &= " I" & rotatedIJ.X.ToString("0.###", CultureInfo.InvariantCulture) &
+                               " J" & rotatedIJ.Y.ToString("0.###", CultureInfo.InvariantCulture)
+            End If
         Else
             ' No rotation, handle relative/absolute positions as usual
 

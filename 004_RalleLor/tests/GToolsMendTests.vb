@@ -60,6 +60,8 @@ Public Class GToolsMendTests
         ' Forced rotation of 90 degrees about the origin; G21 is not a move, and the file's own G68 line is dropped.
         Dim forced = g.ProcessG68GCode(New List(Of String) From {"G17 G21 G90", "G68 X5 Y5 R45", "G0 X10 Y0", "G01 X0 Y5"}, True, 0, 0, 90)
         Assert.Equal(New String() {"G21", "G0 X0 Y10", "G01 X-5 Y0"}, forced.ToArray())
+        ' An arc's center offset turns with it.
+        Assert.Equal("G2 X0 Y10 I0 J5", g.ProcessG68GCode(New List(Of String) From {"G2 X10 Y0 I5 J0"}, True, 0, 0, 90).Single())
 
         ' The same rotation from a G68 line in the file; G69 ends it.
         Dim inFile = g.ProcessG68GCode(New List(Of String) From {"G68 X0 Y0 R90", "G1 X10 Y0", "G69", "G1 X10 Y0"})
