@@ -2,12 +2,12 @@ Imports System.IO
 Partial Public Class frmToolLibrary
     Inherits System.Windows.Forms.Form
 #Region "Variables"
+    ' Library files that failed to load; closing does not write the partial tree over them.
+    Dim UnloadedFiles As New List(Of String)
 #End Region
 #Region "Treeview load"
-    Private Function GetListOfToolsets(ByVal ToolboxName As String) As List(Of TreeNode)
+    Private Function GetListOfToolsets(ByVal ToolboxNode As TreeNode) As List(Of TreeNode)
         Dim ToolSetList As New List(Of TreeNode)
-        Dim ToolboxNode As New TreeNode
-        ToolboxNode = FindToolboxNodeFromName(ToolboxName)
         For Each tn As TreeNode In ToolboxNode.Nodes
             If GetNodeType(tn) = STRINGTYPE.Toolset Then
                 ToolSetList.Add(tn)
@@ -15,21 +15,9 @@ Partial Public Class frmToolLibrary
         Next
         Return ToolSetList
     End Function
-    Private Function GetListOfTools(ByVal ToolboxName As String, ByVal ToolSetName As String) As List(Of TreeNode)
+    Private Function GetListOfTools(ByVal ToolSetNode As TreeNode) As List(Of TreeNode)
         Dim ToolList As New List(Of TreeNode)
-        Dim ToolboxNode As New TreeNode
-        Dim ToolSetNode As New TreeNode
-
-        Dim ToolNode As New TreeNode
-        ToolboxNode = FindToolboxNodeFromName(ToolboxName)
-        For Each tn As TreeNode In ToolboxNode.Nodes
-            If tn.Text = ToolSetName And GetNodeType(tn) = STRINGTYPE.Toolset Then
-                ToolSetNode = tn
-                Exit For
-            End If
-        Next
-        ' If no toolset matches, ToolSetNode is still the empty node created above, so an empty
-        ' list is returned. With duplicate toolset names, only the first one's tools are found.
+        ' The toolset node itself is given, so toolsets or toolboxes that share a name keep their own tools.
         For Each t As TreeNode In ToolSetNode.Nodes
             If GetNodeType(t) = STRINGTYPE.Tool Then
                 ToolList.Add(t)
@@ -49,10 +37,10 @@ Partial Public Class frmToolLibrary
                 StringBuilder += tbox.Text & Chr(26) & tbox.Tag & Chr(26)
                 Dim ToolboxEndString As String = ""
                 'Now get all the toolsets for each of these toolboxes
-                ToolSetList = GetListOfToolsets(tbox.Text)
+                ToolSetList = GetListOfToolsets(tbox)
                 For Each ts In ToolSetList
                     'Now get all the tools for each of these toolsets
-                    ToolList = GetListOfTools(tbox.Text, ts.Text)
+                    ToolList = GetListOfTools(ts)
                     Dim ItemEndString As String = ""
                     'Now we process each tool and its technology data
                     For Each Tool In ToolList
@@ -86,10 +74,10 @@ Partial Public Class frmToolLibrary
                 StringBuilder += tbox.Text & Chr(26) & tbox.Tag & Chr(26)
                 Dim ToolboxEndString As String = ""
                 'Now get all the toolsets for each of these toolboxes
-                ToolSetList = GetListOfToolsets(tbox.Text)
+                ToolSetList = GetListOfToolsets(tbox)
                 For Each ts In ToolSetList
                     'Now get all the tools for each of these toolsets
-                    ToolList = GetListOfTools(tbox.Text, ts.Text)
+                    ToolList = GetListOfTools(ts)
                     Dim ItemEndString As String = ""
                     'Now we process each tool and its technology data
                     For Each Tool In ToolList
@@ -159,7 +147,11 @@ Partial Public Class frmToolLibrary
                 tvTools.Nodes.Add(n1)
             Next
 
-        Catch
+        Catch ex As Exception
+            UnloadedFiles.Add(FilePath)
+            MsgBox("Error occured loading your Tool library, either the file is not in the right format, may be corrupted or is in use. It will not be saved when the Tool library closes." + ControlChars.CrLf + ControlChars.CrLf + _
+                   "Actual error:" + ControlChars.CrLf + ControlChars.CrLf + _
+                   ex.Message, MsgBoxStyle.Exclamation, "Error loading Tool library")
         End Try
     End Sub
 
@@ -182,7 +174,7 @@ Partial Public Class frmToolLibrary
             For Each n As TreeNode In tvTools.Nodes
                 ' Names are compared case-sensitively. The prompt appears once for each toolbox
                 ' with the same name, and the last Yes decides which index is replaced.
-                If n.Text = StrArr(0) And isSELRODEXLibrary = False Then
+                If n.Text = StrArr(0) Then
                     Select Case MsgBox("A Toolbox with this name already exists in the Tool library. Choosing to overwrite this Toolbox will remove all Tool sets and tools the old Toolbox." + ControlChars.CrLf + ControlChars.CrLf + _
                            "Do you want to overwrite this Toolbox?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Toolbox already exists")
                         Case MsgBoxResult.Yes
@@ -235,6 +227,7 @@ Partial Public Class frmToolLibrary
                 MsgBox("Your Toolbox has been successfully imported into the Tool database. It will appear at the bottom of the Toolbox list.", MsgBoxStyle.Information, "Imported successfully!")
             End If
         Catch ex As Exception
+            If isSELRODEXLibrary Then UnloadedFiles.Add(FilePath)
             MsgBox("Error occured loading file, either the file is not in the right format, may be corrupted or is in use." + ControlChars.CrLf + ControlChars.CrLf + _
                    "Actual error:" + ControlChars.CrLf + ControlChars.CrLf + _
                    ex.Message, MsgBoxStyle.Exclamation, "Error importing Toolbox")
@@ -375,8 +368,10 @@ Partial Public Class frmToolLibrary
             Dim OutString As String = ""
             If SELRODEXLib Then
                 OutString = CompileToolboxToString(SELRODEXLib, "SELRODEX TurboCut")
+                If UnloadedFiles.Contains(AppPath + "\SELRODEX TurboCut.tdat") Then Exit Sub
                 IO.File.WriteAllText(AppPath + "\SELRODEX TurboCut.tdat", OutString)
             Else
+                If UnloadedFiles.Contains(AppPath + "\Tools.tdat") Then Exit Sub
                 If IO.File.Exists(AppPath + "\Tools.tdat") = False Then
                     IO.File.Create(AppPath + "\Tools.tdat").Dispose()
                 End If
@@ -473,9 +468,9 @@ Partial Public Class frmToolLibrary
         'If we know that this is a tool, then the string should be in the format
         '@Type@Toolbox@Toolset@Data
         Dim StrArr() As String = Split(strval, Chr(23))
-        'Data begins with the name of the tool (manufacturer), so we use this as the name of the tool node
-        Dim StrArr2() As String = Split(StrArr(2), Chr(22))
-        Return StrArr2(0)
+        'Data begins with the tool type, then the name of the tool (manufacturer), so we use this as the name of the tool node
+        Dim StrArr2() As String = Split(StrArr(3), Chr(22))
+        Return StrArr2(1)
     End Function
 #End Region
 End Class

@@ -464,6 +464,12 @@ Partial Public Class frmToolLibrary
 
     Private Sub cmdFlatSave_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdFlatSave.Click
 
+        'Don't let us add tools to the SELRODEX TurboCut toolbox unless we're in Vendor mode
+        If (CurrentToolBox = "SELRODEX TurboCut" And Not VendorMode) Then
+            MsgBox("Custom Tools cannot be added as this Toolbox is part of a registered Tool vendor auto-update process.", MsgBoxStyle.Exclamation, "Cannot add Tool Toolbox")
+            Exit Sub
+        End If
+
 
         '***************************
         ' FIRST: Capture all the data values from the form and save as a list
@@ -471,7 +477,7 @@ Partial Public Class frmToolLibrary
         Dim myData As New List(Of String)
         ' This order must match the indices read back in tvTools_AfterSelect: the type code comes
         ' back as field 3, the description as field 4 and the notes as field 15.
-        myData.Add(NewEndmillType)
+        myData.Add("F")
         myData.Add(txtFlatDescription.Text)
         myData.Add(numFlatTool.Value.ToString)
         myData.Add(txtFlatURL.Text)

@@ -150,13 +150,20 @@ Partial Public Class frmToolLibrary
 
 
     Private Sub cmdBNSave_Click(sender As Object, e As EventArgs) Handles cmdBNSave.Click
+
+        'Don't let us add tools to the SELRODEX TurboCut toolbox unless we're in Vendor mode
+        If CurrentToolBox = "SELRODEX TurboCut" And VendorMode = False Then
+            MsgBox("Custom Tools cannot be added as this Toolbox is part of a registered Tool vendor auto-update process.", MsgBoxStyle.Exclamation, "Cannot add Tool Toolbox")
+            Exit Sub
+        End If
+
         'Create a list to hold our tool data in before we add to our treeview
         Dim ToolStringList = New List(Of String)
         ' The field order here is the record layout handed to AddNewTool and FormatListToString:
         ' type, description, tool number, URL, units index, rate index, diameter, step down, step
         ' over, feed, plunge, RPM, notes. Every save handler writes these thirteen fields in this
         ' order, and shape-specific values are appended after the notes.
-        ToolStringList.Add(NewEndmillType)
+        ToolStringList.Add("B")
         ToolStringList.Add(txtBNDescription.Text)
         ' Decimal.ToString follows the current culture, so a value of 6.35 is written as "6,35" on
         ' a machine that uses a comma as the decimal separator.
@@ -223,7 +230,7 @@ Partial Public Class frmToolLibrary
 
         'Create a list to hold our tool data in before we add to our treeview
         Dim ToolStringList = New List(Of String)
-        ToolStringList.Add(NewEndmillType)
+        ToolStringList.Add("BO")
         ToolStringList.Add(txtBowlDescription.Text)
         ToolStringList.Add(numBowlTool.Value.ToString)
         ToolStringList.Add(txtBowlURL.Text)
@@ -275,9 +282,16 @@ Partial Public Class frmToolLibrary
 
 
     Private Sub cmdVCSave_Click(sender As Object, e As EventArgs) Handles cmdVCSave.Click
+
+        'Don't let us add tools to the SELRODEX TurboCut toolbox unless we're in Vendor mode
+        If CurrentToolBox = "SELRODEX TurboCut" And VendorMode = False Then
+            MsgBox("Custom Tools cannot be added as this Toolbox is part of a registered Tool vendor auto-update process.", MsgBoxStyle.Exclamation, "Cannot add Tool Toolbox")
+            Exit Sub
+        End If
+
         'Create a list to hold our tool data in before we add to our treeview
         Dim ToolStringList = New List(Of String)
-        ToolStringList.Add(NewEndmillType)
+        ToolStringList.Add("VC")
         ToolStringList.Add(txtVCDescription.Text)
         ToolStringList.Add(numVCTool.Value.ToString)
         ToolStringList.Add(txtVCURL.Text)
@@ -337,9 +351,16 @@ Partial Public Class frmToolLibrary
     End Sub
 
     Private Sub cmdTBNSave_Click(sender As Object, e As EventArgs) Handles cmdTBNSave.Click
+
+        'Don't let us add tools to the SELRODEX TurboCut toolbox unless we're in Vendor mode
+        If CurrentToolBox = "SELRODEX TurboCut" And VendorMode = False Then
+            MsgBox("Custom Tools cannot be added as this Toolbox is part of a registered Tool vendor auto-update process.", MsgBoxStyle.Exclamation, "Cannot add Tool Toolbox")
+            Exit Sub
+        End If
+
         'Create a list to hold our tool data in before we add to our treeview
         Dim ToolStringList = New List(Of String)
-        ToolStringList.Add(NewEndmillType)
+        ToolStringList.Add("TBN")
         ToolStringList.Add(txtTBNDescription.Text)
         ToolStringList.Add(numTBNTool.Value.ToString)
         ToolStringList.Add(txtTBNURL.Text)
@@ -409,7 +430,7 @@ Partial Public Class frmToolLibrary
         End If
         'Create a list to hold our tool data in before we add to our treeview
         Dim ToolStringList = New List(Of String)
-        ToolStringList.Add(NewEndmillType)
+        ToolStringList.Add("VE")
         ToolStringList.Add(txtVEDescription.Text)
         ToolStringList.Add(numVETool.Value.ToString)
         ToolStringList.Add(txtVEURL.Text)
@@ -479,7 +500,7 @@ Partial Public Class frmToolLibrary
 
         'Create a list to hold our tool data in before we add to our treeview
         Dim ToolStringList = New List(Of String)
-        ToolStringList.Add(NewEndmillType)
+        ToolStringList.Add("CO")
         ToolStringList.Add(txtCoveDescription.Text)
         ToolStringList.Add(numCoveTool.Value.ToString)
         ToolStringList.Add(txtCoveURL.Text)
@@ -643,10 +664,9 @@ Partial Public Class frmToolLibrary
     End Sub
 
     Private Sub cmdDeleteNode_Click(sender As Object, e As EventArgs) Handles cmdDeleteNode.Click
-        If MsgBox("WARNING! This action cannot be undone and will immediately affect output of libraries permanantly." & vbNewLine & vbNewLine & "Are you sure you want to do this?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Delete Node") = MsgBoxResult.Yes Then
+        If tvTools.SelectedNode IsNot Nothing AndAlso MsgBox("WARNING! This action cannot be undone and will immediately affect output of libraries permanantly." & vbNewLine & vbNewLine & "Are you sure you want to do this?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Delete Node") = MsgBoxResult.Yes Then
             ' This removes whatever node is selected, at any level of the tree, with no built-in
-            ' toolbox check. If no node is selected, SelectedNode is Nothing and Remove throws a
-            ' NullReferenceException.
+            ' toolbox check. With no node selected the handler does nothing.
             tvTools.SelectedNode.Remove()
         End If
 

@@ -312,4 +312,71 @@ Public Class ToolLibraryTests
         Assert.Equal({"R1"}, Names(box.Nodes(0).Nodes))
         Assert.False(File.Exists(AppPath & "\C3DTL.tuf"))
     End Sub
+
+    <Fact>
+    Public Sub FlatToolUpdateKeepsItsKindAndName()
+        Dim f = Open()
+        Dim tool = NewTool(f, NewToolset(f, NewToolbox(f, "Shop"), "Set"), 0, "End mill")
+        Assert.Equal("End mill", GetType(frmToolLibrary).GetMethod("GetNodeName", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {tool.Tag}))
+        ' Ball nose clicked on the chooser, then back on the flat tool's page to update it.
+        Pick(f, tool)
+        Raise(f.ToolTypeIcon2, "OnClick", EventArgs.Empty)
+        f.tcMain.SelectedIndex = 3
+        f.numFlatStepDown.Value = 2D
+        f.cmdFlatSave.PerformClick()
+        Pick(f, tool)
+        Assert.Equal(3, f.tcMain.SelectedIndex)
+        Assert.Equal(2D, f.numFlatStepDown.Value)
+    End Sub
+
+    <Fact>
+    Public Sub SavingOnCloseKeepsWhatTheFileHeld()
+        ' Toolboxes and toolsets that share a name, each with its own tool; then the same with a broken record.
+        File.WriteAllText(AppPath & "\" & Vendor & ".tdat", "Broken")
+        Dim S = Function(ts As String, tool As String) ts & ChrW(25) & "1" & ChrW(25) & tool & ChrW(24) & "2" & ChrW(25) & ChrW(26)
+        Dim data = "Shop" & ChrW(26) & "0" & ChrW(26) & S("Set", "A") & S("Set", "B") & ChrW(27) & "Shop" & ChrW(26) & "0" & ChrW(26) & S("Set", "C") & ChrW(27)
+        For Each saved In {data, data & "Broken" & ChrW(27)}
+            File.WriteAllText(AppPath & "\Tools.tdat", saved)
+            Open().Close()
+            Assert.Equal(saved, File.ReadAllText(AppPath & "\Tools.tdat"))
+        Next
+        Assert.Equal("Broken", File.ReadAllText(AppPath & "\" & Vendor & ".tdat"))
+        Assert.Equal({"Error importing Toolbox", "Error importing Toolbox", "Error loading Tool library"}, Captions)
+    End Sub
+
+    <Fact>
+    Public Sub VendorToolsAreNotChangedOutsideVendorMode()
+        Dim f = Open()
+        f.cmdNewToolBox.PerformClick()
+        f.txtToolboxName.Text = "[VENDORBYPASS]"
+        Raise(f.txtToolboxName, "OnKeyDown", New KeyEventArgs(Keys.Return))
+        Dim ts = NewToolset(f, NewToolbox(f, Vendor), "Set")
+        For Each k In {0, 3, 4}
+            NewTool(f, ts, k, "T" & k)
+        Next
+        ' Delete Node with nothing selected does nothing.
+        f.tvTools.SelectedNode = Nothing
+        Answers.Enqueue(DialogResult.Yes)
+        f.cmdDeleteNode.PerformClick()
+        Assert.Equal(3, ts.Nodes.Count)
+        f.Close()
+        Answers.Clear()
+
+        ' Outside vendor mode: update each built-in tool, and save a new ball nose tool into the built-in toolset.
+        Dim before = File.ReadAllText(AppPath & "\" & Vendor & ".tdat")
+        Dim g = Open()
+        ts = g.tvTools.Nodes(0).Nodes(0)
+        Dim pages = {(g.numFlatStepDown, g.cmdFlatSave), (g.numVCStepDown, g.cmdVCSave), (g.numTBNStepDown, g.cmdTBNSave)}
+        For i = 0 To 2
+            Pick(g, ts.Nodes(i))
+            pages(i).Item1.Value = 9D
+            pages(i).Item2.PerformClick()
+        Next
+        Pick(g, ts)
+        g.tcMain.SelectedIndex = 4
+        g.txtBNDescription.Text = "Mine"
+        g.cmdBNSave.PerformClick()
+        g.Close()
+        Assert.Equal(before, File.ReadAllText(AppPath & "\" & Vendor & ".tdat"))
+    End Sub
 End Class
