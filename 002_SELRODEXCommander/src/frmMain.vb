@@ -27,6 +27,7 @@ Public Class frmMain
                 Next
             Else
                 Application.Exit()
+                Exit Sub
             End If
         End If
 
