@@ -697,6 +697,8 @@ Partial Public Class frmVisualizer
             BreakPointSlider.Value = BreakPointSlider.MaxValue
             _suppressSliderEvent = False
 
+            ' A throttled apply still pending from an earlier tick would show that line after this.
+            _pendingApplyIdx = -1
             ApplyBreakpoint(BreakPointSlider.MaxValue)
             Return
         End If
