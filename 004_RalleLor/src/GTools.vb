@@ -1272,10 +1272,10 @@ Public Class GTools
             ' the cut depth. Example: Z from -3 to 5 gives range 8, offset 5 and depth 3.
             Dim ZOffset As Double = Math.Round(MaxZ, 4)
             Dim ZDepth As Double = Math.Round(Math.Abs(MinZ), 4)
-            Dim TLlist As String = ""
-            For Each TL As String In toollist
+            Dim toolListText As String = ""
+            For Each toolEntry As String In toollist
                 ' Every entry is followed by "|", as in "1:3|2:40|". No tools gives "".
-                TLlist &= TL.ToString & "|"
+                toolListText &= toolEntry.ToString & "|"
             Next
 
             ' Return the X range, Y range, and Z range
@@ -1292,7 +1292,7 @@ Public Class GTools
                 currentPositionMode,
                 spindleOnCode,
                 spindleOffCode,
-                TLlist) With {
+                toolListText) With {
                     .StockX = stockX,
                     .StockY = stockY,
                     .StockZ = stockZ
@@ -1335,14 +1335,14 @@ Public Class GTools
             ' direction. Example: counter-clockwise from 0 to 180 degrees the sweep is Pi. 90
             ' degrees lies at Pi/2 and is added; 270 lies at 3Pi/2 and is not. Clockwise between
             ' the same points reaches 270 after Pi/2 instead.
-            Dim clampedAngle As Double = If(clockwise, startAngle - angle, angle - startAngle)
-            Do While clampedAngle < 0
-                clampedAngle += 2 * Math.PI
+            Dim angleFromStart As Double = If(clockwise, startAngle - angle, angle - startAngle)
+            Do While angleFromStart < 0
+                angleFromStart += 2 * Math.PI
             Loop
-            Do While clampedAngle >= 2 * Math.PI
-                clampedAngle -= 2 * Math.PI
+            Do While angleFromStart >= 2 * Math.PI
+                angleFromStart -= 2 * Math.PI
             Loop
-            If clampedAngle <= sweep Then
+            If angleFromStart <= sweep Then
                 Dim qx As Single = cx + r * Math.Cos(angle)
                 Dim qy As Single = cy + r * Math.Sin(angle)
                 minX = Math.Min(minX, qx)
@@ -1562,8 +1562,8 @@ Public Class GTools
         ' Define a regex to capture command letter and numeric value
         Dim regex As Regex = New Regex("([A-Z])([-+]?\d*\.?\d+)", RegexOptions.IgnoreCase)
 
-        For Each glState As String In lines
-            Dim line As String = glState.Trim().ToUpper()
+        For Each rawLine As String In lines
+            Dim line As String = rawLine.Trim().ToUpper()
             If String.IsNullOrWhiteSpace(line) OrElse line.StartsWith("(") OrElse line.StartsWith(";") Then
                 Continue For
             End If
@@ -1750,10 +1750,10 @@ Public Class GTools
             Return 2 * accelTime + constantTime
         Else
             ' Triangular profile (feed rate is not reached)
-            Dim effectiveArea As Double = Math.Sqrt(distance * effectiveAccel)
+            Dim peakSpeed As Double = Math.Sqrt(distance * effectiveAccel)
             ' The peak speed sqrt(d·a) is reached halfway, and the total time is 2·sqrt(d/a).
             ' Example: 0.5 mm at a 100 gives 0.141 s.
-            Return 2 * (effectiveArea / effectiveAccel)
+            Return 2 * (peakSpeed / effectiveAccel)
         End If
     End Function
 
@@ -2172,7 +2172,7 @@ Public Class GTools
         Dim useAbsolutePositioning As Boolean = True ' Start with G90 as default
         Dim currentTool As String = "(No Tool # found)"
         Dim currentMode As String = Nothing
-        Dim currentI(2) As Single ' Array to store arc center offsets [I, J, K]
+        Dim currentIJK(2) As Single ' Array to store arc center offsets [I, J, K]
         Dim currentPlane As String = "G17" ' Default plane is G17
 
         ' Parse lines up to the desired line number
@@ -2314,21 +2314,21 @@ Public Class GTools
                         ' Merely storing I,J,K arc center offsets, don't set XUsed here
                         Dim iValue As Single
                         If TryParseCoord(paramType, iValue) Then
-                            currentI(0) = iValue
+                            currentIJK(0) = iValue
                         End If
 
                     Case paramType.StartsWith("J", StringComparison.OrdinalIgnoreCase)
                         ' Merely storing I,J,K arc center offsets, don't set YUsed here
                         Dim jValue As Single
                         If TryParseCoord(paramType, jValue) Then
-                            currentI(1) = jValue
+                            currentIJK(1) = jValue
                         End If
 
                     Case paramType.StartsWith("K", StringComparison.OrdinalIgnoreCase)
                         ' Don't set ZUsed here; these are just offsets
                         Dim kValue As Single
                         If TryParseCoord(paramType, kValue) Then
-                            currentI(2) = kValue
+                            currentIJK(2) = kValue
                         End If
                     Case paramType.Equals("G4", StringComparison.OrdinalIgnoreCase)
                         state.DwellUsed = True
@@ -2351,18 +2351,18 @@ Public Class GTools
             Next
 
             ' Process arc movements if currentMode is G2 or G3
-            If currentMode IsNot Nothing AndAlso currentI IsNot Nothing Then
+            If currentMode IsNot Nothing AndAlso currentIJK IsNot Nothing Then
                 ' currentMode is set only by a G2 or G3 word on this line and is cleared below.
                 ' Lines that continue an arc without repeating G2/G3 are therefore not handled
                 ' here.
-                Dim endPoint = CalculateArcEndpoint(currentX, currentY, currentZ, currentI, currentMode, currentPlane)
+                Dim endPoint = CalculateArcEndpoint(currentX, currentY, currentZ, currentIJK, currentMode, currentPlane)
                 currentX = endPoint(0)
                 currentY = endPoint(1)
                 currentZ = endPoint(2)
 
                 ' Reset values
                 currentMode = Nothing
-                currentI = New Single(2) {} ' Reset arc center offsets
+                currentIJK = New Single(2) {} ' Reset arc center offsets
             End If
         Next
 
@@ -2381,9 +2381,9 @@ Public Class GTools
         state.Plane = currentPlane
         state.MaxDwellDuration = dwellDuration
         state.CurrentTool = currentTool
-        state.LastI = currentI(0)
-        state.LastJ = currentI(1)
-        state.LastK = currentI(2)
+        state.LastI = currentIJK(0)
+        state.LastJ = currentIJK(1)
+        state.LastK = currentIJK(2)
 
         Return state
     End Function
@@ -3049,9 +3049,9 @@ Public Class GTools
         ' Each pass goes deeper by totalDepth / numberOfPasses. Example: depth 3 in 3 passes gives
         ' passes ending at -1, -2 and -3. With numberOfPasses 0 the loop does not run and only the
         ' header and final retraction are written.
-        For loopvar As Integer = 1 To numberOfPasses
+        For pass As Integer = 1 To numberOfPasses
 
-            Dim depth As Double = -(loopvar) * depthPerPass
+            Dim depth As Double = -(pass) * depthPerPass
             Dim passSteps As Double = depthPerPass / 360
 
             ' Position the tool to start helical path
@@ -3129,7 +3129,7 @@ Public Class GTools
         gcode.AppendLine(FormattableString.Invariant($"G01 F{plungeFeedRate} Z{stepDepth:F2}")) ' Plunge
 
         ' Each block is written on one line, its words separated by spaces
-        Dim lineBreak As String = " "
+        Dim wordSeparator As String = " "
         Dim blockEnd As String = ""
 
         ' Helical interpolation path
@@ -3139,15 +3139,15 @@ Public Class GTools
             ' to 7, so 8 passes and 16 arcs ending at Z stepDepth - 12. Math.Round rounds halves to
             ' even, so 2.5 gives 2.
             gcode.AppendLine(FormattableString.Invariant($"G02 F{feedRate}") &
-                             lineBreak & FormattableString.Invariant($"X{majorDiameter / 2} Y0") &
-                             lineBreak & FormattableString.Invariant($"I{helicalRadius} J0") &
-                             lineBreak & FormattableString.Invariant($"Z{stepDepth - pitch * i:F2}") &
+                             wordSeparator & FormattableString.Invariant($"X{majorDiameter / 2} Y0") &
+                             wordSeparator & FormattableString.Invariant($"I{helicalRadius} J0") &
+                             wordSeparator & FormattableString.Invariant($"Z{stepDepth - pitch * i:F2}") &
                              blockEnd)
 
             gcode.AppendLine(FormattableString.Invariant($"G03 F{feedRate}") &
-                             lineBreak & FormattableString.Invariant($"X{majorDiameter / 2} Y0") &
-                             lineBreak & FormattableString.Invariant($"I{-helicalRadius} J0") &
-                             lineBreak & FormattableString.Invariant($"Z{stepDepth - pitch * (i + 1):F2}") &
+                             wordSeparator & FormattableString.Invariant($"X{majorDiameter / 2} Y0") &
+                             wordSeparator & FormattableString.Invariant($"I{-helicalRadius} J0") &
+                             wordSeparator & FormattableString.Invariant($"Z{stepDepth - pitch * (i + 1):F2}") &
                              blockEnd)
         Next
 
