@@ -1776,11 +1776,10 @@ Public Class GTools
         Public JobCutDepth As Single
         Public NumberOfLines As Integer
         ''' <summary>
-        ''' GetMaxSizeBounds passes its G20/G21 unit into this field and the G90/G91 position mode
-        ''' into JobUnit. Both hold the last value seen, or "" if none.
+        ''' UnitMode and PositionMode hold the last G20/G21 and G90/G91 seen, or "" if none.
         ''' </summary>
         Public UnitMode As String
-        Public JobUnit As String
+        Public PositionMode As String
         Public SpindleON As String
         Public SpindleOFF As String
         ' Tools used in the job, each as "tool:line number", separated by "|"
@@ -1791,7 +1790,7 @@ Public Class GTools
 
         ' Constructor to initialize all properties (dimensions and spindle codes included)
         Public Sub New(jobWidth As Single, jobLength As Single, jobHeight As Single, jobXOffset As Single, jobYOffset As Single, jobSafeZ As Single, jobCutDepth As Single, numberOfLines As Integer,
-                   UMode As String, JUnit As String, SON As String, SOFF As String, TList As String)
+                   unitMode As String, positionMode As String, spindleOn As String, spindleOff As String, toolList As String)
             ' Assign the calculated values
             Me.JobWidth = jobWidth
             Me.JobLength = jobLength
@@ -1803,11 +1802,11 @@ Public Class GTools
             Me.NumberOfLines = numberOfLines
 
             ' Assign the spindle codes passed in
-            Me.UnitMode = UMode
-            Me.JobUnit = JUnit
-            Me.SpindleON = SON
-            Me.SpindleOFF = SOFF
-            Me.ToolList = TList
+            Me.UnitMode = unitMode
+            Me.PositionMode = positionMode
+            Me.SpindleON = spindleOn
+            Me.SpindleOFF = spindleOff
+            Me.ToolList = toolList
 
         End Sub
     End Class
