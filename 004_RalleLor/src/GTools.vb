@@ -1275,7 +1275,7 @@ Public Class GTools
             Dim toolListText As String = ""
             For Each toolEntry As String In toollist
                 ' Every entry is followed by "|", as in "1:3|2:40|". No tools gives "".
-                toolListText &= toolEntry.ToString & "|"
+                toolListText &= toolEntry & "|"
             Next
 
             ' Return the X range, Y range, and Z range
@@ -3051,7 +3051,6 @@ Public Class GTools
         For pass As Integer = 1 To numberOfPasses
 
             Dim depth As Double = -(pass) * depthPerPass
-            Dim passSteps As Double = depthPerPass / 360
 
             ' Position the tool to start helical path
             gcode += FormattableString.Invariant($"G0 X{-toolRadius} Y0 ; Position to start of helix") & Environment.NewLine
