@@ -383,8 +383,8 @@ Public Class GTools
                                 ' end angles coincide. The second catches start and end points
                                 ' that coincide within 1e-6.
                                 Dim fullCircle As Boolean = (Math.Abs(Math.Abs(sweep) - 360.0) < 0.001) OrElse
-                                   (NearlyEqual(currentX, newX, 0.000001) AndAlso
-                                    NearlyEqual(currentY, newY, 0.000001) AndAlso
+                                   (NearlyEqual(currentX, newX, nearZero) AndAlso
+                                    NearlyEqual(currentY, newY, nearZero) AndAlso
                                     (hasI OrElse hasJ OrElse hasR))
                                 ' GDI+ arcs are given by the circle's bounding square: left, top
                                 ' and diameter.
