@@ -1,8 +1,6 @@
 Imports System.Text.RegularExpressions
 Imports System.Globalization
 Imports System.Drawing.Drawing2D
-Imports System.Windows.Media.Media3D
-Imports System.Windows.Media
 
 
 ''' <summary>
