@@ -194,7 +194,7 @@ Public Class GTools
                 Dim currentMotionMode As String = ""
                 ' R starts as NaN and the has* flags record which words were present, so a line
                 ' without R can be told apart from R0.
-                Dim tempI As Double = 0.0, tempJ As Double = 0.0, tempR As Double = Double.NaN
+                Dim offsetI As Double = 0.0, offsetJ As Double = 0.0, arcR As Double = Double.NaN
                 Dim hasI As Boolean = False, hasJ As Boolean = False, hasR As Boolean = False
 
                 ' Default to the previous (unchanged) values
@@ -230,13 +230,13 @@ Public Class GTools
                             newY += yVal
                         End If
                     ElseIf token.StartsWith("I") Then
-                        tempI = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
+                        offsetI = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
                         hasI = True
                     ElseIf token.StartsWith("J") Then
-                        tempJ = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
+                        offsetJ = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
                         hasJ = True
                     ElseIf token.StartsWith("R") Then
-                        tempR = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
+                        arcR = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
                         hasR = True
                     End If
                 Next
@@ -276,12 +276,12 @@ Public Class GTools
                             ' Determine which method we use to get the arc center/radius
                             If hasI OrElse hasJ Then
                                 ' -- Option A: Center by I/J
-                                centerX = currentX + tempI
-                                centerY = currentY + tempJ
+                                centerX = currentX + offsetI
+                                centerY = currentY + offsetJ
                                 ' The radius is the distance from the start to the I/J center. The
                                 ' end point only sets the end angle and is not checked against
                                 ' this radius.
-                                radius = Math.Sqrt(tempI * tempI + tempJ * tempJ)
+                                radius = Math.Sqrt(offsetI * offsetI + offsetJ * offsetJ)
 
                             ElseIf hasR Then
                                 '---------------------------------------------------------
@@ -299,7 +299,7 @@ Public Class GTools
 
                                 ' The sign of R is dropped here; a negative R, which asks for the
                                 ' arc over half a circle, flips the center's side below.
-                                Dim rawR As Double = Math.Abs(tempR)
+                                Dim rawR As Double = Math.Abs(arcR)
                                 ' A radius smaller than half the chord can't form an arc
                                 If success AndAlso rawR < (chordLen / 2.0 - 0.000000001) Then
                                     success = False  ' degenerate arc
@@ -326,7 +326,7 @@ Public Class GTools
                                     If lastMotionMode = "G2" Then
                                         dist = -dist
                                     End If
-                                    If tempR < 0 Then dist = -dist
+                                    If arcR < 0 Then dist = -dist
 
                                     centerX = midX + perpX * dist
                                     centerY = midY + perpY * dist
@@ -2202,145 +2202,145 @@ Public Class GTools
             For Each part In tokens
                 If String.IsNullOrWhiteSpace(part) Then Continue For
 
-                Dim paramType = part.Trim()
+                Dim word = part.Trim()
 
                 ' Normalize commands
                 For Each letter As Char In {"G"c, "M"c, "P"c, "T"c}
-                    If paramType.StartsWith(letter, StringComparison.OrdinalIgnoreCase) AndAlso paramType.Length > 1 Then
+                    If word.StartsWith(letter, StringComparison.OrdinalIgnoreCase) AndAlso word.Length > 1 Then
                         ' Leading zeros are stripped from G, M, P and T words only. Examples: G01
                         ' becomes G1, M03 becomes M3, and P0.5 becomes P.5, which still parses as
                         ' 0.5.
-                        Dim num = paramType.Substring(1).TrimStart("0"c) ' Strip leading zeroes
+                        Dim num = word.Substring(1).TrimStart("0"c) ' Strip leading zeroes
                         If num = "" Then num = "0" ' Ensure G0 is not stripped out
-                        paramType = letter & num
+                        word = letter & num
                         Exit For
                     End If
                 Next
 
                 Select Case True
-                    Case paramType.Equals("G90", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G90", StringComparison.OrdinalIgnoreCase)
                         useAbsolutePositioning = True
                         state.PositionMode = "G90"
 
-                    Case paramType.Equals("G91", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G91", StringComparison.OrdinalIgnoreCase)
                         useAbsolutePositioning = False
                         state.PositionMode = "G91"
 
-                    Case paramType.Equals("G20", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G20", StringComparison.OrdinalIgnoreCase)
                         state.UnitMode = "G20"
 
-                    Case paramType.Equals("G21", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G21", StringComparison.OrdinalIgnoreCase)
                         state.UnitMode = "G21"
 
-                    Case paramType.Equals("G17", StringComparison.OrdinalIgnoreCase) OrElse
-                     paramType.Equals("G18", StringComparison.OrdinalIgnoreCase) OrElse
-                     paramType.Equals("G19", StringComparison.OrdinalIgnoreCase)
-                        currentPlane = paramType
-                        state.Plane = paramType
+                    Case word.Equals("G17", StringComparison.OrdinalIgnoreCase) OrElse
+                     word.Equals("G18", StringComparison.OrdinalIgnoreCase) OrElse
+                     word.Equals("G19", StringComparison.OrdinalIgnoreCase)
+                        currentPlane = word
+                        state.Plane = word
 
-                    Case paramType.StartsWith("X", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("X", StringComparison.OrdinalIgnoreCase)
                         Dim xValue As Single
-                        If TryParseCoord(paramType, xValue) Then
+                        If TryParseCoord(word, xValue) Then
                             If useAbsolutePositioning Then currentX = xValue Else currentX += xValue
                             state.XUsed = True
                         End If
 
-                    Case paramType.StartsWith("Y", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("Y", StringComparison.OrdinalIgnoreCase)
                         Dim yValue As Single
-                        If TryParseCoord(paramType, yValue) Then
+                        If TryParseCoord(word, yValue) Then
                             If useAbsolutePositioning Then currentY = yValue Else currentY += yValue
                             state.YUsed = True
                         End If
 
-                    Case paramType.StartsWith("Z", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("Z", StringComparison.OrdinalIgnoreCase)
                         Dim zValue As Single
-                        If TryParseCoord(paramType, zValue) Then
+                        If TryParseCoord(word, zValue) Then
                             If useAbsolutePositioning Then currentZ = zValue Else currentZ += zValue
                             state.ZUsed = True
                         End If
 
-                    Case paramType.StartsWith("A", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("A", StringComparison.OrdinalIgnoreCase)
                         Dim aValue As Single
-                        If TryParseCoord(paramType, aValue) Then
+                        If TryParseCoord(word, aValue) Then
                             If useAbsolutePositioning Then currentA = aValue Else currentA += aValue
                             state.AUsed = True
                         End If
 
-                    Case paramType.StartsWith("B", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("B", StringComparison.OrdinalIgnoreCase)
                         Dim bValue As Single
-                        If TryParseCoord(paramType, bValue) Then
+                        If TryParseCoord(word, bValue) Then
                             If useAbsolutePositioning Then currentB = bValue Else currentB += bValue
                             state.BUsed = True
                         End If
 
-                    Case paramType.StartsWith("C", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("C", StringComparison.OrdinalIgnoreCase)
                         Dim cValue As Single
-                        If TryParseCoord(paramType, cValue) Then
+                        If TryParseCoord(word, cValue) Then
                             If useAbsolutePositioning Then currentC = cValue Else currentC += cValue
                             state.CUsed = True
                         End If
 
-                    Case paramType.Equals("M3", StringComparison.OrdinalIgnoreCase) OrElse
-                     paramType.Equals("M4", StringComparison.OrdinalIgnoreCase) OrElse
-                     paramType.Equals("M5", StringComparison.OrdinalIgnoreCase)
-                        currentSpindleState = paramType
+                    Case word.Equals("M3", StringComparison.OrdinalIgnoreCase) OrElse
+                     word.Equals("M4", StringComparison.OrdinalIgnoreCase) OrElse
+                     word.Equals("M5", StringComparison.OrdinalIgnoreCase)
+                        currentSpindleState = word
 
-                    Case paramType.StartsWith("F", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("F", StringComparison.OrdinalIgnoreCase)
                         Dim feedRate As Single
-                        If TryParseCoord(paramType, feedRate) Then currentFeedRate = feedRate
+                        If TryParseCoord(word, feedRate) Then currentFeedRate = feedRate
 
-                    Case paramType.StartsWith("S", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("S", StringComparison.OrdinalIgnoreCase)
                         Dim speedValue As Single
-                        If TryParseCoord(paramType, speedValue) Then spindleSpeed = speedValue
+                        If TryParseCoord(word, speedValue) Then spindleSpeed = speedValue
 
-                    Case paramType.Equals("G1", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G1", StringComparison.OrdinalIgnoreCase)
                         state.LastMotionType = "G1"
 
-                    Case paramType.Equals("G2", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G2", StringComparison.OrdinalIgnoreCase)
                         state.LastMotionType = "G2"
                         currentMode = "G2"
 
-                    Case paramType.Equals("G3", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G3", StringComparison.OrdinalIgnoreCase)
                         state.LastMotionType = "G3"
                         currentMode = "G3"
 
-                    Case paramType.Equals("G5", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G5", StringComparison.OrdinalIgnoreCase)
                         state.LastMotionType = "G5"
 
-                    Case paramType.StartsWith("I", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("I", StringComparison.OrdinalIgnoreCase)
                         ' Merely storing I,J,K arc center offsets, don't set XUsed here
                         Dim iValue As Single
-                        If TryParseCoord(paramType, iValue) Then
+                        If TryParseCoord(word, iValue) Then
                             currentIJK(0) = iValue
                         End If
 
-                    Case paramType.StartsWith("J", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("J", StringComparison.OrdinalIgnoreCase)
                         ' Merely storing I,J,K arc center offsets, don't set YUsed here
                         Dim jValue As Single
-                        If TryParseCoord(paramType, jValue) Then
+                        If TryParseCoord(word, jValue) Then
                             currentIJK(1) = jValue
                         End If
 
-                    Case paramType.StartsWith("K", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("K", StringComparison.OrdinalIgnoreCase)
                         ' Don't set ZUsed here; these are just offsets
                         Dim kValue As Single
-                        If TryParseCoord(paramType, kValue) Then
+                        If TryParseCoord(word, kValue) Then
                             currentIJK(2) = kValue
                         End If
-                    Case paramType.Equals("G4", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G4", StringComparison.OrdinalIgnoreCase)
                         state.DwellUsed = True
                     ' A P counts only while a G4 is waiting for it, from the same or an earlier
                     ' line. The longest dwell is kept; for example, G4 P2 followed by G4 P0.5
                     ' gives 2.
-                    Case paramType.StartsWith("P", StringComparison.OrdinalIgnoreCase) AndAlso state.DwellUsed = True
+                    Case word.StartsWith("P", StringComparison.OrdinalIgnoreCase) AndAlso state.DwellUsed = True
                         Dim dwell As Single
-                        If TryParseCoord(paramType, dwell) Then
+                        If TryParseCoord(word, dwell) Then
                             dwellDuration = Math.Max(dwellDuration, dwell)
                             state.DwellUsed = False
                         End If
-                    Case paramType.StartsWith("T", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("T", StringComparison.OrdinalIgnoreCase)
                         Dim tool As Integer
-                        If paramType.Length > 1 AndAlso Integer.TryParse(paramType.Substring(1), Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, tool) Then
+                        If word.Length > 1 AndAlso Integer.TryParse(word.Substring(1), Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, tool) Then
                             currentTool = "T" & tool.ToString()
                         End If
 

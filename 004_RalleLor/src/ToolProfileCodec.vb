@@ -205,7 +205,7 @@ Public Module ToolProfileCodec
 
         Dim table(tableSize - 1) As Double
         ' This is the head distance between adjacent samples: 12 samples over 22 mm gives 2 mm.
-        Dim step1 = cutLengthMm / (radii.Length - 1)
+        Dim sampleSpacing = cutLengthMm / (radii.Length - 1)
         For j = 0 To tableSize - 1
             ' Each query radius sits at the centre of its bin. With 64 entries and a maximum
             ' radius of 6.4, the first three are 0.05, 0.15 and 0.25.
@@ -219,9 +219,9 @@ Public Module ToolProfileCodec
                     End If
                     Dim r0 = radii(i - 1), r1 = radii(i)
                     If r1 - r0 < 0.000001 Then
-                        head = (i - 1) * step1
+                        head = (i - 1) * sampleSpacing
                     Else
-                        head = (i - 1 + (rq - r0) / (r1 - r0)) * step1
+                        head = (i - 1 + (rq - r0) / (r1 - r0)) * sampleSpacing
                     End If
                     Exit For
                 End If
