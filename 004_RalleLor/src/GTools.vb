@@ -1642,15 +1642,15 @@ Public Class GTools
                 If currentF > 0 Then
                     ' Straight moves use the 3D distance. Rapids are limited by the same F, capped
                     ' by the axis speeds.
-                    Dim arcLength As Double = 0.0
+                    Dim pathLength As Double = 0.0
                     Select Case lastMotionMode
                         Case 0, 1 ' Linear interpolation
                             Dim dx As Double = newX - currentX
                             Dim dy As Double = newY - currentY
                             Dim dz As Double = newZ - currentZ
-                            arcLength = Math.Sqrt(dx * dx + dy * dy + dz * dz)
-                            If arcLength > 0 Then
-                                totalTimeSec += CalculateMoveTimeWithAccel(arcLength, dx, dy, dz,
+                            pathLength = Math.Sqrt(dx * dx + dy * dy + dz * dz)
+                            If pathLength > 0 Then
+                                totalTimeSec += CalculateMoveTimeWithAccel(pathLength, dx, dy, dz,
                                                                         currentF, xMaxSpeed, yMaxSpeed, zMaxSpeed,
                                                                         xAccel, yAccel, zAccel)
                             End If
@@ -1672,10 +1672,10 @@ Public Class GTools
                                 ' chord, with Z ignored. Example: a half circle of R10 is 31.4
                                 ' long while its chord is 20. A full circle has no chord and takes
                                 ' them from its tangent at the start, (J, I).
-                                arcLength = Math.Abs(radius * deltaAngle)
+                                pathLength = Math.Abs(radius * deltaAngle)
                                 Dim fullCircle As Boolean = newX = currentX AndAlso newY = currentY
-                                If arcLength > 0 Then
-                                    totalTimeSec += CalculateMoveTimeWithAccel(arcLength, If(fullCircle, J, newX - currentX), If(fullCircle, I, newY - currentY), 0,
+                                If pathLength > 0 Then
+                                    totalTimeSec += CalculateMoveTimeWithAccel(pathLength, If(fullCircle, J, newX - currentX), If(fullCircle, I, newY - currentY), 0,
                                                                             currentF, xMaxSpeed, yMaxSpeed, zMaxSpeed,
                                                                             xAccel, yAccel, zAccel)
                                 End If
@@ -3040,7 +3040,7 @@ Public Class GTools
         gcode += FormattableString.Invariant($"S{RPM} ; Set spindle speed") & Environment.NewLine
         gcode += "G0 Z0 ; Move to safe height" & Environment.NewLine
 
-        Dim toolRadius As Double = pitch / 2
+        Dim circleRadius As Double = pitch / 2
         ' Generate G-code for each pass
         Dim depthPerPass As Double = totalDepth / numberOfPasses
         ' Each pass goes deeper by totalDepth / numberOfPasses. Example: depth 3 in 3 passes gives
@@ -3051,7 +3051,7 @@ Public Class GTools
             Dim depth As Double = -(pass) * depthPerPass
 
             ' Position the tool to start helical path
-            gcode += FormattableString.Invariant($"G0 X{-toolRadius} Y0 ; Position to start of helix") & Environment.NewLine
+            gcode += FormattableString.Invariant($"G0 X{-circleRadius} Y0 ; Position to start of helix") & Environment.NewLine
 
             ' Generate helical interpolation moves
             For angle As Integer = 0 To 359 Step 5
@@ -3061,7 +3061,7 @@ Public Class GTools
                 Dim currentDepth As Double = depth * (angle / 360) ' Gradual descent
                 ' Add helical interpolation move
                 gcode += FormattableString.Invariant($"G1 Z{currentDepth} ; Move down") & Environment.NewLine
-                gcode += "G3 I" & toolRadius.ToString(CultureInfo.InvariantCulture) & " J0 ; Counterclockwise circle" & Environment.NewLine
+                gcode += "G3 I" & circleRadius.ToString(CultureInfo.InvariantCulture) & " J0 ; Counterclockwise circle" & Environment.NewLine
 
             Next
 
