@@ -2713,7 +2713,7 @@ Public Class GTools
                     Case "G17", "G18", "G19" ' dont force rotation plane and detect the current plane
                         currentPlane = Token
                     Case "G68"
-                        ' Skip the extract rotation, legacy code replaced by user entry
+                        ' A forced rotation stands instead of the file's own G68 line
                         If ForceG68 Then Exit For ' ignore G68/69 inside the parsed file
 
                         rotationActive = True
