@@ -1,8 +1,6 @@
 Imports System.Text.RegularExpressions
 Imports System.Globalization
 Imports System.Drawing.Drawing2D
-Imports System.Windows.Media.Media3D
-Imports System.Windows.Media
 
 
 ''' <summary>
@@ -196,7 +194,7 @@ Public Class GTools
                 Dim currentMotionMode As String = ""
                 ' R starts as NaN and the has* flags record which words were present, so a line
                 ' without R can be told apart from R0.
-                Dim tempI As Double = 0.0, tempJ As Double = 0.0, tempR As Double = Double.NaN
+                Dim offsetI As Double = 0.0, offsetJ As Double = 0.0, arcR As Double = Double.NaN
                 Dim hasI As Boolean = False, hasJ As Boolean = False, hasR As Boolean = False
 
                 ' Default to the previous (unchanged) values
@@ -232,13 +230,13 @@ Public Class GTools
                             newY += yVal
                         End If
                     ElseIf token.StartsWith("I") Then
-                        tempI = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
+                        offsetI = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
                         hasI = True
                     ElseIf token.StartsWith("J") Then
-                        tempJ = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
+                        offsetJ = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
                         hasJ = True
                     ElseIf token.StartsWith("R") Then
-                        tempR = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
+                        arcR = Double.Parse(token.Substring(1), CultureInfo.InvariantCulture)
                         hasR = True
                     End If
                 Next
@@ -278,12 +276,12 @@ Public Class GTools
                             ' Determine which method we use to get the arc center/radius
                             If hasI OrElse hasJ Then
                                 ' -- Option A: Center by I/J
-                                centerX = currentX + tempI
-                                centerY = currentY + tempJ
+                                centerX = currentX + offsetI
+                                centerY = currentY + offsetJ
                                 ' The radius is the distance from the start to the I/J center. The
                                 ' end point only sets the end angle and is not checked against
                                 ' this radius.
-                                radius = Math.Sqrt(tempI * tempI + tempJ * tempJ)
+                                radius = Math.Sqrt(offsetI * offsetI + offsetJ * offsetJ)
 
                             ElseIf hasR Then
                                 '---------------------------------------------------------
@@ -301,7 +299,7 @@ Public Class GTools
 
                                 ' The sign of R is dropped here; a negative R, which asks for the
                                 ' arc over half a circle, flips the center's side below.
-                                Dim rawR As Double = Math.Abs(tempR)
+                                Dim rawR As Double = Math.Abs(arcR)
                                 ' A radius smaller than half the chord can't form an arc
                                 If success AndAlso rawR < (chordLen / 2.0 - 0.000000001) Then
                                     success = False  ' degenerate arc
@@ -328,7 +326,7 @@ Public Class GTools
                                     If lastMotionMode = "G2" Then
                                         dist = -dist
                                     End If
-                                    If tempR < 0 Then dist = -dist
+                                    If arcR < 0 Then dist = -dist
 
                                     centerX = midX + perpX * dist
                                     centerY = midY + perpY * dist
@@ -383,8 +381,8 @@ Public Class GTools
                                 ' end angles coincide. The second catches start and end points
                                 ' that coincide within 1e-6.
                                 Dim fullCircle As Boolean = (Math.Abs(Math.Abs(sweep) - 360.0) < 0.001) OrElse
-                                   (NearlyEqual(currentX, newX, 0.000001) AndAlso
-                                    NearlyEqual(currentY, newY, 0.000001) AndAlso
+                                   (NearlyEqual(currentX, newX, nearZero) AndAlso
+                                    NearlyEqual(currentY, newY, nearZero) AndAlso
                                     (hasI OrElse hasJ OrElse hasR))
                                 ' GDI+ arcs are given by the circle's bounding square: left, top
                                 ' and diameter.
@@ -1272,10 +1270,10 @@ Public Class GTools
             ' the cut depth. Example: Z from -3 to 5 gives range 8, offset 5 and depth 3.
             Dim ZOffset As Double = Math.Round(MaxZ, 4)
             Dim ZDepth As Double = Math.Round(Math.Abs(MinZ), 4)
-            Dim TLlist As String = ""
-            For Each TL As String In toollist
+            Dim toolListText As String = ""
+            For Each toolEntry As String In toollist
                 ' Every entry is followed by "|", as in "1:3|2:40|". No tools gives "".
-                TLlist &= TL.ToString & "|"
+                toolListText &= toolEntry & "|"
             Next
 
             ' Return the X range, Y range, and Z range
@@ -1292,7 +1290,7 @@ Public Class GTools
                 currentPositionMode,
                 spindleOnCode,
                 spindleOffCode,
-                TLlist) With {
+                toolListText) With {
                     .StockX = stockX,
                     .StockY = stockY,
                     .StockZ = stockZ
@@ -1335,14 +1333,14 @@ Public Class GTools
             ' direction. Example: counter-clockwise from 0 to 180 degrees the sweep is Pi. 90
             ' degrees lies at Pi/2 and is added; 270 lies at 3Pi/2 and is not. Clockwise between
             ' the same points reaches 270 after Pi/2 instead.
-            Dim clampedAngle As Double = If(clockwise, startAngle - angle, angle - startAngle)
-            Do While clampedAngle < 0
-                clampedAngle += 2 * Math.PI
+            Dim angleFromStart As Double = If(clockwise, startAngle - angle, angle - startAngle)
+            Do While angleFromStart < 0
+                angleFromStart += 2 * Math.PI
             Loop
-            Do While clampedAngle >= 2 * Math.PI
-                clampedAngle -= 2 * Math.PI
+            Do While angleFromStart >= 2 * Math.PI
+                angleFromStart -= 2 * Math.PI
             Loop
-            If clampedAngle <= sweep Then
+            If angleFromStart <= sweep Then
                 Dim qx As Single = cx + r * Math.Cos(angle)
                 Dim qy As Single = cy + r * Math.Sin(angle)
                 minX = Math.Min(minX, qx)
@@ -1562,8 +1560,8 @@ Public Class GTools
         ' Define a regex to capture command letter and numeric value
         Dim regex As Regex = New Regex("([A-Z])([-+]?\d*\.?\d+)", RegexOptions.IgnoreCase)
 
-        For Each glState As String In lines
-            Dim line As String = glState.Trim().ToUpper()
+        For Each rawLine As String In lines
+            Dim line As String = rawLine.Trim().ToUpper()
             If String.IsNullOrWhiteSpace(line) OrElse line.StartsWith("(") OrElse line.StartsWith(";") Then
                 Continue For
             End If
@@ -1644,15 +1642,15 @@ Public Class GTools
                 If currentF > 0 Then
                     ' Straight moves use the 3D distance. Rapids are limited by the same F, capped
                     ' by the axis speeds.
-                    Dim arcLength As Double = 0.0
+                    Dim pathLength As Double = 0.0
                     Select Case lastMotionMode
                         Case 0, 1 ' Linear interpolation
                             Dim dx As Double = newX - currentX
                             Dim dy As Double = newY - currentY
                             Dim dz As Double = newZ - currentZ
-                            arcLength = Math.Sqrt(dx * dx + dy * dy + dz * dz)
-                            If arcLength > 0 Then
-                                totalTimeSec += CalculateMoveTimeWithAccel(arcLength, dx, dy, dz,
+                            pathLength = Math.Sqrt(dx * dx + dy * dy + dz * dz)
+                            If pathLength > 0 Then
+                                totalTimeSec += CalculateMoveTimeWithAccel(pathLength, dx, dy, dz,
                                                                         currentF, xMaxSpeed, yMaxSpeed, zMaxSpeed,
                                                                         xAccel, yAccel, zAccel)
                             End If
@@ -1674,10 +1672,10 @@ Public Class GTools
                                 ' chord, with Z ignored. Example: a half circle of R10 is 31.4
                                 ' long while its chord is 20. A full circle has no chord and takes
                                 ' them from its tangent at the start, (J, I).
-                                arcLength = Math.Abs(radius * deltaAngle)
+                                pathLength = Math.Abs(radius * deltaAngle)
                                 Dim fullCircle As Boolean = newX = currentX AndAlso newY = currentY
-                                If arcLength > 0 Then
-                                    totalTimeSec += CalculateMoveTimeWithAccel(arcLength, If(fullCircle, J, newX - currentX), If(fullCircle, I, newY - currentY), 0,
+                                If pathLength > 0 Then
+                                    totalTimeSec += CalculateMoveTimeWithAccel(pathLength, If(fullCircle, J, newX - currentX), If(fullCircle, I, newY - currentY), 0,
                                                                             currentF, xMaxSpeed, yMaxSpeed, zMaxSpeed,
                                                                             xAccel, yAccel, zAccel)
                                 End If
@@ -1750,10 +1748,10 @@ Public Class GTools
             Return 2 * accelTime + constantTime
         Else
             ' Triangular profile (feed rate is not reached)
-            Dim effectiveArea As Double = Math.Sqrt(distance * effectiveAccel)
+            Dim peakSpeed As Double = Math.Sqrt(distance * effectiveAccel)
             ' The peak speed sqrt(d·a) is reached halfway, and the total time is 2·sqrt(d/a).
             ' Example: 0.5 mm at a 100 gives 0.141 s.
-            Return 2 * (effectiveArea / effectiveAccel)
+            Return 2 * (peakSpeed / effectiveAccel)
         End If
     End Function
 
@@ -1776,11 +1774,10 @@ Public Class GTools
         Public JobCutDepth As Single
         Public NumberOfLines As Integer
         ''' <summary>
-        ''' GetMaxSizeBounds passes its G20/G21 unit into this field and the G90/G91 position mode
-        ''' into JobUnit. Both hold the last value seen, or "" if none.
+        ''' UnitMode and PositionMode hold the last G20/G21 and G90/G91 seen, or "" if none.
         ''' </summary>
         Public UnitMode As String
-        Public JobUnit As String
+        Public PositionMode As String
         Public SpindleON As String
         Public SpindleOFF As String
         ' Tools used in the job, each as "tool:line number", separated by "|"
@@ -1791,7 +1788,7 @@ Public Class GTools
 
         ' Constructor to initialize all properties (dimensions and spindle codes included)
         Public Sub New(jobWidth As Single, jobLength As Single, jobHeight As Single, jobXOffset As Single, jobYOffset As Single, jobSafeZ As Single, jobCutDepth As Single, numberOfLines As Integer,
-                   UMode As String, JUnit As String, SON As String, SOFF As String, TList As String)
+                   unitMode As String, positionMode As String, spindleOn As String, spindleOff As String, toolList As String)
             ' Assign the calculated values
             Me.JobWidth = jobWidth
             Me.JobLength = jobLength
@@ -1803,11 +1800,11 @@ Public Class GTools
             Me.NumberOfLines = numberOfLines
 
             ' Assign the spindle codes passed in
-            Me.UnitMode = UMode
-            Me.JobUnit = JUnit
-            Me.SpindleON = SON
-            Me.SpindleOFF = SOFF
-            Me.ToolList = TList
+            Me.UnitMode = unitMode
+            Me.PositionMode = positionMode
+            Me.SpindleON = spindleOn
+            Me.SpindleOFF = spindleOff
+            Me.ToolList = toolList
 
         End Sub
     End Class
@@ -2172,7 +2169,7 @@ Public Class GTools
         Dim useAbsolutePositioning As Boolean = True ' Start with G90 as default
         Dim currentTool As String = "(No Tool # found)"
         Dim currentMode As String = Nothing
-        Dim currentI(2) As Single ' Array to store arc center offsets [I, J, K]
+        Dim currentIJK(2) As Single ' Array to store arc center offsets [I, J, K]
         Dim currentPlane As String = "G17" ' Default plane is G17
 
         ' Parse lines up to the desired line number
@@ -2205,145 +2202,145 @@ Public Class GTools
             For Each part In tokens
                 If String.IsNullOrWhiteSpace(part) Then Continue For
 
-                Dim paramType = part.Trim()
+                Dim word = part.Trim()
 
                 ' Normalize commands
                 For Each letter As Char In {"G"c, "M"c, "P"c, "T"c}
-                    If paramType.StartsWith(letter, StringComparison.OrdinalIgnoreCase) AndAlso paramType.Length > 1 Then
+                    If word.StartsWith(letter, StringComparison.OrdinalIgnoreCase) AndAlso word.Length > 1 Then
                         ' Leading zeros are stripped from G, M, P and T words only. Examples: G01
                         ' becomes G1, M03 becomes M3, and P0.5 becomes P.5, which still parses as
                         ' 0.5.
-                        Dim num = paramType.Substring(1).TrimStart("0"c) ' Strip leading zeroes
+                        Dim num = word.Substring(1).TrimStart("0"c) ' Strip leading zeroes
                         If num = "" Then num = "0" ' Ensure G0 is not stripped out
-                        paramType = letter & num
+                        word = letter & num
                         Exit For
                     End If
                 Next
 
                 Select Case True
-                    Case paramType.Equals("G90", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G90", StringComparison.OrdinalIgnoreCase)
                         useAbsolutePositioning = True
                         state.PositionMode = "G90"
 
-                    Case paramType.Equals("G91", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G91", StringComparison.OrdinalIgnoreCase)
                         useAbsolutePositioning = False
                         state.PositionMode = "G91"
 
-                    Case paramType.Equals("G20", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G20", StringComparison.OrdinalIgnoreCase)
                         state.UnitMode = "G20"
 
-                    Case paramType.Equals("G21", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G21", StringComparison.OrdinalIgnoreCase)
                         state.UnitMode = "G21"
 
-                    Case paramType.Equals("G17", StringComparison.OrdinalIgnoreCase) OrElse
-                     paramType.Equals("G18", StringComparison.OrdinalIgnoreCase) OrElse
-                     paramType.Equals("G19", StringComparison.OrdinalIgnoreCase)
-                        currentPlane = paramType
-                        state.Plane = paramType
+                    Case word.Equals("G17", StringComparison.OrdinalIgnoreCase) OrElse
+                     word.Equals("G18", StringComparison.OrdinalIgnoreCase) OrElse
+                     word.Equals("G19", StringComparison.OrdinalIgnoreCase)
+                        currentPlane = word
+                        state.Plane = word
 
-                    Case paramType.StartsWith("X", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("X", StringComparison.OrdinalIgnoreCase)
                         Dim xValue As Single
-                        If TryParseCoord(paramType, xValue) Then
+                        If TryParseCoord(word, xValue) Then
                             If useAbsolutePositioning Then currentX = xValue Else currentX += xValue
                             state.XUsed = True
                         End If
 
-                    Case paramType.StartsWith("Y", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("Y", StringComparison.OrdinalIgnoreCase)
                         Dim yValue As Single
-                        If TryParseCoord(paramType, yValue) Then
+                        If TryParseCoord(word, yValue) Then
                             If useAbsolutePositioning Then currentY = yValue Else currentY += yValue
                             state.YUsed = True
                         End If
 
-                    Case paramType.StartsWith("Z", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("Z", StringComparison.OrdinalIgnoreCase)
                         Dim zValue As Single
-                        If TryParseCoord(paramType, zValue) Then
+                        If TryParseCoord(word, zValue) Then
                             If useAbsolutePositioning Then currentZ = zValue Else currentZ += zValue
                             state.ZUsed = True
                         End If
 
-                    Case paramType.StartsWith("A", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("A", StringComparison.OrdinalIgnoreCase)
                         Dim aValue As Single
-                        If TryParseCoord(paramType, aValue) Then
+                        If TryParseCoord(word, aValue) Then
                             If useAbsolutePositioning Then currentA = aValue Else currentA += aValue
                             state.AUsed = True
                         End If
 
-                    Case paramType.StartsWith("B", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("B", StringComparison.OrdinalIgnoreCase)
                         Dim bValue As Single
-                        If TryParseCoord(paramType, bValue) Then
+                        If TryParseCoord(word, bValue) Then
                             If useAbsolutePositioning Then currentB = bValue Else currentB += bValue
                             state.BUsed = True
                         End If
 
-                    Case paramType.StartsWith("C", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("C", StringComparison.OrdinalIgnoreCase)
                         Dim cValue As Single
-                        If TryParseCoord(paramType, cValue) Then
+                        If TryParseCoord(word, cValue) Then
                             If useAbsolutePositioning Then currentC = cValue Else currentC += cValue
                             state.CUsed = True
                         End If
 
-                    Case paramType.Equals("M3", StringComparison.OrdinalIgnoreCase) OrElse
-                     paramType.Equals("M4", StringComparison.OrdinalIgnoreCase) OrElse
-                     paramType.Equals("M5", StringComparison.OrdinalIgnoreCase)
-                        currentSpindleState = paramType
+                    Case word.Equals("M3", StringComparison.OrdinalIgnoreCase) OrElse
+                     word.Equals("M4", StringComparison.OrdinalIgnoreCase) OrElse
+                     word.Equals("M5", StringComparison.OrdinalIgnoreCase)
+                        currentSpindleState = word
 
-                    Case paramType.StartsWith("F", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("F", StringComparison.OrdinalIgnoreCase)
                         Dim feedRate As Single
-                        If TryParseCoord(paramType, feedRate) Then currentFeedRate = feedRate
+                        If TryParseCoord(word, feedRate) Then currentFeedRate = feedRate
 
-                    Case paramType.StartsWith("S", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("S", StringComparison.OrdinalIgnoreCase)
                         Dim speedValue As Single
-                        If TryParseCoord(paramType, speedValue) Then spindleSpeed = speedValue
+                        If TryParseCoord(word, speedValue) Then spindleSpeed = speedValue
 
-                    Case paramType.Equals("G1", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G1", StringComparison.OrdinalIgnoreCase)
                         state.LastMotionType = "G1"
 
-                    Case paramType.Equals("G2", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G2", StringComparison.OrdinalIgnoreCase)
                         state.LastMotionType = "G2"
                         currentMode = "G2"
 
-                    Case paramType.Equals("G3", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G3", StringComparison.OrdinalIgnoreCase)
                         state.LastMotionType = "G3"
                         currentMode = "G3"
 
-                    Case paramType.Equals("G5", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G5", StringComparison.OrdinalIgnoreCase)
                         state.LastMotionType = "G5"
 
-                    Case paramType.StartsWith("I", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("I", StringComparison.OrdinalIgnoreCase)
                         ' Merely storing I,J,K arc center offsets, don't set XUsed here
                         Dim iValue As Single
-                        If TryParseCoord(paramType, iValue) Then
-                            currentI(0) = iValue
+                        If TryParseCoord(word, iValue) Then
+                            currentIJK(0) = iValue
                         End If
 
-                    Case paramType.StartsWith("J", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("J", StringComparison.OrdinalIgnoreCase)
                         ' Merely storing I,J,K arc center offsets, don't set YUsed here
                         Dim jValue As Single
-                        If TryParseCoord(paramType, jValue) Then
-                            currentI(1) = jValue
+                        If TryParseCoord(word, jValue) Then
+                            currentIJK(1) = jValue
                         End If
 
-                    Case paramType.StartsWith("K", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("K", StringComparison.OrdinalIgnoreCase)
                         ' Don't set ZUsed here; these are just offsets
                         Dim kValue As Single
-                        If TryParseCoord(paramType, kValue) Then
-                            currentI(2) = kValue
+                        If TryParseCoord(word, kValue) Then
+                            currentIJK(2) = kValue
                         End If
-                    Case paramType.Equals("G4", StringComparison.OrdinalIgnoreCase)
+                    Case word.Equals("G4", StringComparison.OrdinalIgnoreCase)
                         state.DwellUsed = True
                     ' A P counts only while a G4 is waiting for it, from the same or an earlier
                     ' line. The longest dwell is kept; for example, G4 P2 followed by G4 P0.5
                     ' gives 2.
-                    Case paramType.StartsWith("P", StringComparison.OrdinalIgnoreCase) AndAlso state.DwellUsed = True
+                    Case word.StartsWith("P", StringComparison.OrdinalIgnoreCase) AndAlso state.DwellUsed = True
                         Dim dwell As Single
-                        If TryParseCoord(paramType, dwell) Then
+                        If TryParseCoord(word, dwell) Then
                             dwellDuration = Math.Max(dwellDuration, dwell)
                             state.DwellUsed = False
                         End If
-                    Case paramType.StartsWith("T", StringComparison.OrdinalIgnoreCase)
+                    Case word.StartsWith("T", StringComparison.OrdinalIgnoreCase)
                         Dim tool As Integer
-                        If paramType.Length > 1 AndAlso Integer.TryParse(paramType.Substring(1), Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, tool) Then
+                        If word.Length > 1 AndAlso Integer.TryParse(word.Substring(1), Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, tool) Then
                             currentTool = "T" & tool.ToString()
                         End If
 
@@ -2351,18 +2348,18 @@ Public Class GTools
             Next
 
             ' Process arc movements if currentMode is G2 or G3
-            If currentMode IsNot Nothing AndAlso currentI IsNot Nothing Then
+            If currentMode IsNot Nothing AndAlso currentIJK IsNot Nothing Then
                 ' currentMode is set only by a G2 or G3 word on this line and is cleared below.
                 ' Lines that continue an arc without repeating G2/G3 are therefore not handled
                 ' here.
-                Dim endPoint = CalculateArcEndpoint(currentX, currentY, currentZ, currentI, currentMode, currentPlane)
+                Dim endPoint = CalculateArcEndpoint(currentX, currentY, currentZ, currentIJK, currentMode, currentPlane)
                 currentX = endPoint(0)
                 currentY = endPoint(1)
                 currentZ = endPoint(2)
 
                 ' Reset values
                 currentMode = Nothing
-                currentI = New Single(2) {} ' Reset arc center offsets
+                currentIJK = New Single(2) {} ' Reset arc center offsets
             End If
         Next
 
@@ -2381,9 +2378,9 @@ Public Class GTools
         state.Plane = currentPlane
         state.MaxDwellDuration = dwellDuration
         state.CurrentTool = currentTool
-        state.LastI = currentI(0)
-        state.LastJ = currentI(1)
-        state.LastK = currentI(2)
+        state.LastI = currentIJK(0)
+        state.LastJ = currentIJK(1)
+        state.LastK = currentIJK(2)
 
         Return state
     End Function
@@ -2716,7 +2713,7 @@ Public Class GTools
                     Case "G17", "G18", "G19" ' dont force rotation plane and detect the current plane
                         currentPlane = Token
                     Case "G68"
-                        ' Skip the extract rotation, legacy code replaced by user entry
+                        ' A forced rotation stands instead of the file's own G68 line
                         If ForceG68 Then Exit For ' ignore G68/69 inside the parsed file
 
                         rotationActive = True
@@ -3043,19 +3040,18 @@ Public Class GTools
         gcode += FormattableString.Invariant($"S{RPM} ; Set spindle speed") & Environment.NewLine
         gcode += "G0 Z0 ; Move to safe height" & Environment.NewLine
 
-        Dim toolRadius As Double = pitch / 2
+        Dim circleRadius As Double = pitch / 2
         ' Generate G-code for each pass
         Dim depthPerPass As Double = totalDepth / numberOfPasses
         ' Each pass goes deeper by totalDepth / numberOfPasses. Example: depth 3 in 3 passes gives
         ' passes ending at -1, -2 and -3. With numberOfPasses 0 the loop does not run and only the
         ' header and final retraction are written.
-        For loopvar As Integer = 1 To numberOfPasses
+        For pass As Integer = 1 To numberOfPasses
 
-            Dim depth As Double = -(loopvar) * depthPerPass
-            Dim passSteps As Double = depthPerPass / 360
+            Dim depth As Double = -(pass) * depthPerPass
 
             ' Position the tool to start helical path
-            gcode += FormattableString.Invariant($"G0 X{-toolRadius} Y0 ; Position to start of helix") & Environment.NewLine
+            gcode += FormattableString.Invariant($"G0 X{-circleRadius} Y0 ; Position to start of helix") & Environment.NewLine
 
             ' Generate helical interpolation moves
             For angle As Integer = 0 To 359 Step 5
@@ -3065,7 +3061,7 @@ Public Class GTools
                 Dim currentDepth As Double = depth * (angle / 360) ' Gradual descent
                 ' Add helical interpolation move
                 gcode += FormattableString.Invariant($"G1 Z{currentDepth} ; Move down") & Environment.NewLine
-                gcode += "G3 I" & toolRadius.ToString(CultureInfo.InvariantCulture) & " J0 ; Counterclockwise circle" & Environment.NewLine
+                gcode += "G3 I" & circleRadius.ToString(CultureInfo.InvariantCulture) & " J0 ; Counterclockwise circle" & Environment.NewLine
 
             Next
 
@@ -3129,7 +3125,7 @@ Public Class GTools
         gcode.AppendLine(FormattableString.Invariant($"G01 F{plungeFeedRate} Z{stepDepth:F2}")) ' Plunge
 
         ' Each block is written on one line, its words separated by spaces
-        Dim lineBreak As String = " "
+        Dim wordSeparator As String = " "
         Dim blockEnd As String = ""
 
         ' Helical interpolation path
@@ -3139,15 +3135,15 @@ Public Class GTools
             ' to 7, so 8 passes and 16 arcs ending at Z stepDepth - 12. Math.Round rounds halves to
             ' even, so 2.5 gives 2.
             gcode.AppendLine(FormattableString.Invariant($"G02 F{feedRate}") &
-                             lineBreak & FormattableString.Invariant($"X{majorDiameter / 2} Y0") &
-                             lineBreak & FormattableString.Invariant($"I{helicalRadius} J0") &
-                             lineBreak & FormattableString.Invariant($"Z{stepDepth - pitch * i:F2}") &
+                             wordSeparator & FormattableString.Invariant($"X{majorDiameter / 2} Y0") &
+                             wordSeparator & FormattableString.Invariant($"I{helicalRadius} J0") &
+                             wordSeparator & FormattableString.Invariant($"Z{stepDepth - pitch * i:F2}") &
                              blockEnd)
 
             gcode.AppendLine(FormattableString.Invariant($"G03 F{feedRate}") &
-                             lineBreak & FormattableString.Invariant($"X{majorDiameter / 2} Y0") &
-                             lineBreak & FormattableString.Invariant($"I{-helicalRadius} J0") &
-                             lineBreak & FormattableString.Invariant($"Z{stepDepth - pitch * (i + 1):F2}") &
+                             wordSeparator & FormattableString.Invariant($"X{majorDiameter / 2} Y0") &
+                             wordSeparator & FormattableString.Invariant($"I{-helicalRadius} J0") &
+                             wordSeparator & FormattableString.Invariant($"Z{stepDepth - pitch * (i + 1):F2}") &
                              blockEnd)
         Next
 
