@@ -22,7 +22,7 @@ Module Program
         End If
         Console.WriteLine("Job size (X x Y x Z): {0} x {1} x {2}", job.JobWidth, job.JobLength, job.JobHeight)
         Console.WriteLine("Offsets: X {0}, Y {1}; safe Z {2}; cut depth {3}", job.JobXOffset, job.JobYOffset, job.JobSafeZ, job.JobCutDepth)
-        Console.WriteLine("Lines: {0}; units {1}; positioning {2}", job.NumberOfLines, job.UnitMode, job.PositionMode)
+        Console.WriteLine("Lines: {0}; units {1}; positioning {2}", job.NumberOfLines, job.UnitMode, job.JobUnit)
         Console.WriteLine("Spindle on {0}, off {1}", job.SpindleON, job.SpindleOFF)
         For Each entry In job.ToolList.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim parts = entry.Split(":"c)

@@ -1774,10 +1774,11 @@ Public Class GTools
         Public JobCutDepth As Single
         Public NumberOfLines As Integer
         ''' <summary>
-        ''' UnitMode and PositionMode hold the last G20/G21 and G90/G91 seen, or "" if none.
+        ''' GetMaxSizeBounds passes its G20/G21 unit into this field and the G90/G91 position mode
+        ''' into JobUnit. Both hold the last value seen, or "" if none.
         ''' </summary>
         Public UnitMode As String
-        Public PositionMode As String
+        Public JobUnit As String
         Public SpindleON As String
         Public SpindleOFF As String
         ' Tools used in the job, each as "tool:line number", separated by "|"
@@ -1801,7 +1802,7 @@ Public Class GTools
 
             ' Assign the spindle codes passed in
             Me.UnitMode = unitMode
-            Me.PositionMode = positionMode
+            Me.JobUnit = positionMode
             Me.SpindleON = spindleOn
             Me.SpindleOFF = spindleOff
             Me.ToolList = toolList

@@ -358,7 +358,7 @@ Public Class GToolsTests
         Assert.Equal("M4", job.SpindleON)
         Assert.Equal("M5", job.SpindleOFF)
         Assert.Equal("G21", job.UnitMode)
-        Assert.Equal("G91", job.PositionMode)
+        Assert.Equal("G91", job.JobUnit)
         Assert.Equal("M3", g.GetMaxSizeBounds("M03" & vbLf & "G1 X1").SpindleON)
     End Sub
 
