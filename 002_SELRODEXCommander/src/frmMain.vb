@@ -15,7 +15,7 @@ Public Class frmMain
     Public EULAOK As Boolean = False
     Public Homeval As Boolean = False
 
-    Private Sub Form1_Load(ByVal e As System.Object, ByVal o As System.EventArgs) Handles Me.Load
+    Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.None
         Me.Show()
@@ -37,10 +37,10 @@ Public Class frmMain
     End Sub
 
 
-    Private Function CheckForProcess(e As Object) As Boolean
+    Private Function CheckForProcess(processName As Object) As Boolean
 
         ' The lookup also finds this process, so another copy makes two.
-        If Process.GetProcessesByName(e).Count > 1 Then
+        If Process.GetProcessesByName(processName).Count > 1 Then
             Return True
         Else
             Return False
@@ -146,20 +146,20 @@ Public Class frmMain
         tmrSplash.Enabled = True
     End Sub
 
-    Private Sub tmrSplash_Tick(ByVal e As System.Object, ByVal o As System.EventArgs) Handles tmrSplash.Tick
+    Private Sub tmrSplash_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrSplash.Tick
         Process.Start(AppPath & "\SELRODEXCommanderLocal.exe")
         Application.DoEvents()
         Me.Close()
     End Sub
 
-    Private Sub cmdCancel_Click(ByVal e As Object, ByVal o As System.EventArgs) Handles cmdCancel.Click
+    Private Sub cmdCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
         On Error Resume Next
         lblResponse.Text = "Canceling..."
         HTTP.Cancel()
         tmrSplash.Enabled = True
     End Sub
 
-    Private Sub tmrTimeout_Tick(ByVal e As System.Object, ByVal o As System.EventArgs) Handles tmrTimeout.Tick
+    Private Sub tmrTimeout_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrTimeout.Tick
         lblResponse.Text = "Server cannot be contacted at this time"
         tmrTimeout.Enabled = False
         tmrSplash.Enabled = True
