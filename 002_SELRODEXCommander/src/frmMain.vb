@@ -102,7 +102,7 @@ Public Class frmMain
             cmdCancel.Visible = False
         Else
             For index As Integer = 1 To Items.Count - 1
-                FilesToDown.Add(Items(index).ToString)
+                FilesToDown.Add(Items(index))
             Next
 
             tmrTimeout.Enabled = False
