@@ -7,7 +7,7 @@ Public Class frmMain
 
     Public WithEvents HTTP As New pelvifen.http_downloader
 
-    Dim Chk As Object = True
+    Dim DownloadOK As Object = True
     Dim FilesToDown As New List(Of String)
 
     Public FoundDevice As Boolean = False
@@ -138,7 +138,7 @@ Public Class frmMain
     End Sub
 
     Private Sub HTTP_DownloadProgress(ByVal item As SELRODEXCommander.pelvifen.http_downloaderItem, ByVal Filepath As String)
-        If Chk = True Then
+        If DownloadOK = True Then
             lblResponse.Text = "Download was successful!..."
         Else
             lblResponse.Text = "Sorry download failed, check path?..."
