@@ -84,11 +84,11 @@ Public Class frmMain
 
         HTTP.DownloadURLitems.Clear()
 
-        Dim Service As IO.StreamReader = New IO.StreamReader(AppPath & "VersionCheck.txt")
-        Dim Contents As String = Service.ReadToEnd
+        Dim VersionFile As IO.StreamReader = New IO.StreamReader(AppPath & "VersionCheck.txt")
+        Dim Contents As String = VersionFile.ReadToEnd
         Dim Items As String() = Split(Contents, vbCrLf)
-        Service.Close()
-        Service.Dispose()
+        VersionFile.Close()
+        VersionFile.Dispose()
         SCNewVer = CDbl(Items(0))
 
         Application.DoEvents()
