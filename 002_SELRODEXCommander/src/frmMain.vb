@@ -7,7 +7,7 @@ Public Class frmMain
 
     Public WithEvents HTTP As New pelvifen.http_downloader
 
-    Dim Chk As Object = True
+    Dim DownloadOK As Object = True
     Dim FilesToDown As New List(Of String)
 
     Public FoundDevice As Boolean = False
@@ -15,7 +15,7 @@ Public Class frmMain
     Public EULAOK As Boolean = False
     Public Homeval As Boolean = False
 
-    Private Sub Form1_Load(ByVal e As System.Object, ByVal o As System.EventArgs) Handles Me.Load
+    Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.None
         Me.Show()
@@ -37,10 +37,10 @@ Public Class frmMain
     End Sub
 
 
-    Private Function CheckForProcess(e As Object) As Boolean
+    Private Function CheckForProcess(processName As Object) As Boolean
 
         ' The lookup also finds this process, so another copy makes two.
-        If Process.GetProcessesByName(e).Count > 1 Then
+        If Process.GetProcessesByName(processName).Count > 1 Then
             Return True
         Else
             Return False
@@ -84,11 +84,11 @@ Public Class frmMain
 
         HTTP.DownloadURLitems.Clear()
 
-        Dim Service As IO.StreamReader = New IO.StreamReader(AppPath & "VersionCheck.txt")
-        Dim Contents As String = Service.ReadToEnd
+        Dim VersionFile As IO.StreamReader = New IO.StreamReader(AppPath & "VersionCheck.txt")
+        Dim Contents As String = VersionFile.ReadToEnd
         Dim Items As String() = Split(Contents, vbCrLf)
-        Service.Close()
-        Service.Dispose()
+        VersionFile.Close()
+        VersionFile.Dispose()
         SCNewVer = CDbl(Items(0))
 
         Application.DoEvents()
@@ -102,7 +102,7 @@ Public Class frmMain
             cmdCancel.Visible = False
         Else
             For index As Integer = 1 To Items.Count - 1
-                FilesToDown.Add(Items(index).ToString)
+                FilesToDown.Add(Items(index))
             Next
 
             tmrTimeout.Enabled = False
@@ -138,7 +138,7 @@ Public Class frmMain
     End Sub
 
     Private Sub HTTP_DownloadProgress(ByVal item As SELRODEXCommander.pelvifen.http_downloaderItem, ByVal Filepath As String)
-        If Chk = True Then
+        If DownloadOK = True Then
             lblResponse.Text = "Download was successful!..."
         Else
             lblResponse.Text = "Sorry download failed, check path?..."
@@ -146,20 +146,20 @@ Public Class frmMain
         tmrSplash.Enabled = True
     End Sub
 
-    Private Sub tmrSplash_Tick(ByVal e As System.Object, ByVal o As System.EventArgs) Handles tmrSplash.Tick
+    Private Sub tmrSplash_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrSplash.Tick
         Process.Start(AppPath & "\SELRODEXCommanderLocal.exe")
         Application.DoEvents()
         Me.Close()
     End Sub
 
-    Private Sub cmdCancel_Click(ByVal e As Object, ByVal o As System.EventArgs) Handles cmdCancel.Click
+    Private Sub cmdCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
         On Error Resume Next
         lblResponse.Text = "Canceling..."
         HTTP.Cancel()
         tmrSplash.Enabled = True
     End Sub
 
-    Private Sub tmrTimeout_Tick(ByVal e As System.Object, ByVal o As System.EventArgs) Handles tmrTimeout.Tick
+    Private Sub tmrTimeout_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrTimeout.Tick
         lblResponse.Text = "Server cannot be contacted at this time"
         tmrTimeout.Enabled = False
         tmrSplash.Enabled = True
