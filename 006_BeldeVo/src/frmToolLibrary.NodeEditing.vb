@@ -2,12 +2,6 @@ Imports System.Windows.Forms.ListView
 Imports System.Windows.Forms.TabControl
 Imports System.Threading
 
-Imports SharedCode.Utils
-Imports IXRORA
-Imports SharedCode
-Imports BeldeVo.Utils
-Imports BeldeVo.Database
-
 Partial Public Class frmToolLibrary
     Inherits System.Windows.Forms.Form
     '***********************************************************************************
