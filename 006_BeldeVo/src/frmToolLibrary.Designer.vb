@@ -1,7 +1,7 @@
 Partial Class frmToolLibrary
     Inherits System.Windows.Forms.Form
 
-    Friend WithEvents Panel2 As System.Windows.Forms.Panel
+    Friend WithEvents pnlButtons As System.Windows.Forms.Panel
     Friend WithEvents lblStatus As System.Windows.Forms.Label
     Friend WithEvents tvTools As System.Windows.Forms.TreeView
     Friend WithEvents imList As System.Windows.Forms.ImageList
@@ -14,8 +14,8 @@ Partial Class frmToolLibrary
     Friend WithEvents tpVbit As System.Windows.Forms.TabPage
     Friend WithEvents tpCove As System.Windows.Forms.TabPage
     Friend WithEvents pbFlat As System.Windows.Forms.PictureBox
-    Friend WithEvents tpMain As System.Windows.Forms.TabPage
-    Friend WithEvents tpGroup As System.Windows.Forms.TabPage
+    Friend WithEvents tpToolbox As System.Windows.Forms.TabPage
+    Friend WithEvents tpToolset As System.Windows.Forms.TabPage
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents Label2 As System.Windows.Forms.Label
     Friend WithEvents PictureBox1 As System.Windows.Forms.PictureBox
@@ -82,35 +82,35 @@ Partial Class frmToolLibrary
         imList.Images.Add(New Bitmap(1, 1)) : imList.Images.Add(New Bitmap(1, 1)) : imList.Images.Add(New Bitmap(1, 1))
         tvTools = New TreeView With {.Dock = DockStyle.Left, .Width = 260, .ImageList = imList, .HideSelection = False}
         tcMain = New TabControl With {.Dock = DockStyle.Fill}
-        Panel2 = New Panel With {.Dock = DockStyle.Bottom, .Height = 40}
-        cmdNewToolBox = Btn(Panel2, "New Toolbox", 12, 8)
-        cmdImportToolbox = Btn(Panel2, "Import Toolbox", 130, 8)
-        cmdSelectTool = Btn(Panel2, "Select Tool", 248, 8) : cmdSelectTool.Visible = False
-        cmdDeleteNode = Btn(Panel2, "Delete Node", 366, 8) : cmdDeleteNode.Visible = False
-        cmdClose = Btn(Panel2, "Close", 484, 8)
+        pnlButtons = New Panel With {.Dock = DockStyle.Bottom, .Height = 40}
+        cmdNewToolBox = Btn(pnlButtons, "New Toolbox", 12, 8)
+        cmdImportToolbox = Btn(pnlButtons, "Import Toolbox", 130, 8)
+        cmdSelectTool = Btn(pnlButtons, "Select Tool", 248, 8) : cmdSelectTool.Visible = False
+        cmdDeleteNode = Btn(pnlButtons, "Delete Node", 366, 8) : cmdDeleteNode.Visible = False
+        cmdClose = Btn(pnlButtons, "Close", 484, 8)
         ' Pages in the order the code indexes them.
-        tpMain = New TabPage("Toolbox") : tpGroup = New TabPage("Toolset") : tpNewEndmill = New TabPage("New Tool")
+        tpToolbox = New TabPage("Toolbox") : tpToolset = New TabPage("Toolset") : tpNewEndmill = New TabPage("New Tool")
         tpFlat = New TabPage("Flat") : tpBallnose = New TabPage("Ballnose") : tpBowl = New TabPage("Bowl") : tpVcarving = New TabPage("V-carving")
         tpTapered = New TabPage("Tapered ballnose") : tpVbit = New TabPage("V-engrave") : tpCove = New TabPage("Cove") : tpInfo = New TabPage("Info")
-        tcMain.TabPages.AddRange({tpMain, tpGroup, tpNewEndmill, tpFlat, tpBallnose, tpBowl, tpVcarving, tpTapered, tpVbit, tpCove, tpInfo})
+        tcMain.TabPages.AddRange({tpToolbox, tpToolset, tpNewEndmill, tpFlat, tpBallnose, tpBowl, tpVcarving, tpTapered, tpVbit, tpCove, tpInfo})
 
         ' Toolbox page (0)
-        txtToolboxName = New TextBox : Label102 = Row(tpMain, 0, 0, "Name", txtToolboxName)
-        txtToolboxVendor = New TextBox : Label101 = Row(tpMain, 0, 1, "Vendor", txtToolboxVendor)
-        txtToolboxURL = New TextBox : Label103 = Row(tpMain, 0, 2, "URL", txtToolboxURL)
-        txtToolboxPhone = New TextBox : Label104 = Row(tpMain, 0, 3, "Phone", txtToolboxPhone)
-        txtToolboxNotes = New TextBox With {.Multiline = True, .Height = 120} : Label100 = Row(tpMain, 0, 4, "Notes", txtToolboxNotes)
-        cmdToolbox = Btn(tpMain, "Create Toolbox", 12, 290) : cmdToolboxURL = Btn(tpMain, "Open URL", 130, 290)
-        cmdNewToolset = Btn(tpMain, "New Toolset", 248, 290) : cmdNewToolset.Visible = False
-        cmdDeleteToolbox = Btn(tpMain, "Delete Toolbox", 12, 325) : cmdExportToolbox = Btn(tpMain, "Export Toolbox", 130, 325)
+        txtToolboxName = New TextBox : Label102 = Row(tpToolbox, 0, 0, "Name", txtToolboxName)
+        txtToolboxVendor = New TextBox : Label101 = Row(tpToolbox, 0, 1, "Vendor", txtToolboxVendor)
+        txtToolboxURL = New TextBox : Label103 = Row(tpToolbox, 0, 2, "URL", txtToolboxURL)
+        txtToolboxPhone = New TextBox : Label104 = Row(tpToolbox, 0, 3, "Phone", txtToolboxPhone)
+        txtToolboxNotes = New TextBox With {.Multiline = True, .Height = 120} : Label100 = Row(tpToolbox, 0, 4, "Notes", txtToolboxNotes)
+        cmdToolbox = Btn(tpToolbox, "Create Toolbox", 12, 290) : cmdToolboxURL = Btn(tpToolbox, "Open URL", 130, 290)
+        cmdNewToolset = Btn(tpToolbox, "New Toolset", 248, 290) : cmdNewToolset.Visible = False
+        cmdDeleteToolbox = Btn(tpToolbox, "Delete Toolbox", 12, 325) : cmdExportToolbox = Btn(tpToolbox, "Export Toolbox", 130, 325)
 
         ' Toolset page (1)
-        txtToolSetName = New TextBox : Label109 = Row(tpGroup, 0, 0, "Name", txtToolSetName)
-        txtToolsetURL = New TextBox : Label106 = Row(tpGroup, 0, 1, "URL", txtToolsetURL)
-        txtToolSetNotes = New TextBox With {.Multiline = True, .Height = 120} : Label107 = Row(tpGroup, 0, 2, "Notes", txtToolSetNotes)
-        cmdToolSet = Btn(tpGroup, "Create Toolset", 12, 230) : cmdToolSetURL = Btn(tpGroup, "Open URL", 130, 230)
-        cmdAddTool = Btn(tpGroup, "Add Tool", 12, 265) : cmdAddTool.Visible = False
-        cmdDeleteToolset = Btn(tpGroup, "Delete Toolset", 130, 265) : cmdDeleteToolset.Visible = False
+        txtToolSetName = New TextBox : Label109 = Row(tpToolset, 0, 0, "Name", txtToolSetName)
+        txtToolsetURL = New TextBox : Label106 = Row(tpToolset, 0, 1, "URL", txtToolsetURL)
+        txtToolSetNotes = New TextBox With {.Multiline = True, .Height = 120} : Label107 = Row(tpToolset, 0, 2, "Notes", txtToolSetNotes)
+        cmdToolSet = Btn(tpToolset, "Create Toolset", 12, 230) : cmdToolSetURL = Btn(tpToolset, "Open URL", 130, 230)
+        cmdAddTool = Btn(tpToolset, "Add Tool", 12, 265) : cmdAddTool.Visible = False
+        cmdDeleteToolset = Btn(tpToolset, "Delete Toolset", 130, 265) : cmdDeleteToolset.Visible = False
 
         ' Tool type chooser (2): each kind's panel, icon and label carry its Tag.
         ToolTypePanel1 = New Panel : ToolTypeIcon1 = New PictureBox : ToolTypeLabel1 = New Label : ToolTypeBox(ToolTypePanel1, ToolTypeIcon1, ToolTypeLabel1, 0, "F", "Flat")
@@ -234,7 +234,7 @@ Partial Class frmToolLibrary
         numCoveRadian = Num(1000, 3) : Label117 = Row(tpCove, 1, 5, "Cove radius", numCoveRadian)
         cmdCoveSave = Btn(tpCove, "Save", 12, 350) : cmdCoveDelete = Btn(tpCove, "Delete", 130, 350) : cmdCoveURL = Btn(tpCove, "Open URL", 248, 350)
 
-        Controls.Add(tcMain) : Controls.Add(tvTools) : Controls.Add(Panel2)
+        Controls.Add(tcMain) : Controls.Add(tvTools) : Controls.Add(pnlButtons)
         ClientSize = New Size(960, 480)
         Text = "Tool Library"
     End Sub
