@@ -96,7 +96,7 @@ Partial Public Class frmToolLibrary
     End Sub
 
     'Delete individual tool item
-    Private Sub cmdFlatDelete_Click(sender As Object, e As EventArgs) Handles cmdFlatDelete.Click, cmdBNDelete.Click, cmdBowlDelete.Click, cmdVCDelete.Click, cmdTBNDelete.Click, cmdVEDelete.Click, cmdCoveDelete.Click
+    Private Sub cmdToolDelete_Click(sender As Object, e As EventArgs) Handles cmdFlatDelete.Click, cmdBNDelete.Click, cmdBowlDelete.Click, cmdVCDelete.Click, cmdTBNDelete.Click, cmdVEDelete.Click, cmdCoveDelete.Click
         'Ask for confirmation before deleting anything
         Dim uOp = MsgBox("Are you sure you want to delete this Tool?", MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question, "Delete Tool")
 

@@ -436,7 +436,7 @@ Partial Public Class frmToolLibrary
     '***********************************************************************************
 #Region "Form Action Controls"
     '***********************************************************************************
-    Private Sub cmdNewGroup_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdNewToolBox.Click
+    Private Sub cmdNewToolBox_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdNewToolBox.Click
 
 
         ' Clearing the box makes cmdNewToolset_Click refuse until a toolbox is selected again.
@@ -594,7 +594,7 @@ Partial Public Class frmToolLibrary
             Exit Sub
         End If
 
-        ' This check also covers the state right after cmdNewGroup_Click, which clears
+        ' This check also covers the state right after cmdNewToolBox_Click, which clears
         ' CurrentToolBox.
         If CurrentToolBox = "" Then
             MsgBox("Please choose a Toolset to add a new tool into. Simply click on the Toolbox in the list you want to add it to.", MsgBoxStyle.Exclamation, "No Toolbox selected")

@@ -41,7 +41,7 @@ Partial Public Class frmToolLibrary
 
     End Sub
 
-    Private Sub NewToolClicked(sender As Object, e As System.EventArgs) Handles ToolTypeLabel1.Click, _
+    Private Sub ToolTypeClicked(sender As Object, e As System.EventArgs) Handles ToolTypeLabel1.Click, _
                                                                                          ToolTypeLabel2.Click, _
                                                                                          ToolTypeLabel3.Click, _
                                                                                          ToolTypeLabel4.Click, _
