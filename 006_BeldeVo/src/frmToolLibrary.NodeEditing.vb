@@ -130,15 +130,15 @@ Partial Public Class frmToolLibrary
                 tcMain.SelectedIndex = 0
 
                 'check if is the registered user toolbox or the default box, then lock it if neccessary:
-                Dim LockControls As Boolean = True
+                Dim Editable As Boolean = True
 
-                ' Despite its name, LockControls = True leaves the fields editable. It becomes
-                ' False only for the registered default toolbox when vendor mode is off.
-                If CurrentToolBox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
-                txtToolboxURL.Enabled = LockControls
-                txtToolboxNotes.ReadOnly = Not LockControls
-                txtToolboxVendor.Enabled = LockControls
-                txtToolboxPhone.Enabled = LockControls
+                ' The fields stay editable except for the registered default toolbox when vendor
+                ' mode is off.
+                If CurrentToolBox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
+                txtToolboxURL.Enabled = Editable
+                txtToolboxNotes.ReadOnly = Not Editable
+                txtToolboxVendor.Enabled = Editable
+                txtToolboxPhone.Enabled = Editable
 
             Case STRINGTYPE.Toolset
 
@@ -169,12 +169,12 @@ Partial Public Class frmToolLibrary
                 cmdAddTool.Visible = True
                 tcMain.SelectedIndex = 1
                 'check if is the registered user toolset or the default set, then lock it if neccessary:
-                Dim LockControls As Boolean = True
+                Dim Editable As Boolean = True
 
-                If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                txtToolsetURL.Enabled = LockControls
-                txtToolSetNotes.ReadOnly = Not LockControls
+                txtToolsetURL.Enabled = Editable
+                txtToolSetNotes.ReadOnly = Not Editable
 
 
             Case STRINGTYPE.Tool
@@ -230,15 +230,15 @@ Partial Public Class frmToolLibrary
                         tcMain.SelectedIndex = 3
                         cmdFlatSave.Text = "Update"
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
                         ' Only notes, URL and diameter follow the lock. The other numeric fields
                         ' keep whatever enabled state they already had.
-                        txtFlatNotes.ReadOnly = Not LockControls
-                        txtFlatURL.Enabled = LockControls
-                        numFlatDiam.Enabled = LockControls
+                        txtFlatNotes.ReadOnly = Not Editable
+                        txtFlatURL.Enabled = Editable
+                        numFlatDiam.Enabled = Editable
 
                     Case "B"
 
@@ -261,13 +261,13 @@ Partial Public Class frmToolLibrary
                         tcMain.SelectedIndex = 4
                         cmdBNSave.Text = "Update"
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                        txtBNNotes.Enabled = LockControls
-                        txtBNURL.Enabled = LockControls
-                        numBNDiam.Enabled = LockControls
+                        txtBNNotes.Enabled = Editable
+                        txtBNURL.Enabled = Editable
+                        numBNDiam.Enabled = Editable
 
                     Case "BO"
 
@@ -292,13 +292,13 @@ Partial Public Class frmToolLibrary
                         ' and CO needs 17.
                         numBowlRadius.Value = CDec(CDbl(CNote(16)))
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                        txtBowlNotes.Enabled = LockControls
-                        txtBowlURL.Enabled = LockControls
-                        numBowlDiam.Enabled = LockControls
+                        txtBowlNotes.Enabled = Editable
+                        txtBowlURL.Enabled = Editable
+                        numBowlDiam.Enabled = Editable
 
                     Case "VC"
 
@@ -323,13 +323,13 @@ Partial Public Class frmToolLibrary
                         numVCAngle.Value = CDec(CDbl(CNote(16)))
                         numVCHeight.Value = CDec(CDbl(CNote(17)))
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                        txtVCNotes.Enabled = LockControls
-                        txtVCURL.Enabled = LockControls
-                        numVCDiam.Enabled = LockControls
+                        txtVCNotes.Enabled = Editable
+                        txtVCURL.Enabled = Editable
+                        numVCDiam.Enabled = Editable
 
                     Case "TBN"
 
@@ -356,13 +356,13 @@ Partial Public Class frmToolLibrary
                         numTBNRadius.Value = CDec(CDbl(CNote(17)))
                         numTBNCutLength.Value = CDec(CDbl(CNote(18)))
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                        txtTBNNotes.Enabled = LockControls
-                        txtTBNURL.Enabled = LockControls
-                        numTBNDiam.Enabled = LockControls
+                        txtTBNNotes.Enabled = Editable
+                        txtTBNURL.Enabled = Editable
+                        numTBNDiam.Enabled = Editable
 
 
                     Case "VE"
@@ -390,13 +390,13 @@ Partial Public Class frmToolLibrary
                         numVEWidth.Value = CDec(CDbl(CNote(17)))
                         numVEHeight.Value = CDec(CDbl(CNote(18)))
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                        txtVENotes.Enabled = LockControls
-                        txtVEURL.Enabled = LockControls
-                        numVEDiam.Enabled = LockControls
+                        txtVENotes.Enabled = Editable
+                        txtVEURL.Enabled = Editable
+                        numVEDiam.Enabled = Editable
 
                     Case "CO"
 
@@ -420,13 +420,13 @@ Partial Public Class frmToolLibrary
 
                         numCoveRadian.Value = CDec(CDbl(CNote(16)))
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                        txtCoveNotes.Enabled = LockControls
-                        txtCoveURL.Enabled = LockControls
-                        numCoveDiam.Enabled = LockControls
+                        txtCoveNotes.Enabled = Editable
+                        txtCoveURL.Enabled = Editable
+                        numCoveDiam.Enabled = Editable
 
                 End Select
         End Select
