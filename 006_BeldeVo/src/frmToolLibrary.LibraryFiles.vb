@@ -249,38 +249,10 @@ Partial Public Class frmToolLibrary
             ' missing import file also returns False.
             If s = "" Then Return False
             Dim StrArr() As String = Split(s, Chr(26))
-            Dim NewTreeNode As New TreeNode
             Dim OriginalTreeNode As New TreeNode
-            Dim OriginalToolBoxList As New List(Of TreeNode)
-            Dim NewToolboxList As New List(Of TreeNode)
-            NewTreeNode.Text = StrArr(0)
-            NewTreeNode.Tag = StrArr(1)
-            For counter = 2 To StrArr.Count - 2
-                Dim StrArr2() As String = Split(StrArr(counter), Chr(25))
-                Dim n2 As New TreeNode
-                n2.Text = StrArr2(0)
-                n2.Tag = StrArr2(1)
-                n2.SelectedImageIndex = 1
-                n2.ImageIndex = 1
-                For counter0 = 2 To StrArr2.Count - 2
-                    Dim StrArr3() As String = Split(StrArr2(counter0), Chr(24))
-                    Dim n3 As New TreeNode
-                    n3.Text = StrArr3(0)
-                    n3.Tag = StrArr3(1)
-                    n3.SelectedImageIndex = 2
-                    n3.ImageIndex = 2
-                    n2.Nodes.Add(n3)
-                Next
-                NewTreeNode.Nodes.Add(n2)
-            Next
-            If IO.File.Exists(NewFilePath) = False Then
-                Return False
-            End If
-            MyReader = My.Computer.FileSystem.OpenTextFileReader(NewFilePath)
-            s = MyReader.ReadToEnd
-            MyReader.Close()
-            StrArr = Split(s, Chr(26))
-            If s = "" Then Return False
+            Dim NewTreeNode As New TreeNode
+            Dim ToolSetList As New List(Of TreeNode)
+            Dim ToolList As New List(Of TreeNode)
             OriginalTreeNode.Text = StrArr(0)
             OriginalTreeNode.Tag = StrArr(1)
             For counter = 2 To StrArr.Count - 2
@@ -301,10 +273,38 @@ Partial Public Class frmToolLibrary
                 Next
                 OriginalTreeNode.Nodes.Add(n2)
             Next
+            If IO.File.Exists(NewFilePath) = False Then
+                Return False
+            End If
+            MyReader = My.Computer.FileSystem.OpenTextFileReader(NewFilePath)
+            s = MyReader.ReadToEnd
+            MyReader.Close()
+            StrArr = Split(s, Chr(26))
+            If s = "" Then Return False
+            NewTreeNode.Text = StrArr(0)
+            NewTreeNode.Tag = StrArr(1)
+            For counter = 2 To StrArr.Count - 2
+                Dim StrArr2() As String = Split(StrArr(counter), Chr(25))
+                Dim n2 As New TreeNode
+                n2.Text = StrArr2(0)
+                n2.Tag = StrArr2(1)
+                n2.SelectedImageIndex = 1
+                n2.ImageIndex = 1
+                For counter0 = 2 To StrArr2.Count - 2
+                    Dim StrArr3() As String = Split(StrArr2(counter0), Chr(24))
+                    Dim n3 As New TreeNode
+                    n3.Text = StrArr3(0)
+                    n3.Tag = StrArr3(1)
+                    n3.SelectedImageIndex = 2
+                    n3.ImageIndex = 2
+                    n2.Nodes.Add(n3)
+                Next
+                NewTreeNode.Nodes.Add(n2)
+            Next
             'If the toolset name exists, do not add toolset, if it does not exist then add toolset
-            For Each n As TreeNode In OriginalTreeNode.Nodes
+            For Each n As TreeNode In NewTreeNode.Nodes
                 Dim NodeExists As Boolean = False
-                For Each n2 As TreeNode In NewTreeNode.Nodes
+                For Each n2 As TreeNode In OriginalTreeNode.Nodes
                     If n.Text.ToLower = n2.Text.ToLower Then
                         NodeExists = True
                         Exit For
@@ -314,29 +314,29 @@ Partial Public Class frmToolLibrary
                 If NodeExists = False Then
                     ' A clone is added because the node still belongs to the collection being
                     ' enumerated. Cloning also copies its tools.
-                    NewTreeNode.Nodes.Add(n.Clone)
+                    OriginalTreeNode.Nodes.Add(n.Clone)
                 End If
             Next
             Dim ToolboxInfoString As String = ""
             ' The output uses the same single-toolbox layout as CompileToolboxToString, so
             ' LoadToolboxToTreeview can read it back.
-            ToolboxInfoString += NewTreeNode.Text & Chr(26) & NewTreeNode.Tag & Chr(26)
+            ToolboxInfoString += OriginalTreeNode.Text & Chr(26) & OriginalTreeNode.Tag & Chr(26)
             Dim NewToolboxInfoString As String = ""
-            OriginalToolBoxList.Clear()
-            For Each n As TreeNode In NewTreeNode.Nodes
+            ToolSetList.Clear()
+            For Each n As TreeNode In OriginalTreeNode.Nodes
                 If GetNodeType(n) = STRINGTYPE.Toolset Then
-                    OriginalToolBoxList.Add(n)
+                    ToolSetList.Add(n)
                 End If
             Next
-            For Each n As TreeNode In OriginalToolBoxList
-                NewToolboxList.Clear()
+            For Each n As TreeNode In ToolSetList
+                ToolList.Clear()
                 For Each n2 As TreeNode In n.Nodes
                     If GetNodeType(n2) = STRINGTYPE.Tool Then
-                        NewToolboxList.Add(n2)
+                        ToolList.Add(n2)
                     End If
                 Next
                 Dim NewInfoString As String = ""
-                For Each n2 As TreeNode In NewToolboxList
+                For Each n2 As TreeNode In ToolList
                     NewInfoString += n2.Text & Chr(24) & n2.Tag & Chr(25)
                 Next
                 NewToolboxInfoString += n.Text & Chr(25) & n.Tag & Chr(25) & NewInfoString & Chr(26)
