@@ -26,7 +26,7 @@ Partial Public Class frmToolLibrary
         Return ToolList
     End Function
     Private Function CompileToolboxToString(ByVal SELRODEXLibrary As Boolean, Optional ToolBoxName As String = "") As String
-        Dim StringBuilder As String = ""
+        Dim OutputString As String = ""
         Dim ToolBoxList As New List(Of TreeNode)
         Dim ToolSetList As New List(Of TreeNode)
         Dim ToolList As New List(Of TreeNode)
@@ -34,7 +34,7 @@ Partial Public Class frmToolLibrary
         ToolBoxList = GetListofToolboxes()
         For Each tbox In ToolBoxList
             If tbox.Text = ToolBoxName Then
-                StringBuilder += tbox.Text & Chr(26) & tbox.Tag & Chr(26)
+                OutputString += tbox.Text & Chr(26) & tbox.Tag & Chr(26)
                 Dim ToolboxEndString As String = ""
                 'Now get all the toolsets for each of these toolboxes
                 ToolSetList = GetListOfToolsets(tbox)
@@ -49,10 +49,10 @@ Partial Public Class frmToolLibrary
                     'Finally we are at the toolset level, so add string results from the tools
                     ToolboxEndString += ts.Text & Chr(25) & ts.Tag & Chr(25) & ItemEndString & Chr(26)
                 Next
-                StringBuilder += ToolboxEndString
+                OutputString += ToolboxEndString
                 ' Only the first toolbox with exactly this name is written. There is no Chr(27)
                 ' terminator, so the result is a single-toolbox file.
-                Return StringBuilder
+                Return OutputString
             End If
         Next
         ' If no toolbox matches, the result is empty. SaveFile(True) then overwrites the file with
@@ -60,7 +60,7 @@ Partial Public Class frmToolLibrary
         Return ""
     End Function
     Private Function CompileTreeviewToString(ByVal SELRODEXLibrary As Boolean) As String
-        Dim StringBuilder As String = ""
+        Dim OutputString As String = ""
         Dim CNCLibString As String = ""
         Dim ToolBoxList As New List(Of TreeNode)
         Dim ToolSetList As New List(Of TreeNode)
@@ -71,7 +71,7 @@ Partial Public Class frmToolLibrary
             ' The SELRODEX TurboCut toolbox is left out of Tools.tdat because SaveFile(True) writes
             ' it to its own file.
             If tbox.Text <> "SELRODEX TurboCut" Then
-                StringBuilder += tbox.Text & Chr(26) & tbox.Tag & Chr(26)
+                OutputString += tbox.Text & Chr(26) & tbox.Tag & Chr(26)
                 Dim ToolboxEndString As String = ""
                 'Now get all the toolsets for each of these toolboxes
                 ToolSetList = GetListOfToolsets(tbox)
@@ -88,14 +88,14 @@ Partial Public Class frmToolLibrary
                 Next
                 ' Each toolbox must end with Chr(27). LoadDataFileToTreeview splits on it and
                 ' drops the last element.
-                StringBuilder += ToolboxEndString + Chr(27)
+                OutputString += ToolboxEndString + Chr(27)
             End If
 
         Next
         If SELRODEXLibrary Then
             Return CNCLibString
         Else
-            Return StringBuilder
+            Return OutputString
         End If
     End Function
     Private Sub LoadDataFileToTreeview(ByVal FilePath As String, ByVal ClearTreeView As Boolean)
@@ -393,9 +393,9 @@ Partial Public Class frmToolLibrary
         NewToolSetNode.Tag = FormatListToString(ToolSetData, STRINGTYPE.Toolset, Toolbox, ToolSetName)
         NewToolSetNode.ImageIndex = 1
         NewToolSetNode.SelectedImageIndex = 1
-        Dim TargetnNode = FindToolboxNodeFromName(Toolbox)
-        TargetnNode.Nodes.Add(NewToolSetNode)
-        TargetnNode.Expand()
+        Dim TargetNode = FindToolboxNodeFromName(Toolbox)
+        TargetNode.Nodes.Add(NewToolSetNode)
+        TargetNode.Expand()
         tvTools.SelectedNode = NewToolSetNode
     End Sub
     Private Function FormatListToString(ByVal DataList As List(Of String), ByVal DataType As STRINGTYPE, ByVal ToolboxName As String, ByVal ToolSetName As String) As String

@@ -542,7 +542,7 @@ Partial Public Class frmToolLibrary
 
         ' The toolset tag is built before branching, but only the Update path uses it. Create
         ' passes the raw list to AddNewToolSet.
-        Dim ToolData As String = FormatListToString(myData, STRINGTYPE.Toolset, CurrentToolsetToolbox, txtToolSetName.Text)
+        Dim ToolSetTag As String = FormatListToString(myData, STRINGTYPE.Toolset, CurrentToolsetToolbox, txtToolSetName.Text)
 
         If (cmdToolSet.Text = "Create Toolset") Then
 
@@ -571,7 +571,7 @@ Partial Public Class frmToolLibrary
             End If
 
             Dim ToolSetNode As TreeNode = FindToolSetNodeFromName(CurrentToolSet, CurrentToolsetToolbox)
-            ToolSetNode.Tag = ToolData
+            ToolSetNode.Tag = ToolSetTag
             ' txtToolSetName is disabled in update mode, so the text normally equals the existing
             ' name.
             ToolSetNode.Text = txtToolSetName.Text

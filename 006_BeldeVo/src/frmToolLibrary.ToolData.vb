@@ -29,7 +29,7 @@ Partial Public Class frmToolLibrary
             ' Nothing, and Rows.Add then puts the column default (DBNull) in those cells. For
             ' example, a flat tool leaves radius, angle, cutlength, vheight, vwidth and cradian
             ' empty.
-            Dim ToolNumberT, DiameterT, StepDownT, StepOverT, FeedRateT, PlungeRateT, RPMT, UnitT, RateUnitT, RadiusT, CutLengthT, AngleT, ViewHeightT, ViewWidthT, CoveRadianT As String
+            Dim ToolNumberT, DiameterT, StepDownT, StepOverT, FeedRateT, PlungeRateT, RPMT, UnitT, RateUnitT, RadiusT, CutLengthT, AngleT, VHeightT, VWidthT, CoveRadianT As String
 
             ' The match is on exact codes. An unknown or empty ToolType matches no case, but a row
             ' is still returned with only toolbox, toolset, tooltype and toolname filled. A new
@@ -91,7 +91,7 @@ Partial Public Class frmToolLibrary
                     ' Angle is shared by V-carve, tapered ball nose and V-engrave tools. V-carve
                     ' and V-engrave also share vheight.
                     AngleT = numVCAngle.Value.ToString
-                    ViewHeightT = numVCHeight.Value.ToString
+                    VHeightT = numVCHeight.Value.ToString
 
                 Case "TBN"
                     ToolNumberT = numTBNTool.Value.ToString
@@ -118,8 +118,8 @@ Partial Public Class frmToolLibrary
                     PlungeRateT = numVEPlunge.Value.ToString
                     RPMT = numVERPM.Value.ToString
                     AngleT = numVEAngle.Value.ToString
-                    ViewWidthT = numVEWidth.Value.ToString
-                    ViewHeightT = numVEHeight.Value.ToString
+                    VWidthT = numVEWidth.Value.ToString
+                    VHeightT = numVEHeight.Value.ToString
 
                 Case "CO"
                     ToolNumberT = numCoveTool.Value.ToString
@@ -162,7 +162,7 @@ Partial Public Class frmToolLibrary
             ' column order above, which differs from the order of the Select: feedrate comes
             ' before stepdown, and unit and rateunit come after rpm. Adding or moving a column
             ' means changing both lists together.
-            dtTooling.Rows.Add(CurrentToolBoxT, CurrentToolSetT, ToolTypeT, CurrentToolT, ToolNumberT, DiameterT, FeedRateT, StepDownT, StepOverT, RPMT, UnitT, RateUnitT, PlungeRateT, CutLengthT, AngleT, RadiusT, ViewHeightT, ViewWidthT, CoveRadianT)
+            dtTooling.Rows.Add(CurrentToolBoxT, CurrentToolSetT, ToolTypeT, CurrentToolT, ToolNumberT, DiameterT, FeedRateT, StepDownT, StepOverT, RPMT, UnitT, RateUnitT, PlungeRateT, CutLengthT, AngleT, RadiusT, VHeightT, VWidthT, CoveRadianT)
 
             CreateToolData = dtTooling
 
