@@ -442,8 +442,7 @@ Partial Public Class frmToolLibrary
                    ex.Message, MsgBoxStyle.Exclamation, "Error occured loading Tool Data")
             ' On a parse failure, callers get a list with no items after the message has been
             ' shown.
-            Dim BlankList As New List(Of String)
-            Return BlankList
+            Return New List(Of String)
         End Try
     End Function
     Private Function GetNodeType(ByVal nodeval As TreeNode) As STRINGTYPE

@@ -283,7 +283,6 @@ Partial Public Class frmToolLibrary
         Dim Node As TreeNode
         Dim ToolBoxNode As New TreeNode
         Dim ToolSetNode As New TreeNode
-        Dim ToolNode As New TreeNode
         ToolBoxNode = FindToolboxNodeFromName(ToolboxName)
         'Now find the right toolset too
         For Each Node In ToolBoxNode.Nodes

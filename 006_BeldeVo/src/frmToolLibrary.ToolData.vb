@@ -20,11 +20,6 @@ Partial Public Class frmToolLibrary
 
         Try
 
-            Dim CurrentToolBoxT As String = CurrentToolBox
-            Dim CurrentToolSetT As String = CurrentToolSet
-            Dim ToolTypeT As String = ToolType
-            Dim CurrentToolT As String = CurrentTool
-
             ' These locals start as Nothing. Fields the chosen cutter type does not fill stay
             ' Nothing, and Rows.Add then puts the column default (DBNull) in those cells. For
             ' example, a flat tool leaves radius, angle, cutlength, vheight, vwidth and cradian
@@ -162,7 +157,7 @@ Partial Public Class frmToolLibrary
             ' column order above, which differs from the order of the Select: feedrate comes
             ' before stepdown, and unit and rateunit come after rpm. Adding or moving a column
             ' means changing both lists together.
-            dtTooling.Rows.Add(CurrentToolBoxT, CurrentToolSetT, ToolTypeT, CurrentToolT, ToolNumberT, DiameterT, FeedRateT, StepDownT, StepOverT, RPMT, UnitT, RateUnitT, PlungeRateT, CutLengthT, AngleT, RadiusT, VHeightT, VWidthT, CoveRadianT)
+            dtTooling.Rows.Add(CurrentToolBox, CurrentToolSet, ToolType, CurrentTool, ToolNumberT, DiameterT, FeedRateT, StepDownT, StepOverT, RPMT, UnitT, RateUnitT, PlungeRateT, CutLengthT, AngleT, RadiusT, VHeightT, VWidthT, CoveRadianT)
 
             CreateToolData = dtTooling
 
