@@ -35,10 +35,10 @@ Partial Public Class frmToolLibrary
     'Code to run when the delete toolbox button is clicked
     Private Sub cmdDeleteToolbox_Click(sender As Object, e As EventArgs) Handles cmdDeleteToolbox.Click
         'Ask for confirmation before deleting anything
-        Dim uOp = MsgBox("Warning: Deleting this Toolbox WILL delete all Toolsets and Tools in the Toolbox!!! This action CANNOT be undone." & vbNewLine & vbNewLine & "Are you sure you want to delete this Toolbox?", MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question, "Delete Toolbox")
+        Dim Answer = MsgBox("Warning: Deleting this Toolbox WILL delete all Toolsets and Tools in the Toolbox!!! This action CANNOT be undone." & vbNewLine & vbNewLine & "Are you sure you want to delete this Toolbox?", MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question, "Delete Toolbox")
 
         'Do nothing if user clicks no
-        If uOp = MsgBoxResult.No Then Exit Sub
+        If Answer = MsgBoxResult.No Then Exit Sub
 
         'Start by getting the node and items from our treeview
         Dim SelectedNode = New TreeNode
@@ -68,10 +68,10 @@ Partial Public Class frmToolLibrary
     'Code to run when the delete toolset button is clicked
     Private Sub cmdDeleteToolset_Click(sender As Object, e As EventArgs) Handles cmdDeleteToolset.Click
         'Ask for confirmation before deleting anything
-        Dim uOp = MsgBox("Warning: Deleting this Toolset WILL delete all Tools in the Toolset!!! This action CANNOT be undone." & vbNewLine & vbNewLine & "Are you sure you want to delete this Toolset?", MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question, "Delete Toolset")
+        Dim Answer = MsgBox("Warning: Deleting this Toolset WILL delete all Tools in the Toolset!!! This action CANNOT be undone." & vbNewLine & vbNewLine & "Are you sure you want to delete this Toolset?", MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question, "Delete Toolset")
 
         'Do nothing if user clicks no
-        If uOp = MsgBoxResult.No Then Exit Sub
+        If Answer = MsgBoxResult.No Then Exit Sub
 
         'Start by getting the node and items from our treeview
         Dim SelectedNode = New TreeNode
@@ -98,10 +98,10 @@ Partial Public Class frmToolLibrary
     'Delete individual tool item
     Private Sub cmdToolDelete_Click(sender As Object, e As EventArgs) Handles cmdFlatDelete.Click, cmdBNDelete.Click, cmdBowlDelete.Click, cmdVCDelete.Click, cmdTBNDelete.Click, cmdVEDelete.Click, cmdCoveDelete.Click
         'Ask for confirmation before deleting anything
-        Dim uOp = MsgBox("Are you sure you want to delete this Tool?", MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question, "Delete Tool")
+        Dim Answer = MsgBox("Are you sure you want to delete this Tool?", MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question, "Delete Tool")
 
         'Do nothing if user clicks no
-        If uOp = MsgBoxResult.No Then Exit Sub
+        If Answer = MsgBoxResult.No Then Exit Sub
 
         'Start by getting the node and items from our treeview
         Dim SelectedNode = New TreeNode
