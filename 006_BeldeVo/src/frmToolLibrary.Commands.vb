@@ -513,8 +513,8 @@ Partial Public Class frmToolLibrary
         ToolStringList.Add(numCovePlunge.Value.ToString)
         ToolStringList.Add(numCoveRPM.Value.ToString)
         ToolStringList.Add(txtCoveNotes.Text)
-        ' Cove tools add the numCoveRadian value after the notes, making fourteen fields in all.
-        ToolStringList.Add(numCoveRadian.Value.ToString)
+        ' Cove tools add the numCoveRadius value after the notes, making fourteen fields in all.
+        ToolStringList.Add(numCoveRadius.Value.ToString)
 
         'Add our tool to the selected toolset
         If cmdCoveSave.Text = "Save" Then

@@ -231,7 +231,7 @@ Partial Class frmToolLibrary
         numCovePlunge = Num(100000, 1) : Label86 = Row(tpCove, 0, 9, "Plunge rate", numCovePlunge)
         numCoveRPM = Num(100000, 0) : Label88 = Row(tpCove, 0, 10, "Spindle RPM", numCoveRPM)
         txtCoveNotes = New TextBox With {.Multiline = True, .Height = 120} : Label95 = Row(tpCove, 1, 0, "Notes", txtCoveNotes)
-        numCoveRadian = Num(1000, 3) : Label117 = Row(tpCove, 1, 5, "Cove radius", numCoveRadian)
+        numCoveRadius = Num(1000, 3) : Label117 = Row(tpCove, 1, 5, "Cove radius", numCoveRadius)
         cmdCoveSave = Btn(tpCove, "Save", 12, 350) : cmdCoveDelete = Btn(tpCove, "Delete", 130, 350) : cmdCoveURL = Btn(tpCove, "Open URL", 248, 350)
 
         Controls.Add(tcMain) : Controls.Add(tvTools) : Controls.Add(pnlButtons)

@@ -418,7 +418,7 @@ Partial Public Class frmToolLibrary
                         tcMain.SelectedIndex = 9
                         cmdCoveSave.Text = "Update"
 
-                        numCoveRadian.Value = CDec(CDbl(CNote(16)))
+                        numCoveRadius.Value = CDec(CDbl(CNote(16)))
 
                         Dim Editable As Boolean = True
 

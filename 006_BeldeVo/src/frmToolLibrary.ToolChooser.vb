@@ -26,7 +26,7 @@ Partial Public Class frmToolLibrary
     Friend WithEvents Label115 As System.Windows.Forms.Label
     Friend WithEvents numVEAngle As System.Windows.Forms.NumericUpDown
     Friend WithEvents Label116 As System.Windows.Forms.Label
-    Friend WithEvents numCoveRadian As System.Windows.Forms.NumericUpDown
+    Friend WithEvents numCoveRadius As System.Windows.Forms.NumericUpDown
     Friend WithEvents Label117 As System.Windows.Forms.Label
     Friend WithEvents cmdDeleteToolset As SButton.CButton
     Friend WithEvents cmdDeleteNode As SButton.CButton

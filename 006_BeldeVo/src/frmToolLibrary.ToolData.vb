@@ -24,7 +24,7 @@ Partial Public Class frmToolLibrary
             ' Nothing, and Rows.Add then puts the column default (DBNull) in those cells. For
             ' example, a flat tool leaves radius, angle, cutlength, vheight, vwidth and cradian
             ' empty.
-            Dim ToolNumberT, DiameterT, StepDownT, StepOverT, FeedRateT, PlungeRateT, RPMT, UnitT, RateUnitT, RadiusT, CutLengthT, AngleT, VHeightT, VWidthT, CoveRadianT As String
+            Dim ToolNumberT, DiameterT, StepDownT, StepOverT, FeedRateT, PlungeRateT, RPMT, UnitT, RateUnitT, RadiusT, CutLengthT, AngleT, VHeightT, VWidthT, CoveRadiusT As String
 
             ' The match is on exact codes. An unknown or empty ToolType matches no case, but a row
             ' is still returned with only toolbox, toolset, tooltype and toolname filled. A new
@@ -127,7 +127,7 @@ Partial Public Class frmToolLibrary
                     PlungeRateT = numCovePlunge.Value.ToString
                     RPMT = numCoveRPM.Value.ToString
                     ' The cove value goes only into the cradian column.
-                    CoveRadianT = numCoveRadian.Value.ToString
+                    CoveRadiusT = numCoveRadius.Value.ToString
 
             End Select
 
@@ -157,7 +157,7 @@ Partial Public Class frmToolLibrary
             ' column order above, which differs from the order of the Select: feedrate comes
             ' before stepdown, and unit and rateunit come after rpm. Adding or moving a column
             ' means changing both lists together.
-            dtTooling.Rows.Add(CurrentToolBox, CurrentToolSet, ToolType, CurrentTool, ToolNumberT, DiameterT, FeedRateT, StepDownT, StepOverT, RPMT, UnitT, RateUnitT, PlungeRateT, CutLengthT, AngleT, RadiusT, VHeightT, VWidthT, CoveRadianT)
+            dtTooling.Rows.Add(CurrentToolBox, CurrentToolSet, ToolType, CurrentTool, ToolNumberT, DiameterT, FeedRateT, StepDownT, StepOverT, RPMT, UnitT, RateUnitT, PlungeRateT, CutLengthT, AngleT, RadiusT, VHeightT, VWidthT, CoveRadiusT)
 
             CreateToolData = dtTooling
 
