@@ -2,12 +2,6 @@ Imports System.Windows.Forms.ListView
 Imports System.Windows.Forms.TabControl
 Imports System.Threading
 
-Imports SharedCode.Utils
-Imports IXRORA
-Imports SharedCode
-Imports BeldeVo.Utils
-Imports BeldeVo.Database
-
 Partial Public Class frmToolLibrary
     Inherits System.Windows.Forms.Form
     '***********************************************************************************
@@ -136,15 +130,15 @@ Partial Public Class frmToolLibrary
                 tcMain.SelectedIndex = 0
 
                 'check if is the registered user toolbox or the default box, then lock it if neccessary:
-                Dim LockControls As Boolean = True
+                Dim Editable As Boolean = True
 
-                ' Despite its name, LockControls = True leaves the fields editable. It becomes
-                ' False only for the registered default toolbox when vendor mode is off.
-                If CurrentToolBox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
-                txtToolboxURL.Enabled = LockControls
-                txtToolboxNotes.ReadOnly = Not LockControls
-                txtToolboxVendor.Enabled = LockControls
-                txtToolboxPhone.Enabled = LockControls
+                ' The fields stay editable except for the registered default toolbox when vendor
+                ' mode is off.
+                If CurrentToolBox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
+                txtToolboxURL.Enabled = Editable
+                txtToolboxNotes.ReadOnly = Not Editable
+                txtToolboxVendor.Enabled = Editable
+                txtToolboxPhone.Enabled = Editable
 
             Case STRINGTYPE.Toolset
 
@@ -175,12 +169,12 @@ Partial Public Class frmToolLibrary
                 cmdAddTool.Visible = True
                 tcMain.SelectedIndex = 1
                 'check if is the registered user toolset or the default set, then lock it if neccessary:
-                Dim LockControls As Boolean = True
+                Dim Editable As Boolean = True
 
-                If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                txtToolsetURL.Enabled = LockControls
-                txtToolSetNotes.ReadOnly = Not LockControls
+                txtToolsetURL.Enabled = Editable
+                txtToolSetNotes.ReadOnly = Not Editable
 
 
             Case STRINGTYPE.Tool
@@ -236,15 +230,15 @@ Partial Public Class frmToolLibrary
                         tcMain.SelectedIndex = 3
                         cmdFlatSave.Text = "Update"
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
                         ' Only notes, URL and diameter follow the lock. The other numeric fields
                         ' keep whatever enabled state they already had.
-                        txtFlatNotes.ReadOnly = Not LockControls
-                        txtFlatURL.Enabled = LockControls
-                        numFlatDiam.Enabled = LockControls
+                        txtFlatNotes.ReadOnly = Not Editable
+                        txtFlatURL.Enabled = Editable
+                        numFlatDiam.Enabled = Editable
 
                     Case "B"
 
@@ -267,13 +261,13 @@ Partial Public Class frmToolLibrary
                         tcMain.SelectedIndex = 4
                         cmdBNSave.Text = "Update"
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                        txtBNNotes.Enabled = LockControls
-                        txtBNURL.Enabled = LockControls
-                        numBNDiam.Enabled = LockControls
+                        txtBNNotes.Enabled = Editable
+                        txtBNURL.Enabled = Editable
+                        numBNDiam.Enabled = Editable
 
                     Case "BO"
 
@@ -298,13 +292,13 @@ Partial Public Class frmToolLibrary
                         ' and CO needs 17.
                         numBowlRadius.Value = CDec(CDbl(CNote(16)))
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                        txtBowlNotes.Enabled = LockControls
-                        txtBowlURL.Enabled = LockControls
-                        numBowlDiam.Enabled = LockControls
+                        txtBowlNotes.Enabled = Editable
+                        txtBowlURL.Enabled = Editable
+                        numBowlDiam.Enabled = Editable
 
                     Case "VC"
 
@@ -329,13 +323,13 @@ Partial Public Class frmToolLibrary
                         numVCAngle.Value = CDec(CDbl(CNote(16)))
                         numVCHeight.Value = CDec(CDbl(CNote(17)))
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                        txtVCNotes.Enabled = LockControls
-                        txtVCURL.Enabled = LockControls
-                        numVCDiam.Enabled = LockControls
+                        txtVCNotes.Enabled = Editable
+                        txtVCURL.Enabled = Editable
+                        numVCDiam.Enabled = Editable
 
                     Case "TBN"
 
@@ -362,13 +356,13 @@ Partial Public Class frmToolLibrary
                         numTBNRadius.Value = CDec(CDbl(CNote(17)))
                         numTBNCutLength.Value = CDec(CDbl(CNote(18)))
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                        txtTBNNotes.Enabled = LockControls
-                        txtTBNURL.Enabled = LockControls
-                        numTBNDiam.Enabled = LockControls
+                        txtTBNNotes.Enabled = Editable
+                        txtTBNURL.Enabled = Editable
+                        numTBNDiam.Enabled = Editable
 
 
                     Case "VE"
@@ -396,13 +390,13 @@ Partial Public Class frmToolLibrary
                         numVEWidth.Value = CDec(CDbl(CNote(17)))
                         numVEHeight.Value = CDec(CDbl(CNote(18)))
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                        txtVENotes.Enabled = LockControls
-                        txtVEURL.Enabled = LockControls
-                        numVEDiam.Enabled = LockControls
+                        txtVENotes.Enabled = Editable
+                        txtVEURL.Enabled = Editable
+                        numVEDiam.Enabled = Editable
 
                     Case "CO"
 
@@ -424,15 +418,15 @@ Partial Public Class frmToolLibrary
                         tcMain.SelectedIndex = 9
                         cmdCoveSave.Text = "Update"
 
-                        numCoveRadian.Value = CDec(CDbl(CNote(16)))
+                        numCoveRadius.Value = CDec(CDbl(CNote(16)))
 
-                        Dim LockControls As Boolean = True
+                        Dim Editable As Boolean = True
 
-                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then LockControls = False
+                        If CurrentToolsetToolbox = "SELRODEX TurboCut" And Not VendorMode Then Editable = False
 
-                        txtCoveNotes.Enabled = LockControls
-                        txtCoveURL.Enabled = LockControls
-                        numCoveDiam.Enabled = LockControls
+                        txtCoveNotes.Enabled = Editable
+                        txtCoveURL.Enabled = Editable
+                        numCoveDiam.Enabled = Editable
 
                 End Select
         End Select
@@ -442,7 +436,7 @@ Partial Public Class frmToolLibrary
     '***********************************************************************************
 #Region "Form Action Controls"
     '***********************************************************************************
-    Private Sub cmdNewGroup_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdNewToolBox.Click
+    Private Sub cmdNewToolBox_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdNewToolBox.Click
 
 
         ' Clearing the box makes cmdNewToolset_Click refuse until a toolbox is selected again.
@@ -548,7 +542,7 @@ Partial Public Class frmToolLibrary
 
         ' The toolset tag is built before branching, but only the Update path uses it. Create
         ' passes the raw list to AddNewToolSet.
-        Dim ToolData As String = FormatListToString(myData, STRINGTYPE.Toolset, CurrentToolsetToolbox, txtToolSetName.Text)
+        Dim ToolSetTag As String = FormatListToString(myData, STRINGTYPE.Toolset, CurrentToolsetToolbox, txtToolSetName.Text)
 
         If (cmdToolSet.Text = "Create Toolset") Then
 
@@ -577,7 +571,7 @@ Partial Public Class frmToolLibrary
             End If
 
             Dim ToolSetNode As TreeNode = FindToolSetNodeFromName(CurrentToolSet, CurrentToolsetToolbox)
-            ToolSetNode.Tag = ToolData
+            ToolSetNode.Tag = ToolSetTag
             ' txtToolSetName is disabled in update mode, so the text normally equals the existing
             ' name.
             ToolSetNode.Text = txtToolSetName.Text
@@ -600,7 +594,7 @@ Partial Public Class frmToolLibrary
             Exit Sub
         End If
 
-        ' This check also covers the state right after cmdNewGroup_Click, which clears
+        ' This check also covers the state right after cmdNewToolBox_Click, which clears
         ' CurrentToolBox.
         If CurrentToolBox = "" Then
             MsgBox("Please choose a Toolset to add a new tool into. Simply click on the Toolbox in the list you want to add it to.", MsgBoxStyle.Exclamation, "No Toolbox selected")

@@ -26,7 +26,7 @@ Partial Public Class frmToolLibrary
         Return ToolList
     End Function
     Private Function CompileToolboxToString(ByVal SELRODEXLibrary As Boolean, Optional ToolBoxName As String = "") As String
-        Dim StringBuilder As String = ""
+        Dim OutputString As String = ""
         Dim ToolBoxList As New List(Of TreeNode)
         Dim ToolSetList As New List(Of TreeNode)
         Dim ToolList As New List(Of TreeNode)
@@ -34,7 +34,7 @@ Partial Public Class frmToolLibrary
         ToolBoxList = GetListofToolboxes()
         For Each tbox In ToolBoxList
             If tbox.Text = ToolBoxName Then
-                StringBuilder += tbox.Text & Chr(26) & tbox.Tag & Chr(26)
+                OutputString += tbox.Text & Chr(26) & tbox.Tag & Chr(26)
                 Dim ToolboxEndString As String = ""
                 'Now get all the toolsets for each of these toolboxes
                 ToolSetList = GetListOfToolsets(tbox)
@@ -49,10 +49,10 @@ Partial Public Class frmToolLibrary
                     'Finally we are at the toolset level, so add string results from the tools
                     ToolboxEndString += ts.Text & Chr(25) & ts.Tag & Chr(25) & ItemEndString & Chr(26)
                 Next
-                StringBuilder += ToolboxEndString
+                OutputString += ToolboxEndString
                 ' Only the first toolbox with exactly this name is written. There is no Chr(27)
                 ' terminator, so the result is a single-toolbox file.
-                Return StringBuilder
+                Return OutputString
             End If
         Next
         ' If no toolbox matches, the result is empty. SaveFile(True) then overwrites the file with
@@ -60,7 +60,7 @@ Partial Public Class frmToolLibrary
         Return ""
     End Function
     Private Function CompileTreeviewToString(ByVal SELRODEXLibrary As Boolean) As String
-        Dim StringBuilder As String = ""
+        Dim OutputString As String = ""
         Dim CNCLibString As String = ""
         Dim ToolBoxList As New List(Of TreeNode)
         Dim ToolSetList As New List(Of TreeNode)
@@ -71,7 +71,7 @@ Partial Public Class frmToolLibrary
             ' The SELRODEX TurboCut toolbox is left out of Tools.tdat because SaveFile(True) writes
             ' it to its own file.
             If tbox.Text <> "SELRODEX TurboCut" Then
-                StringBuilder += tbox.Text & Chr(26) & tbox.Tag & Chr(26)
+                OutputString += tbox.Text & Chr(26) & tbox.Tag & Chr(26)
                 Dim ToolboxEndString As String = ""
                 'Now get all the toolsets for each of these toolboxes
                 ToolSetList = GetListOfToolsets(tbox)
@@ -88,14 +88,14 @@ Partial Public Class frmToolLibrary
                 Next
                 ' Each toolbox must end with Chr(27). LoadDataFileToTreeview splits on it and
                 ' drops the last element.
-                StringBuilder += ToolboxEndString + Chr(27)
+                OutputString += ToolboxEndString + Chr(27)
             End If
 
         Next
         If SELRODEXLibrary Then
             Return CNCLibString
         Else
-            Return StringBuilder
+            Return OutputString
         End If
     End Function
     Private Sub LoadDataFileToTreeview(ByVal FilePath As String, ByVal ClearTreeView As Boolean)
@@ -249,38 +249,10 @@ Partial Public Class frmToolLibrary
             ' missing import file also returns False.
             If s = "" Then Return False
             Dim StrArr() As String = Split(s, Chr(26))
-            Dim NewTreeNode As New TreeNode
             Dim OriginalTreeNode As New TreeNode
-            Dim OriginalToolBoxList As New List(Of TreeNode)
-            Dim NewToolboxList As New List(Of TreeNode)
-            NewTreeNode.Text = StrArr(0)
-            NewTreeNode.Tag = StrArr(1)
-            For counter = 2 To StrArr.Count - 2
-                Dim StrArr2() As String = Split(StrArr(counter), Chr(25))
-                Dim n2 As New TreeNode
-                n2.Text = StrArr2(0)
-                n2.Tag = StrArr2(1)
-                n2.SelectedImageIndex = 1
-                n2.ImageIndex = 1
-                For counter0 = 2 To StrArr2.Count - 2
-                    Dim StrArr3() As String = Split(StrArr2(counter0), Chr(24))
-                    Dim n3 As New TreeNode
-                    n3.Text = StrArr3(0)
-                    n3.Tag = StrArr3(1)
-                    n3.SelectedImageIndex = 2
-                    n3.ImageIndex = 2
-                    n2.Nodes.Add(n3)
-                Next
-                NewTreeNode.Nodes.Add(n2)
-            Next
-            If IO.File.Exists(NewFilePath) = False Then
-                Return False
-            End If
-            MyReader = My.Computer.FileSystem.OpenTextFileReader(NewFilePath)
-            s = MyReader.ReadToEnd
-            MyReader.Close()
-            StrArr = Split(s, Chr(26))
-            If s = "" Then Return False
+            Dim NewTreeNode As New TreeNode
+            Dim ToolSetList As New List(Of TreeNode)
+            Dim ToolList As New List(Of TreeNode)
             OriginalTreeNode.Text = StrArr(0)
             OriginalTreeNode.Tag = StrArr(1)
             For counter = 2 To StrArr.Count - 2
@@ -301,10 +273,38 @@ Partial Public Class frmToolLibrary
                 Next
                 OriginalTreeNode.Nodes.Add(n2)
             Next
+            If IO.File.Exists(NewFilePath) = False Then
+                Return False
+            End If
+            MyReader = My.Computer.FileSystem.OpenTextFileReader(NewFilePath)
+            s = MyReader.ReadToEnd
+            MyReader.Close()
+            StrArr = Split(s, Chr(26))
+            If s = "" Then Return False
+            NewTreeNode.Text = StrArr(0)
+            NewTreeNode.Tag = StrArr(1)
+            For counter = 2 To StrArr.Count - 2
+                Dim StrArr2() As String = Split(StrArr(counter), Chr(25))
+                Dim n2 As New TreeNode
+                n2.Text = StrArr2(0)
+                n2.Tag = StrArr2(1)
+                n2.SelectedImageIndex = 1
+                n2.ImageIndex = 1
+                For counter0 = 2 To StrArr2.Count - 2
+                    Dim StrArr3() As String = Split(StrArr2(counter0), Chr(24))
+                    Dim n3 As New TreeNode
+                    n3.Text = StrArr3(0)
+                    n3.Tag = StrArr3(1)
+                    n3.SelectedImageIndex = 2
+                    n3.ImageIndex = 2
+                    n2.Nodes.Add(n3)
+                Next
+                NewTreeNode.Nodes.Add(n2)
+            Next
             'If the toolset name exists, do not add toolset, if it does not exist then add toolset
-            For Each n As TreeNode In OriginalTreeNode.Nodes
+            For Each n As TreeNode In NewTreeNode.Nodes
                 Dim NodeExists As Boolean = False
-                For Each n2 As TreeNode In NewTreeNode.Nodes
+                For Each n2 As TreeNode In OriginalTreeNode.Nodes
                     If n.Text.ToLower = n2.Text.ToLower Then
                         NodeExists = True
                         Exit For
@@ -314,29 +314,29 @@ Partial Public Class frmToolLibrary
                 If NodeExists = False Then
                     ' A clone is added because the node still belongs to the collection being
                     ' enumerated. Cloning also copies its tools.
-                    NewTreeNode.Nodes.Add(n.Clone)
+                    OriginalTreeNode.Nodes.Add(n.Clone)
                 End If
             Next
             Dim ToolboxInfoString As String = ""
             ' The output uses the same single-toolbox layout as CompileToolboxToString, so
             ' LoadToolboxToTreeview can read it back.
-            ToolboxInfoString += NewTreeNode.Text & Chr(26) & NewTreeNode.Tag & Chr(26)
+            ToolboxInfoString += OriginalTreeNode.Text & Chr(26) & OriginalTreeNode.Tag & Chr(26)
             Dim NewToolboxInfoString As String = ""
-            OriginalToolBoxList.Clear()
-            For Each n As TreeNode In NewTreeNode.Nodes
+            ToolSetList.Clear()
+            For Each n As TreeNode In OriginalTreeNode.Nodes
                 If GetNodeType(n) = STRINGTYPE.Toolset Then
-                    OriginalToolBoxList.Add(n)
+                    ToolSetList.Add(n)
                 End If
             Next
-            For Each n As TreeNode In OriginalToolBoxList
-                NewToolboxList.Clear()
+            For Each n As TreeNode In ToolSetList
+                ToolList.Clear()
                 For Each n2 As TreeNode In n.Nodes
                     If GetNodeType(n2) = STRINGTYPE.Tool Then
-                        NewToolboxList.Add(n2)
+                        ToolList.Add(n2)
                     End If
                 Next
                 Dim NewInfoString As String = ""
-                For Each n2 As TreeNode In NewToolboxList
+                For Each n2 As TreeNode In ToolList
                     NewInfoString += n2.Text & Chr(24) & n2.Tag & Chr(25)
                 Next
                 NewToolboxInfoString += n.Text & Chr(25) & n.Tag & Chr(25) & NewInfoString & Chr(26)
@@ -393,9 +393,9 @@ Partial Public Class frmToolLibrary
         NewToolSetNode.Tag = FormatListToString(ToolSetData, STRINGTYPE.Toolset, Toolbox, ToolSetName)
         NewToolSetNode.ImageIndex = 1
         NewToolSetNode.SelectedImageIndex = 1
-        Dim TargetnNode = FindToolboxNodeFromName(Toolbox)
-        TargetnNode.Nodes.Add(NewToolSetNode)
-        TargetnNode.Expand()
+        Dim TargetNode = FindToolboxNodeFromName(Toolbox)
+        TargetNode.Nodes.Add(NewToolSetNode)
+        TargetNode.Expand()
         tvTools.SelectedNode = NewToolSetNode
     End Sub
     Private Function FormatListToString(ByVal DataList As List(Of String), ByVal DataType As STRINGTYPE, ByVal ToolboxName As String, ByVal ToolSetName As String) As String
@@ -442,8 +442,7 @@ Partial Public Class frmToolLibrary
                    ex.Message, MsgBoxStyle.Exclamation, "Error occured loading Tool Data")
             ' On a parse failure, callers get a list with no items after the message has been
             ' shown.
-            Dim BlankList As New List(Of String)
-            Return BlankList
+            Return New List(Of String)
         End Try
     End Function
     Private Function GetNodeType(ByVal nodeval As TreeNode) As STRINGTYPE

@@ -26,7 +26,7 @@ Partial Public Class frmToolLibrary
     Friend WithEvents Label115 As System.Windows.Forms.Label
     Friend WithEvents numVEAngle As System.Windows.Forms.NumericUpDown
     Friend WithEvents Label116 As System.Windows.Forms.Label
-    Friend WithEvents numCoveRadian As System.Windows.Forms.NumericUpDown
+    Friend WithEvents numCoveRadius As System.Windows.Forms.NumericUpDown
     Friend WithEvents Label117 As System.Windows.Forms.Label
     Friend WithEvents cmdDeleteToolset As SButton.CButton
     Friend WithEvents cmdDeleteNode As SButton.CButton
@@ -41,7 +41,7 @@ Partial Public Class frmToolLibrary
 
     End Sub
 
-    Private Sub NewToolClicked(sender As Object, e As System.EventArgs) Handles ToolTypeLabel1.Click, _
+    Private Sub ToolTypeClicked(sender As Object, e As System.EventArgs) Handles ToolTypeLabel1.Click, _
                                                                                          ToolTypeLabel2.Click, _
                                                                                          ToolTypeLabel3.Click, _
                                                                                          ToolTypeLabel4.Click, _
@@ -283,7 +283,6 @@ Partial Public Class frmToolLibrary
         Dim Node As TreeNode
         Dim ToolBoxNode As New TreeNode
         Dim ToolSetNode As New TreeNode
-        Dim ToolNode As New TreeNode
         ToolBoxNode = FindToolboxNodeFromName(ToolboxName)
         'Now find the right toolset too
         For Each Node In ToolBoxNode.Nodes
