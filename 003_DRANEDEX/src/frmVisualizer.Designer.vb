@@ -50,17 +50,17 @@ Partial Class frmVisualizer
         Me.mnuColorDepth = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuColorTool = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuColorOperation = New System.Windows.Forms.ToolStripMenuItem()
-        Me.mnuShowCutView1 = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuCuttingView = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuEndmillDiam = New System.Windows.Forms.ToolStripMenuItem()
         Me.txtEndmillDiam = New System.Windows.Forms.ToolStripTextBox()
-        Me.MmToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuEndmillDiamMm = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuToolProfile = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuToolFlat = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuToolBallnose = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuToolVBit = New System.Windows.Forms.ToolStripMenuItem()
-        Me.StockWallMarginToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuStockWallMargin = New System.Windows.Forms.ToolStripMenuItem()
         Me.txtStockWallMargin = New System.Windows.Forms.ToolStripTextBox()
-        Me.MmToolStripMenuItem1 = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuStockWallMarginMm = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuStockColour = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuCutViewResolution = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuResLow = New System.Windows.Forms.ToolStripMenuItem()
@@ -196,7 +196,7 @@ Partial Class frmVisualizer
         'tsbOptions
         '
         Me.tsbOptions.Alignment = System.Windows.Forms.ToolStripItemAlignment.Right
-        Me.tsbOptions.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuShowToolModel, Me.mnuMachineView, Me.mnuHomingCorner, Me.mnuMeshColorMode, Me.mnuShowCutView1, Me.mnuJobType, Me.mnuDisplayUnits, Me.mnuShowGrid, Me.mnuLiveFollowJob})
+        Me.tsbOptions.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuShowToolModel, Me.mnuMachineView, Me.mnuHomingCorner, Me.mnuMeshColorMode, Me.mnuCuttingView, Me.mnuJobType, Me.mnuDisplayUnits, Me.mnuShowGrid, Me.mnuLiveFollowJob})
         Me.tsbOptions.ImageTransparentColor = System.Drawing.Color.Transparent
         Me.tsbOptions.Name = "tsbOptions"
         Me.tsbOptions.Size = New System.Drawing.Size(64, 28)
@@ -285,16 +285,16 @@ Partial Class frmVisualizer
         Me.mnuColorOperation.Size = New System.Drawing.Size(145, 22)
         Me.mnuColorOperation.Text = "By operation"
         '
-        'mnuShowCutView1
+        'mnuCuttingView
         '
-        Me.mnuShowCutView1.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuEndmillDiam, Me.mnuToolProfile, Me.StockWallMarginToolStripMenuItem, Me.mnuStockColour, Me.mnuCutViewResolution, Me.mnuZ0AtBed, Me.mnuStockThickness})
-        Me.mnuShowCutView1.Name = "mnuShowCutView1"
-        Me.mnuShowCutView1.Size = New System.Drawing.Size(217, 22)
-        Me.mnuShowCutView1.Text = "Cutting View"
+        Me.mnuCuttingView.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuEndmillDiam, Me.mnuToolProfile, Me.mnuStockWallMargin, Me.mnuStockColour, Me.mnuCutViewResolution, Me.mnuZ0AtBed, Me.mnuStockThickness})
+        Me.mnuCuttingView.Name = "mnuCuttingView"
+        Me.mnuCuttingView.Size = New System.Drawing.Size(217, 22)
+        Me.mnuCuttingView.Text = "Cutting View"
         '
         'mnuEndmillDiam
         '
-        Me.mnuEndmillDiam.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.txtEndmillDiam, Me.MmToolStripMenuItem})
+        Me.mnuEndmillDiam.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.txtEndmillDiam, Me.mnuEndmillDiamMm})
         Me.mnuEndmillDiam.Name = "mnuEndmillDiam"
         Me.mnuEndmillDiam.Size = New System.Drawing.Size(229, 22)
         Me.mnuEndmillDiam.Text = "Endmill diameter"
@@ -307,11 +307,11 @@ Partial Class frmVisualizer
         Me.txtEndmillDiam.Size = New System.Drawing.Size(100, 23)
         Me.txtEndmillDiam.Text = "4"
         '
-        'MmToolStripMenuItem
+        'mnuEndmillDiamMm
         '
-        Me.MmToolStripMenuItem.Name = "MmToolStripMenuItem"
-        Me.MmToolStripMenuItem.Size = New System.Drawing.Size(160, 22)
-        Me.MmToolStripMenuItem.Text = "mm"
+        Me.mnuEndmillDiamMm.Name = "mnuEndmillDiamMm"
+        Me.mnuEndmillDiamMm.Size = New System.Drawing.Size(160, 22)
+        Me.mnuEndmillDiamMm.Text = "mm"
         '
         'mnuToolProfile
         '
@@ -340,12 +340,12 @@ Partial Class frmVisualizer
         Me.mnuToolVBit.Size = New System.Drawing.Size(138, 22)
         Me.mnuToolVBit.Text = "V-Bit"
         '
-        'StockWallMarginToolStripMenuItem
+        'mnuStockWallMargin
         '
-        Me.StockWallMarginToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.txtStockWallMargin, Me.MmToolStripMenuItem1})
-        Me.StockWallMarginToolStripMenuItem.Name = "StockWallMarginToolStripMenuItem"
-        Me.StockWallMarginToolStripMenuItem.Size = New System.Drawing.Size(229, 22)
-        Me.StockWallMarginToolStripMenuItem.Text = "Stock wall margin"
+        Me.mnuStockWallMargin.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.txtStockWallMargin, Me.mnuStockWallMarginMm})
+        Me.mnuStockWallMargin.Name = "mnuStockWallMargin"
+        Me.mnuStockWallMargin.Size = New System.Drawing.Size(229, 22)
+        Me.mnuStockWallMargin.Text = "Stock wall margin"
         '
         'txtStockWallMargin
         '
@@ -355,11 +355,11 @@ Partial Class frmVisualizer
         Me.txtStockWallMargin.Size = New System.Drawing.Size(100, 23)
         Me.txtStockWallMargin.Text = "5"
         '
-        'MmToolStripMenuItem1
+        'mnuStockWallMarginMm
         '
-        Me.MmToolStripMenuItem1.Name = "MmToolStripMenuItem1"
-        Me.MmToolStripMenuItem1.Size = New System.Drawing.Size(160, 22)
-        Me.MmToolStripMenuItem1.Text = "mm"
+        Me.mnuStockWallMarginMm.Name = "mnuStockWallMarginMm"
+        Me.mnuStockWallMarginMm.Size = New System.Drawing.Size(160, 22)
+        Me.mnuStockWallMarginMm.Text = "mm"
         '
         'mnuStockColour
         '
@@ -683,7 +683,7 @@ Partial Class frmVisualizer
     Friend WithEvents mnuShowGrid As ToolStripMenuItem
     Friend WithEvents mnuLiveFollowJob As ToolStripMenuItem
     Friend WithEvents mnuShowToolModel As ToolStripMenuItem
-    Friend WithEvents mnuShowCutView1 As ToolStripMenuItem
+    Friend WithEvents mnuCuttingView As ToolStripMenuItem
     Friend WithEvents mnuJobType As ToolStripMenuItem
     Friend WithEvents mnuDisplayUnits As ToolStripMenuItem
     Friend WithEvents mnuUnitsAuto As ToolStripMenuItem
@@ -696,10 +696,10 @@ Partial Class frmVisualizer
     Friend WithEvents mnuJobTypePenKnife As ToolStripMenuItem
     Friend WithEvents mnuEndmillDiam As ToolStripMenuItem
     Friend WithEvents txtEndmillDiam As ToolStripTextBox
-    Friend WithEvents MmToolStripMenuItem As ToolStripMenuItem
-    Friend WithEvents StockWallMarginToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents mnuEndmillDiamMm As ToolStripMenuItem
+    Friend WithEvents mnuStockWallMargin As ToolStripMenuItem
     Friend WithEvents txtStockWallMargin As ToolStripTextBox
-    Friend WithEvents MmToolStripMenuItem1 As ToolStripMenuItem
+    Friend WithEvents mnuStockWallMarginMm As ToolStripMenuItem
     Friend WithEvents mnuStockColour As ToolStripMenuItem
     Friend WithEvents mnuCutViewResolution As ToolStripMenuItem
     Friend WithEvents mnuResLow As ToolStripMenuItem

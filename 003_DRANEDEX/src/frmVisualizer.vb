@@ -383,7 +383,7 @@ Partial Public Class frmVisualizer
 
     End Sub
 
-    Private Sub frmViewer_SizeChanged(sender As Object, e As EventArgs) Handles MyBase.SizeChanged
+    Private Sub frmVisualizer_SizeChanged(sender As Object, e As EventArgs) Handles MyBase.SizeChanged
 
     End Sub
 
