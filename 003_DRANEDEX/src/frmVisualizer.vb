@@ -518,7 +518,7 @@ Partial Public Class frmVisualizer
     Private _lastHeavyApplyMs As Long = -100000L
     Private _pendingApplyIdx As Integer = -1
 
-    Private WithEvents _applyThrottleTimer As New Timer With {.Interval = 130}
+    Private WithEvents _applyThrottleTimer As New Timer With {.Interval = HEAVY_APPLY_MIN_MS}
 
     Private Sub RequestThrottledApply(lineIdx As Integer, Optional lightReadouts As Boolean = True)
 
