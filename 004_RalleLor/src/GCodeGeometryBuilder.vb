@@ -762,7 +762,7 @@ Public Class GCodeGeometryBuilder
 		Dim prevP As New Point3D(startX, startY, startZ)
 
 		For i = 1 To numSegs
-			Dim t = CDbl(i) / numSegs
+			Dim t = i / numSegs
 			Dim ang = startAngle + theta * t
 			Dim px = centerX + arcR * Math.Cos(ang)
 			Dim py = centerY + arcR * Math.Sin(ang)
