@@ -153,9 +153,8 @@ Partial Public Class frmVisualizer
 
         ' One-off cleanup: drop a Custom resolution that was stored by mistake.
         If Not My.Settings.CustomResForcedBugCleared Then
-            ' Resolution 4 is Custom and 1 is Medium. The flag makes this run only once per
-            ' settings store.
-            If My.Settings.CutViewResolution = 4 Then My.Settings.CutViewResolution = 1
+            ' The flag makes this run only once per settings store.
+            If My.Settings.CutViewResolution = CutViewResolution.Custom Then My.Settings.CutViewResolution = CutViewResolution.Medium
             My.Settings.CustomResForcedBugCleared = True
             My.Settings.Save()
         End If
@@ -182,8 +181,8 @@ Partial Public Class frmVisualizer
             My.Settings.Save()
         End If
         ' Any value outside 0 to 4 is clamped, and negatives map to Medium.
-        If resolution < 0 Then resolution = 1
-        If resolution > 4 Then resolution = 4
+        If resolution < 0 Then resolution = CutViewResolution.Medium
+        If resolution > CutViewResolution.Custom Then resolution = CutViewResolution.Custom
         _currentResolution = CType(resolution, CutViewResolution)
         txtCustomCellSize.Text = My.Settings.CutViewCustomCellSize
         UpdateResolutionChecks()
@@ -1331,31 +1330,31 @@ Partial Public Class frmVisualizer
     End Sub
 
     Private Sub mnuJobTypeAuto_Click(sender As Object, e As EventArgs) Handles mnuJobTypeAuto.Click
-        My.Settings.JobTypeOverride = 0
+        My.Settings.JobTypeOverride = JobType.Unknown
         My.Settings.Save()
         ApplyJobTypeOverrideFromSettings()
     End Sub
 
     Private Sub mnuJobTypeRouter_Click(sender As Object, e As EventArgs) Handles mnuJobTypeRouter.Click
-        My.Settings.JobTypeOverride = 1
+        My.Settings.JobTypeOverride = JobType.Router
         My.Settings.Save()
         ApplyJobTypeOverrideFromSettings()
     End Sub
 
     Private Sub mnuJobTypeLaser_Click(sender As Object, e As EventArgs) Handles mnuJobTypeLaser.Click
-        My.Settings.JobTypeOverride = 2
+        My.Settings.JobTypeOverride = JobType.Laser
         My.Settings.Save()
         ApplyJobTypeOverrideFromSettings()
     End Sub
 
     Private Sub mnuJobTypePlasma_Click(sender As Object, e As EventArgs) Handles mnuJobTypePlasma.Click
-        My.Settings.JobTypeOverride = 3
+        My.Settings.JobTypeOverride = JobType.Plasma
         My.Settings.Save()
         ApplyJobTypeOverrideFromSettings()
     End Sub
 
     Private Sub mnuJobTypePenKnife_Click(sender As Object, e As EventArgs) Handles mnuJobTypePenKnife.Click
-        My.Settings.JobTypeOverride = 4
+        My.Settings.JobTypeOverride = JobType.PenKnife
         My.Settings.Save()
         ApplyJobTypeOverrideFromSettings()
     End Sub
@@ -1514,12 +1513,11 @@ Partial Public Class frmVisualizer
 
     Private Sub UpdateResolutionChecks()
 
-        Dim res As Integer = CInt(_currentResolution)
-        mnuResLow.Checked = (res = 0)
-        mnuResMedium.Checked = (res = 1)
-        mnuResHigh.Checked = (res = 2)
-        mnuResUltra.Checked = (res = 3)
-        mnuResCustom.Checked = (res = 4)
+        mnuResLow.Checked = (_currentResolution = CutViewResolution.Low)
+        mnuResMedium.Checked = (_currentResolution = CutViewResolution.Medium)
+        mnuResHigh.Checked = (_currentResolution = CutViewResolution.High)
+        mnuResUltra.Checked = (_currentResolution = CutViewResolution.Ultra)
+        mnuResCustom.Checked = (_currentResolution = CutViewResolution.Custom)
 
     End Sub
 
@@ -1533,7 +1531,7 @@ Partial Public Class frmVisualizer
         My.Settings.CutViewCustomCellSize = txtCustomCellSize.Text
         _currentResolution = CutViewResolution.Custom
         UpdateResolutionChecks()
-        My.Settings.CutViewResolution = 4
+        My.Settings.CutViewResolution = CutViewResolution.Custom
         My.Settings.Save()
         DebounceCutViewUpdate()
 
@@ -1562,9 +1560,9 @@ Partial Public Class frmVisualizer
     ''' <summary>Allows only digits, backspace and a single decimal point.</summary>
     Private Sub NumericKeyFilter(sender As Object, e As KeyPressEventArgs)
 
-        ' Code 8 is Backspace. Only '.' is accepted as the separator, matching the
+        ' Only '.' is accepted as the separator, matching the
         ' invariant-culture parsing in ApplyCutView.
-        If Char.IsDigit(e.KeyChar) OrElse e.KeyChar = ChrW(8) Then Return
+        If Char.IsDigit(e.KeyChar) OrElse e.KeyChar = ControlChars.Back Then Return
         If e.KeyChar = "."c Then
             Dim tb As TextBox = TryCast(sender, TextBox)
             ' A second point is refused.
