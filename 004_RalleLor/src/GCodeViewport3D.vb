@@ -579,7 +579,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L10: Load G-Code Geometry"
+#Region "Load G-Code Geometry"
 
     ' Cached geometry builder for scrubbing support
     Private _builder As GCodeGeometryBuilder
@@ -823,7 +823,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L11: View presets and ZoomExtents"
+#Region "View presets and ZoomExtents"
 
     ''' <summary>
     ''' Adjust the three axis arrows so their length matches the machine bed scale.
@@ -951,7 +951,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L12: Animation Trail"
+#Region "Animation Trail"
 
     ''' <summary>Number of G-Code lines in the loaded program.</summary>
     Public ReadOnly Property TotalLines As Integer
@@ -1248,7 +1248,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L13: 3D Tool Model (CNC endmill)"
+#Region "3D Tool Model (CNC endmill)"
 
     ''' <summary>
     ''' Show the 3D tool model.
@@ -1522,7 +1522,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L14: Readouts"
+#Region "Readouts"
 
     ''' <summary>Update the readouts for a scrubbed line.</summary>
     Public Sub UpdateScrubReadouts(lineIndex As Integer)
@@ -1801,7 +1801,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L15: Tool Visibility"
+#Region "Tool Visibility"
 
     ''' <summary>Add child to parent if visible, else remove if present.</summary>
     Private Sub SetChildVisible(child As Visual3D, parent As ModelVisual3D, visible As Boolean)
@@ -1972,7 +1972,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L18: Hover Tracking"
+#Region "Hover Tracking"
 
     ' Handles mouse movement to find and highlight the closest cut segment.
     Private Sub OnViewportMouseMove(sender As Object, e As MouseEventArgs)
@@ -2090,7 +2090,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L19: Cut View"
+#Region "Cut View"
 
     ''' <summary>
     ''' Enable or disable the Cut View (simulated material removal).
@@ -2369,7 +2369,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L21: Overlay Scale Bar"
+#Region "Overlay Scale Bar"
 
     ' Set while OnCameraChanged is clamping the camera distance, to prevent
     ' recursion when the clamp assigns camera.LookDirection.
