@@ -330,7 +330,7 @@ Public Class CutViewHeightmap
         Dim currentR As Double = r
         Dim currentR2 As Double = r2
         Dim currentToolType As CutToolType = toolType
-        Dim currentTipFlat As Double = Math.Tan(vBitHalfAngleRad)
+        Dim currentTanHalfAngle As Double = Math.Tan(vBitHalfAngleRad)
         Dim currentTaperR As Double = 0.0
         Dim currentTaperRv As Double = 0.0
         Dim currentTaperZo As Double = 0.0
@@ -369,12 +369,12 @@ Public Class CutViewHeightmap
                     End If
                     If currentToolType = CutToolType.VBit OrElse currentToolType = CutToolType.TaperBall Then
                         Dim halfAng As Double = prof.VBitAngle / 2.0 * Math.PI / 180.0
-                        ' currentTipFlat holds tan(half angle), the radius gained per unit of
-                        ' height, so height above the tip is radius / currentTipFlat. A 90-degree
+                        ' currentTanHalfAngle holds tan(half angle), the radius gained per unit of
+                        ' height, so height above the tip is radius / currentTanHalfAngle. A 90-degree
                         ' bit gives 1.0 and a 60-degree bit about 0.577. Non-positive values are
                         ' replaced with 1.0 to avoid dividing by zero or inverting the cone.
-                        currentTipFlat = Math.Tan(halfAng)
-                        If currentTipFlat <= 0.0 Then currentTipFlat = 1.0
+                        currentTanHalfAngle = Math.Tan(halfAng)
+                        If currentTanHalfAngle <= 0.0 Then currentTanHalfAngle = 1.0
                         If currentToolType = CutToolType.TaperBall Then
                             currentTaperRv = prof.TipRadius
                             ' The tip ball meets the cone where its slope matches the half angle,
@@ -396,7 +396,7 @@ Public Class CutViewHeightmap
                     currentR = r
                     currentR2 = r2
                     currentToolType = toolType
-                    currentTipFlat = Math.Tan(vBitHalfAngleRad)
+                    currentTanHalfAngle = Math.Tan(vBitHalfAngleRad)
                     currentFlatR = 0.0
                     currentInvTable = Nothing
                 End If
@@ -462,7 +462,7 @@ Public Class CutViewHeightmap
                                 If ringR <= currentFlatR Then
                                     mat = cz
                                 Else
-                                    mat = cz + (ringR - currentFlatR) / currentTipFlat
+                                    mat = cz + (ringR - currentFlatR) / currentTanHalfAngle
                                 End If
                             Case CutToolType.TaperBall
                                 Dim ringR As Double = Math.Sqrt(d2)
@@ -471,7 +471,7 @@ Public Class CutViewHeightmap
                                     ' rounding.
                                     mat = cz + currentTaperRv - Math.Sqrt(Math.Max(0.0, currentTaperRv * currentTaperRv - d2))
                                 Else
-                                    mat = cz + currentTaperZo + (ringR - currentTaperR) / currentTipFlat
+                                    mat = cz + currentTaperZo + (ringR - currentTaperR) / currentTanHalfAngle
                                 End If
                             Case CutToolType.Custom
                                 ' Radial distance as a fraction of the radius picks a table entry,

@@ -1170,11 +1170,11 @@ Public Class GCodeViewport3D
             If _cutViewHeightmap IsNot Nothing Then
                 _cutViewHeightmap.ApplySegments(
                     _builder.CutSegments, _builder.CutSegmentLineMap, currentGCodeLine)
-                Dim topMesh As MeshGeometry3D = Nothing
-                Dim sideMesh As MeshGeometry3D = Nothing
-                Dim bottomMesh As MeshGeometry3D = Nothing
-                _cutViewHeightmap.BuildMeshes(topMesh, sideMesh, bottomMesh)
-                Dim mg = _cutViewHeightmap.CreateModel(topMesh, sideMesh, bottomMesh)
+                Dim uncutMesh As MeshGeometry3D = Nothing
+                Dim cutFloorMesh As MeshGeometry3D = Nothing
+                Dim cutWallMesh As MeshGeometry3D = Nothing
+                _cutViewHeightmap.BuildMeshes(uncutMesh, cutFloorMesh, cutWallMesh)
+                Dim mg = _cutViewHeightmap.CreateModel(uncutMesh, cutFloorMesh, cutWallMesh)
                 If _cutViewModel IsNot Nothing AndAlso _toolpathGroup.Children.Contains(_cutViewModel) Then
                     _toolpathGroup.Children.Remove(_cutViewModel)
                 End If
@@ -1534,11 +1534,11 @@ Public Class GCodeViewport3D
     Public Sub UpdateSimPosition(lineIndex As Integer, fraction As Double, elapsedSeconds As Double)
         If _builder Is Nothing Then Return
 
-        Dim isAnchor As Boolean = False
-        Dim pt = _builder.GetInterpolatedPositionAtLine(lineIndex, fraction, isAnchor)
-        ' When the builder does not flag the interpolated point, the readouts use the line's end
+        Dim found As Boolean = False
+        Dim pt = _builder.GetInterpolatedPositionAtLine(lineIndex, fraction, found)
+        ' When the line has no segment, the readouts use GetPositionAtLine, the last move's end
         ' position.
-        If Not isAnchor Then pt = _builder.GetPositionAtLine(lineIndex)
+        If Not found Then pt = _builder.GetPositionAtLine(lineIndex)
 
         UpdateReadoutsAt(pt, elapsedSeconds)
         PlaceToolModelForLine(lineIndex, pt)
@@ -1586,11 +1586,11 @@ Public Class GCodeViewport3D
         Dim fraction = (DateTime.UtcNow - _glideStartUtc).TotalSeconds / _glideDurationSec
         If fraction > 1.0 Then fraction = 1.0
 
-        Dim isAnchor As Boolean = False
-        Dim pt = _builder.GetInterpolatedPositionAtLine(_glideLine, fraction, isAnchor)
-        ' When the builder does not flag the interpolated point, this tick leaves the readouts and
+        Dim found As Boolean = False
+        Dim pt = _builder.GetInterpolatedPositionAtLine(_glideLine, fraction, found)
+        ' When the line has no segment, this tick leaves the readouts and
         ' the tool model where they are.
-        If Not isAnchor Then Return
+        If Not found Then Return
 
         ' Estimated current job time: line start time + elapsed part of the line.
         Dim elapsedSeconds = _builder.LineStartSeconds(_glideLine) +
@@ -2187,13 +2187,13 @@ Public Class GCodeViewport3D
 
         heightmap.ApplySegments(_builder.CutSegments, _builder.CutSegmentLineMap, maxLineIdx)
 
-        ' Build three meshes (top, sides, bottom)
-        Dim topMesh As MeshGeometry3D = Nothing
-        Dim sideMesh As MeshGeometry3D = Nothing
-        Dim bottomMesh As MeshGeometry3D = Nothing
-        heightmap.BuildMeshes(topMesh, sideMesh, bottomMesh)
+        ' Build three meshes (uncut stock, cut floor, cut walls)
+        Dim uncutMesh As MeshGeometry3D = Nothing
+        Dim cutFloorMesh As MeshGeometry3D = Nothing
+        Dim cutWallMesh As MeshGeometry3D = Nothing
+        heightmap.BuildMeshes(uncutMesh, cutFloorMesh, cutWallMesh)
 
-        Dim mg = heightmap.CreateModel(topMesh, sideMesh, bottomMesh)
+        Dim mg = heightmap.CreateModel(uncutMesh, cutFloorMesh, cutWallMesh)
 
         If _cutViewModel IsNot Nothing AndAlso _toolpathGroup.Children.Contains(_cutViewModel) Then
             _toolpathGroup.Children.Remove(_cutViewModel)
