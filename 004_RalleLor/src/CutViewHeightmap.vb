@@ -412,7 +412,7 @@ Public Class CutViewHeightmap
             Dim nSteps As Integer = Math.Max(1, CInt(Math.Ceiling(lenXY / stepMm)))
 
             For k As Integer = 0 To nSteps
-                Dim t As Double = If(nSteps = 0, 0.0, CDbl(k) / CDbl(nSteps))
+                Dim t As Double = If(nSteps = 0, 0.0, k / nSteps)
                 Dim cx As Double = seg.P1.X + dx * t
                 Dim cy As Double = seg.P1.Y + dy * t
                 Dim cz As Double = seg.P1.Z + dz * t

@@ -762,7 +762,7 @@ Public Class GCodeGeometryBuilder
 		Dim prevP As New Point3D(startX, startY, startZ)
 
 		For i = 1 To numSegs
-			Dim t = CDbl(i) / numSegs
+			Dim t = i / numSegs
 			Dim ang = startAngle + theta * t
 			Dim px = centerX + arcR * Math.Cos(ang)
 			Dim py = centerY + arcR * Math.Sin(ang)
@@ -848,9 +848,7 @@ Public Class GCodeGeometryBuilder
 		Dim r As Byte = CByte(200 + -155 * t)
 		Dim g As Byte = CByte(170 + -145 * t)
 		Dim b As Byte = CByte(130 + -115 * t)
-		Dim v = Color.FromRgb(r, g, b)
-
-		Return v
+		Return Color.FromRgb(r, g, b)
 	End Function
 
 	Private Shared Function SplitTokens(ByVal line As String) As String()
