@@ -110,7 +110,7 @@ Public Class GCodeViewport3D
     ' Hover track highlighting
     Private _highlightLine As LinesVisual3D
     Private _hoveredSegmentIndex As Integer = -1
-    Private _hitTestThrottle As DateTime = DateTime.MinValue
+    Private _lastHitTestUtc As DateTime = DateTime.MinValue
 
     ' Dimmed (ghosted) line visuals for the part of the program after the
     ' current scrub position.
@@ -1395,14 +1395,14 @@ Public Class GCodeViewport3D
                 ' 12 degrees. The half angle is in radians, so 10 degrees gives 0.0873.
                 Dim halfAngleRad As Double = If(vBitAngle > 0 AndAlso vBitAngle < 60, vBitAngle, 12.0) / 2 * Math.PI / 180.0
                 ' With no tip radius given, this uses half the tool radius, with a minimum of 0.4.
-                Dim tPr As Double = If(tipRadius > 0, tipRadius, Math.Max(radius * 0.5, 0.4))
-                mb.AddSphere(New Point3D(0, 0, tPr), tPr, sides, sides)
+                Dim tipR As Double = If(tipRadius > 0, tipRadius, Math.Max(radius * 0.5, 0.4))
+                mb.AddSphere(New Point3D(0, 0, tipR), tipR, sides, sides)
 
                 ' This is where a cone of that half angle touches the ball: height r(1 - sin θ)
                 ' and radius r cos θ. For example, r = 0.5 and θ = 5 degrees give a height of
                 ' 0.456 and a radius of 0.498.
-                Dim rimZ As Double = tPr * (1 - Math.Sin(halfAngleRad))
-                Dim rimR As Double = tPr * Math.Cos(halfAngleRad)
+                Dim rimZ As Double = tipR * (1 - Math.Sin(halfAngleRad))
+                Dim rimR As Double = tipR * Math.Cos(halfAngleRad)
                 ' The cone height brings the rim radius out to the shank radius. For example, (2 -
                 ' 0.498) / tan 5 degrees is about 17.2. The 0.0001 floor keeps a zero angle from
                 ' dividing by zero, and the height is never less than 1.
@@ -1436,17 +1436,17 @@ Public Class GCodeViewport3D
                 Dim coneAngle As Double = If(vBitAngle > 0 AndAlso vBitAngle < 180, vBitAngle, 90.0)
                 Dim halfAngleRad As Double = coneAngle / 2 * Math.PI / 180.0
 
-                Dim tPr As Double = tipFlat * 0.5
+                Dim tipR As Double = tipFlat * 0.5
                 ' A flat at the tip is used only when its radius is positive and smaller than the
                 ' shank. Otherwise the cone comes to a point.
-                If tPr <= 0 OrElse tPr >= shaftR Then tPr = 0
+                If tipR <= 0 OrElse tipR >= shaftR Then tipR = 0
 
-                Dim coneH As Double = (shaftR - tPr) / Math.Max(0.0001, Math.Tan(halfAngleRad))
+                Dim coneH As Double = (shaftR - tipR) / Math.Max(0.0001, Math.Tan(halfAngleRad))
                 If coneH < 1.0 Then coneH = 1.0
 
                 ' The bottom is capped only when there is a flat tip. A pointed cone needs no cap.
                 mb.AddCone(New Point3D(0, 0, 0), New Vector3D(0, 0, 1),
-                           tPr, shaftR, coneH, (tPr > 0), True, sides)
+                           tipR, shaftR, coneH, (tipR > 0), True, sides)
 
                 mb.AddCylinder(New Point3D(0, 0, coneH),
                                New Point3D(0, 0, coneH + shaftLength),
@@ -1749,17 +1749,17 @@ Public Class GCodeViewport3D
         _selInfoSegIndex = segIndex
 
         Dim seg = _builder.CutSegments(segIndex)
-        Dim glcLine As Integer = -1
+        Dim gcodeLine As Integer = -1
         ' The line map is bounds-checked separately. Segments with no mapped line show "Line ?".
         If segIndex < _builder.CutSegmentLineMap.Count Then
-            glcLine = _builder.CutSegmentLineMap(segIndex)
+            gcodeLine = _builder.CutSegmentLineMap(segIndex)
         End If
 
         ' Trimmed raw G-Code text of the line
         Dim srcText As String = ""
-        If glcLine >= 0 AndAlso _builder.SourceLines IsNot Nothing AndAlso
-           glcLine < _builder.SourceLines.Count Then
-            srcText = If(_builder.SourceLines(glcLine), "").Trim()
+        If gcodeLine >= 0 AndAlso _builder.SourceLines IsNot Nothing AndAlso
+           gcodeLine < _builder.SourceLines.Count Then
+            srcText = If(_builder.SourceLines(gcodeLine), "").Trim()
         End If
 
         Dim feedText As String
@@ -1776,8 +1776,8 @@ Public Class GCodeViewport3D
             feedText = "Feed: not set"
         End If
 
-        Dim lineNumText As String = If(glcLine >= 0,
-                                        "Line " & (glcLine + 1).ToString(Globalization.CultureInfo.InvariantCulture),
+        Dim lineNumText As String = If(gcodeLine >= 0,
+                                        "Line " & (gcodeLine + 1).ToString(Globalization.CultureInfo.InvariantCulture),
                                         "Line ?")
         Dim sb As New System.Text.StringBuilder()
         sb.Append(lineNumText)
@@ -1980,8 +1980,8 @@ Public Class GCodeViewport3D
         Dim nowUtc = DateTime.UtcNow
         ' Each test projects every cut segment, so hit tests run at most once every 50 ms, about
         ' 20 per second.
-        If (nowUtc - _hitTestThrottle).TotalMilliseconds < 50 Then Return
-        _hitTestThrottle = nowUtc
+        If (nowUtc - _lastHitTestUtc).TotalMilliseconds < 50 Then Return
+        _lastHitTestUtc = nowUtc
 
         If _builder Is Nothing OrElse _builder.CutSegments.Count = 0 Then Return
 
