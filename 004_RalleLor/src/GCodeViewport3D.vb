@@ -110,7 +110,7 @@ Public Class GCodeViewport3D
     ' Hover track highlighting
     Private _highlightLine As LinesVisual3D
     Private _hoveredSegmentIndex As Integer = -1
-    Private _hitTestThrottle As DateTime = DateTime.MinValue
+    Private _lastHitTestUtc As DateTime = DateTime.MinValue
 
     ' Dimmed (ghosted) line visuals for the part of the program after the
     ' current scrub position.
@@ -579,7 +579,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L10: Load G-Code Geometry"
+#Region "Load G-Code Geometry"
 
     ' Cached geometry builder for scrubbing support
     Private _builder As GCodeGeometryBuilder
@@ -823,7 +823,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L11: View presets and ZoomExtents"
+#Region "View presets and ZoomExtents"
 
     ''' <summary>
     ''' Adjust the three axis arrows so their length matches the machine bed scale.
@@ -951,7 +951,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L12: Animation Trail"
+#Region "Animation Trail"
 
     ''' <summary>Number of G-Code lines in the loaded program.</summary>
     Public ReadOnly Property TotalLines As Integer
@@ -1170,11 +1170,11 @@ Public Class GCodeViewport3D
             If _cutViewHeightmap IsNot Nothing Then
                 _cutViewHeightmap.ApplySegments(
                     _builder.CutSegments, _builder.CutSegmentLineMap, currentGCodeLine)
-                Dim topMesh As MeshGeometry3D = Nothing
-                Dim sideMesh As MeshGeometry3D = Nothing
-                Dim bottomMesh As MeshGeometry3D = Nothing
-                _cutViewHeightmap.BuildMeshes(topMesh, sideMesh, bottomMesh)
-                Dim mg = _cutViewHeightmap.CreateModel(topMesh, sideMesh, bottomMesh)
+                Dim uncutMesh As MeshGeometry3D = Nothing
+                Dim cutFloorMesh As MeshGeometry3D = Nothing
+                Dim cutWallMesh As MeshGeometry3D = Nothing
+                _cutViewHeightmap.BuildMeshes(uncutMesh, cutFloorMesh, cutWallMesh)
+                Dim mg = _cutViewHeightmap.CreateModel(uncutMesh, cutFloorMesh, cutWallMesh)
                 If _cutViewModel IsNot Nothing AndAlso _toolpathGroup.Children.Contains(_cutViewModel) Then
                     _toolpathGroup.Children.Remove(_cutViewModel)
                 End If
@@ -1248,7 +1248,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L13: 3D Tool Model (CNC endmill)"
+#Region "3D Tool Model (CNC endmill)"
 
     ''' <summary>
     ''' Show the 3D tool model.
@@ -1395,14 +1395,14 @@ Public Class GCodeViewport3D
                 ' 12 degrees. The half angle is in radians, so 10 degrees gives 0.0873.
                 Dim halfAngleRad As Double = If(vBitAngle > 0 AndAlso vBitAngle < 60, vBitAngle, 12.0) / 2 * Math.PI / 180.0
                 ' With no tip radius given, this uses half the tool radius, with a minimum of 0.4.
-                Dim tPr As Double = If(tipRadius > 0, tipRadius, Math.Max(radius * 0.5, 0.4))
-                mb.AddSphere(New Point3D(0, 0, tPr), tPr, sides, sides)
+                Dim tipR As Double = If(tipRadius > 0, tipRadius, Math.Max(radius * 0.5, 0.4))
+                mb.AddSphere(New Point3D(0, 0, tipR), tipR, sides, sides)
 
                 ' This is where a cone of that half angle touches the ball: height r(1 - sin θ)
                 ' and radius r cos θ. For example, r = 0.5 and θ = 5 degrees give a height of
                 ' 0.456 and a radius of 0.498.
-                Dim rimZ As Double = tPr * (1 - Math.Sin(halfAngleRad))
-                Dim rimR As Double = tPr * Math.Cos(halfAngleRad)
+                Dim rimZ As Double = tipR * (1 - Math.Sin(halfAngleRad))
+                Dim rimR As Double = tipR * Math.Cos(halfAngleRad)
                 ' The cone height brings the rim radius out to the shank radius. For example, (2 -
                 ' 0.498) / tan 5 degrees is about 17.2. The 0.0001 floor keeps a zero angle from
                 ' dividing by zero, and the height is never less than 1.
@@ -1436,17 +1436,17 @@ Public Class GCodeViewport3D
                 Dim coneAngle As Double = If(vBitAngle > 0 AndAlso vBitAngle < 180, vBitAngle, 90.0)
                 Dim halfAngleRad As Double = coneAngle / 2 * Math.PI / 180.0
 
-                Dim tPr As Double = tipFlat * 0.5
+                Dim tipR As Double = tipFlat * 0.5
                 ' A flat at the tip is used only when its radius is positive and smaller than the
                 ' shank. Otherwise the cone comes to a point.
-                If tPr <= 0 OrElse tPr >= shaftR Then tPr = 0
+                If tipR <= 0 OrElse tipR >= shaftR Then tipR = 0
 
-                Dim coneH As Double = (shaftR - tPr) / Math.Max(0.0001, Math.Tan(halfAngleRad))
+                Dim coneH As Double = (shaftR - tipR) / Math.Max(0.0001, Math.Tan(halfAngleRad))
                 If coneH < 1.0 Then coneH = 1.0
 
                 ' The bottom is capped only when there is a flat tip. A pointed cone needs no cap.
                 mb.AddCone(New Point3D(0, 0, 0), New Vector3D(0, 0, 1),
-                           tPr, shaftR, coneH, (tPr > 0), True, sides)
+                           tipR, shaftR, coneH, (tipR > 0), True, sides)
 
                 mb.AddCylinder(New Point3D(0, 0, coneH),
                                New Point3D(0, 0, coneH + shaftLength),
@@ -1522,7 +1522,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L14: Readouts"
+#Region "Readouts"
 
     ''' <summary>Update the readouts for a scrubbed line.</summary>
     Public Sub UpdateScrubReadouts(lineIndex As Integer)
@@ -1534,11 +1534,11 @@ Public Class GCodeViewport3D
     Public Sub UpdateSimPosition(lineIndex As Integer, fraction As Double, elapsedSeconds As Double)
         If _builder Is Nothing Then Return
 
-        Dim isAnchor As Boolean = False
-        Dim pt = _builder.GetInterpolatedPositionAtLine(lineIndex, fraction, isAnchor)
-        ' When the builder does not flag the interpolated point, the readouts use the line's end
+        Dim found As Boolean = False
+        Dim pt = _builder.GetInterpolatedPositionAtLine(lineIndex, fraction, found)
+        ' When the line has no segment, the readouts use GetPositionAtLine, the last move's end
         ' position.
-        If Not isAnchor Then pt = _builder.GetPositionAtLine(lineIndex)
+        If Not found Then pt = _builder.GetPositionAtLine(lineIndex)
 
         UpdateReadoutsAt(pt, elapsedSeconds)
         PlaceToolModelForLine(lineIndex, pt)
@@ -1586,11 +1586,11 @@ Public Class GCodeViewport3D
         Dim fraction = (DateTime.UtcNow - _glideStartUtc).TotalSeconds / _glideDurationSec
         If fraction > 1.0 Then fraction = 1.0
 
-        Dim isAnchor As Boolean = False
-        Dim pt = _builder.GetInterpolatedPositionAtLine(_glideLine, fraction, isAnchor)
-        ' When the builder does not flag the interpolated point, this tick leaves the readouts and
+        Dim found As Boolean = False
+        Dim pt = _builder.GetInterpolatedPositionAtLine(_glideLine, fraction, found)
+        ' When the line has no segment, this tick leaves the readouts and
         ' the tool model where they are.
-        If Not isAnchor Then Return
+        If Not found Then Return
 
         ' Estimated current job time: line start time + elapsed part of the line.
         Dim elapsedSeconds = _builder.LineStartSeconds(_glideLine) +
@@ -1749,17 +1749,17 @@ Public Class GCodeViewport3D
         _selInfoSegIndex = segIndex
 
         Dim seg = _builder.CutSegments(segIndex)
-        Dim glcLine As Integer = -1
+        Dim gcodeLine As Integer = -1
         ' The line map is bounds-checked separately. Segments with no mapped line show "Line ?".
         If segIndex < _builder.CutSegmentLineMap.Count Then
-            glcLine = _builder.CutSegmentLineMap(segIndex)
+            gcodeLine = _builder.CutSegmentLineMap(segIndex)
         End If
 
         ' Trimmed raw G-Code text of the line
         Dim srcText As String = ""
-        If glcLine >= 0 AndAlso _builder.SourceLines IsNot Nothing AndAlso
-           glcLine < _builder.SourceLines.Count Then
-            srcText = If(_builder.SourceLines(glcLine), "").Trim()
+        If gcodeLine >= 0 AndAlso _builder.SourceLines IsNot Nothing AndAlso
+           gcodeLine < _builder.SourceLines.Count Then
+            srcText = If(_builder.SourceLines(gcodeLine), "").Trim()
         End If
 
         Dim feedText As String
@@ -1776,8 +1776,8 @@ Public Class GCodeViewport3D
             feedText = "Feed: not set"
         End If
 
-        Dim lineNumText As String = If(glcLine >= 0,
-                                        "Line " & (glcLine + 1).ToString(Globalization.CultureInfo.InvariantCulture),
+        Dim lineNumText As String = If(gcodeLine >= 0,
+                                        "Line " & (gcodeLine + 1).ToString(Globalization.CultureInfo.InvariantCulture),
                                         "Line ?")
         Dim sb As New System.Text.StringBuilder()
         sb.Append(lineNumText)
@@ -1801,7 +1801,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L15: Tool Visibility"
+#Region "Tool Visibility"
 
     ''' <summary>Add child to parent if visible, else remove if present.</summary>
     Private Sub SetChildVisible(child As Visual3D, parent As ModelVisual3D, visible As Boolean)
@@ -1972,7 +1972,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L18: Hover Tracking"
+#Region "Hover Tracking"
 
     ' Handles mouse movement to find and highlight the closest cut segment.
     Private Sub OnViewportMouseMove(sender As Object, e As MouseEventArgs)
@@ -1980,8 +1980,8 @@ Public Class GCodeViewport3D
         Dim nowUtc = DateTime.UtcNow
         ' Each test projects every cut segment, so hit tests run at most once every 50 ms, about
         ' 20 per second.
-        If (nowUtc - _hitTestThrottle).TotalMilliseconds < 50 Then Return
-        _hitTestThrottle = nowUtc
+        If (nowUtc - _lastHitTestUtc).TotalMilliseconds < 50 Then Return
+        _lastHitTestUtc = nowUtc
 
         If _builder Is Nothing OrElse _builder.CutSegments.Count = 0 Then Return
 
@@ -2090,7 +2090,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L19: Cut View"
+#Region "Cut View"
 
     ''' <summary>
     ''' Enable or disable the Cut View (simulated material removal).
@@ -2187,13 +2187,13 @@ Public Class GCodeViewport3D
 
         heightmap.ApplySegments(_builder.CutSegments, _builder.CutSegmentLineMap, maxLineIdx)
 
-        ' Build three meshes (top, sides, bottom)
-        Dim topMesh As MeshGeometry3D = Nothing
-        Dim sideMesh As MeshGeometry3D = Nothing
-        Dim bottomMesh As MeshGeometry3D = Nothing
-        heightmap.BuildMeshes(topMesh, sideMesh, bottomMesh)
+        ' Build three meshes (uncut stock, cut floor, cut walls)
+        Dim uncutMesh As MeshGeometry3D = Nothing
+        Dim cutFloorMesh As MeshGeometry3D = Nothing
+        Dim cutWallMesh As MeshGeometry3D = Nothing
+        heightmap.BuildMeshes(uncutMesh, cutFloorMesh, cutWallMesh)
 
-        Dim mg = heightmap.CreateModel(topMesh, sideMesh, bottomMesh)
+        Dim mg = heightmap.CreateModel(uncutMesh, cutFloorMesh, cutWallMesh)
 
         If _cutViewModel IsNot Nothing AndAlso _toolpathGroup.Children.Contains(_cutViewModel) Then
             _toolpathGroup.Children.Remove(_cutViewModel)
@@ -2369,7 +2369,7 @@ Public Class GCodeViewport3D
 
 #End Region
 
-#Region "L21: Overlay Scale Bar"
+#Region "Overlay Scale Bar"
 
     ' Set while OnCameraChanged is clamping the camera distance, to prevent
     ' recursion when the clamp assigns camera.LookDirection.
